@@ -1,0 +1,1808 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Web;
+using System.Data.OleDb;
+using System.Configuration;
+using System.IO;
+using System.Web.UI;
+using System.Data;
+using System.Threading;
+using Calrilix.ReaderCodeBar;
+using System.Drawing.Imaging;
+using Calrilix.FingerReader;
+using Calrilix.FaceReader;
+using Norratix.VoiceReader;
+using Calrilix.Printer;
+using Calrilix.FingerM34x4x2;
+using Calrilix.Signpad;
+using Calrilix.FingerReaderF;
+using Calrilix.Iris;
+using System.Drawing;
+using Calrilix.Neuro.Funciones;
+using Calrilix.DocummentScanner;
+using System.ServiceModel;
+using System.Net;
+using System.Windows.Forms;
+
+
+namespace Belralix
+{
+    public class Processor
+    {
+        private Calrilix.ReaderCodeBar.CodeBar ReaderCodeBar;
+
+        private Calrilix.FingerReader.ReaderTorvinix ReaderFingerS;
+        private Calrilix.FaceReader.CalrilixCamCapture ReaderFace;
+        private Norratix.VoiceReader.CalrilixVoiceCapture ReaderVoice;
+        private Calrilix.Printer.DefaultPrinter PrinterDevice;
+        private Calrilix.Signpad.Signpad SignerReader;
+        private Calrilix.FingerM34x4x2.ReaderM3 ReaderFingerM3;
+
+        private Calrilix.FingerReaderF.ReaderCalrilix ReaderFingerF;
+        private Calrilix.Iris.CalrilixIrisDuo ReaderIris;
+
+        private DocummentScanner docummentScanner;
+        private System.Net.HttpListenerContext context = null;
+        List<String> TotalErrosIris;
+        List<String> TotalErrosFace;
+        List<String> TotalErrosVoice;
+        List<String> TotalErrosFile;
+        List<String> TotalErrosFinger;
+        List<String> TolatErrosCodebar;
+        List<String> TolatErrosDocumment;
+        List<String> TotalErrorsPrinter;
+        List<String> TotalErrorsSigner;
+        Response rpFinger, rpIris, rpFace, rpFile, rpCodebar, rpVoice, rpDocumment, rpPrinter, rpSigner;
+        Response rp;
+        private DataMachine _CurrentMachine;
+        Commons.METHOD MethodRequest;
+        List<ResponseDevicesConected> rpDevicesConnected;
+        List<String> TotalErros;
+        private List<Response> ResponseRequest;
+        public delegateProcessRequest _ProcessRequest;
+        private Calrilix.Neuro.Funciones.IFuncionesNeuro Neuro;
+        private bool alv = true;
+        private Thread threadIris = null;
+        private Thread ThreadFinger = null;
+        private Thread ThreadFace = null;
+        private Thread ThreadDocumment = null;
+        private Thread ThreadPrinter = null;
+        private Thread ThreadSigner = null;
+        private Thread ThreadCodebar = null;
+        private Thread ThreadFile = null;
+        private Thread ThreadVoice = null;
+        private Thread Alive = null;
+        private bool commonfunction = false;
+        private string _SerialCOM = "";
+        private ManualResetEvent rstthread = new ManualResetEvent(false);
+        public bool Alv
+        {
+            get { return alv; }
+            set { alv = value; }
+        }
+        public Calrilix.ReaderCodeBar.CodeBar ReaderCodeBar1
+        {
+            get { return ReaderCodeBar; }
+            set { ReaderCodeBar = value; }
+        }
+        public Norratix.VoiceReader.CalrilixVoiceCapture ReaderVoice1
+        {
+            get { return ReaderVoice; }
+            set { ReaderVoice = value; }
+        }
+        public Calrilix.FaceReader.CalrilixCamCapture ReaderFace1
+        {
+            get { return ReaderFace; }
+            set { ReaderFace = value; }
+        }
+        public Calrilix.FingerM34x4x2.ReaderM3 ReaderFingerM31
+        {
+            get { return ReaderFingerM3; }
+            set { ReaderFingerM3 = value; }
+        }
+        public Calrilix.FingerReader.ReaderTorvinix ReaderFingerS1
+        {
+            get { return ReaderFingerS; }
+            set { ReaderFingerS = value; }
+        }
+
+        public Calrilix.FingerReaderF.ReaderCalrilix ReaderFingerF1
+        {
+            get { return ReaderFingerF; }
+            set { ReaderFingerF = value; }
+        }
+        public Calrilix.Iris.CalrilixIrisDuo ReaderIris1
+        {
+            get { return ReaderIris; }
+            set { ReaderIris = value; }
+        }
+        public System.Net.HttpListenerContext Context
+        {
+            get { return context; }
+            set { context = value; }
+        }
+        public System.Threading.Thread ThreadIris
+        {
+            get { return threadIris; }
+            set { threadIris = value; }
+        }
+        public System.Threading.Thread ThreadFace1
+        {
+            get { return ThreadFace; }
+            set { ThreadFace = value; }
+        }
+        public System.Threading.Thread ThreadFinger1
+        {
+            get { return ThreadFinger; }
+            set { ThreadFinger = value; }
+        }
+        public System.Threading.Thread ThreadCodebar1
+        {
+            get { return ThreadCodebar; }
+            set { ThreadCodebar = value; }
+        }
+        public System.Threading.Thread ThreadFile1
+        {
+            get { return ThreadFile; }
+            set { ThreadFile = value; }
+        }
+        public System.Threading.Thread ThreadVoice1
+        {
+            get { return ThreadVoice; }
+            set { ThreadVoice = value; }
+        }
+        public System.Threading.Thread Alive1
+        {
+            get { return Alive; }
+            set { Alive = value; }
+        }
+        public DataMachine CurrentMachine
+        {
+            get { return _CurrentMachine; }
+            set { _CurrentMachine = value; }
+        }
+        #region Documment
+        public Calrilix.DocummentScanner.DocummentScanner DocummentScanner
+        {
+            get { return docummentScanner; }
+            set { docummentScanner = value; }
+        }
+        public System.Threading.Thread ThreadDocumment1
+        {
+            get { return ThreadDocumment; }
+            set { ThreadDocumment = value; }
+        }
+        #endregion
+        public Calrilix.Printer.DefaultPrinter PrinterDevice1
+        {
+            get { return PrinterDevice; }
+            set { PrinterDevice = value; }
+        }
+        public System.Threading.Thread ThreadPrinter1
+        {
+            get { return ThreadPrinter; }
+            set { ThreadPrinter = value; }
+        }
+        public Calrilix.Signpad.Signpad SignDeviceReader
+        {
+            get { return SignerReader; }
+            set { SignerReader = value; }
+        }
+        public System.Threading.Thread ThreadSigner1
+        {
+            get { return ThreadSigner; }
+            set { ThreadSigner = value; }
+        }
+
+        #region delegates Metodos
+        public delegate void delegateProcessRequest(ref System.Net.HttpListenerContext xContext);
+        #endregion
+        #region Metodos
+        public Processor(string SerialCOM, DataMachine currtentMachine, int irisScore, int IrisArea)
+        {
+            _CurrentMachine = currtentMachine;
+            _ProcessRequest = this.ProcessRequest;
+            _SerialCOM = SerialCOM;
+            ReaderCodeBar = new CodeBar(_SerialCOM, ConfigurationManager.AppSettings["Path"]);
+            ReaderFingerF = new Calrilix.FingerReaderF.ReaderCalrilix();
+            ReaderFingerS = new Calrilix.FingerReader.ReaderTorvinix();
+            ReaderFingerM3 = new Calrilix.FingerM34x4x2.ReaderM3(Environment.CurrentDirectory);
+            ReaderIris = new Calrilix.Iris.CalrilixIrisDuo(irisScore, IrisArea);
+            ReaderFace = new Calrilix.FaceReader.CalrilixCamCapture();
+            PrinterDevice = new Calrilix.Printer.DefaultPrinter(ConfigurationManager.AppSettings["Path"]);
+            SignerReader = new Signpad(ConfigurationManager.AppSettings["Path"]);
+        }
+        public void monitor()
+        {
+            while (alv)
+            {
+                if (threadIris != null && ThreadFinger != null && ThreadCodebar != null && ThreadFace != null && ThreadFile != null && ThreadVoice != null && ThreadDocumment != null && ThreadPrinter != null && ThreadSigner != null)
+                {
+                    if (threadIris.IsAlive == false && ThreadFinger.IsAlive == false && ThreadCodebar.IsAlive == false && ThreadFace.IsAlive == false && ThreadFile.IsAlive == false && ThreadVoice.IsAlive == false && ThreadDocumment.IsAlive == false && ThreadPrinter.IsAlive == false && ThreadSigner.IsAlive == false)
+                    {
+                        rstthread.Set();
+                        break;
+                    }
+                }
+                Thread.Sleep(100);
+            }
+            rstthread.Set();
+        }
+        [STAThread]
+        private void ProcessRequest(ref System.Net.HttpListenerContext xContext)
+        {
+            System.Collections.Generic.Dictionary<String, String> requestParams = new System.Collections.Generic.Dictionary<String, String>();
+            try
+            {
+                if (docummentScanner == null)
+                {
+                    docummentScanner = new DocummentScanner(System.Configuration.ConfigurationManager.AppSettings["PathExe"]);
+                }
+                context = xContext;
+                rpDevicesConnected = new List<ResponseDevicesConected>();
+                threadIris = new Thread(new ParameterizedThreadStart(IrisAction));
+                ThreadFinger = new Thread(new ParameterizedThreadStart(fingerAction));
+                ThreadCodebar = new Thread(new ParameterizedThreadStart(CodeBarAction));
+                ThreadFace = new Thread(new ParameterizedThreadStart(FaceAction));
+                ThreadFile = new Thread(new ParameterizedThreadStart(FileAcction));
+                ThreadVoice = new Thread(new ParameterizedThreadStart(VoiceAcction));
+                ThreadDocumment = new Thread(new ParameterizedThreadStart(DocummentAcction));
+                ThreadPrinter = new Thread(new ParameterizedThreadStart(PrinterAcction));
+                ThreadSigner = new Thread(new ParameterizedThreadStart(SingerAction));
+                ThreadDocumment.SetApartmentState(ApartmentState.STA);
+                ThreadFinger.SetApartmentState(ApartmentState.STA);
+                ThreadPrinter.SetApartmentState(ApartmentState.STA);
+                ThreadSigner.SetApartmentState(ApartmentState.STA);
+                TotalErros = new List<string>();
+                rp = new Response(_CurrentMachine);
+                ResponseRequest = new List<Response>();
+                context.Response.ContentEncoding = System.Text.Encoding.Unicode;
+                string RequestLog = context.Request.HttpMethod + " " + context.Request.Url;
+                string method = context.Request.HttpMethod;
+                Stream StreamData = context.Request.InputStream;
+                string Entrada = "";
+                byte[] buffer = new byte[1024] ;
+                byte[] buffersalida = new byte[1024];
+                string[] POSTs = { };
+                if (context.Request.HttpMethod != "GET")
+                {
+                     using (StreamReader reader = new StreamReader(StreamData, context.Request.ContentEncoding))
+                     {
+                        Entrada = reader.ReadToEnd();
+                        Entrada = Uri.UnescapeDataString(Entrada);
+                     }
+                    Console.WriteLine(Entrada + DateTime.Now.ToString());
+                    POSTs = Entrada.Split('&');
+                }
+                else
+                {
+                    string get = "";
+                    if (context.Request.Url.Query.Length > 0)
+                    {
+                        get = context.Request.Url.Query.Substring(1);
+                        get = Uri.UnescapeDataString(get);
+                        POSTs = get.Split('&');
+                    }
+                    Console.WriteLine(get + DateTime.Now.ToString());
+                }
+                try
+                {
+                    
+                    foreach (string POST in POSTs)
+                    {
+                        string[] ParamsKeyValue=null;
+                        if(POST.Contains("DATATOPRINT"))
+                        {
+                            ParamsKeyValue=POST.Split('=');
+                            ParamsKeyValue[1]=POST.Substring(POST.IndexOf('=')+1,POST.Length-(POST.IndexOf('=')+1));
+                        }
+                        else
+                        {
+                            ParamsKeyValue = POST.Split('=');
+                        }
+                        
+                        if (ParamsKeyValue.Length > 1)
+                        {
+                            requestParams.Add(ParamsKeyValue[0].ToUpper(), ParamsKeyValue[1]);
+                        }
+                        else
+                        {
+                            rp.Result = false;
+                            rp.Errors.Add("Parametros inválidos");
+                            break;
+                        }
+                    }
+                }
+                catch (System.ArgumentException)
+                {
+                    rp.Result = false;
+                    rp.Errors.Add("Parametros inválidos");
+                }
+                if (requestParams.Count > 0)
+                {
+                    try
+                    {
+                        rstthread.Reset();
+                        requestParams["DEVICE"] = Uri.UnescapeDataString(requestParams["DEVICE"]);
+                        requestParams["USEDEV"] = Uri.UnescapeDataString(requestParams["USEDEV"]);
+                        requestParams["RESOLUTION"] = Uri.UnescapeDataString(requestParams["RESOLUTION"]);
+                        requestParams["RUTA"] = Uri.UnescapeDataString(requestParams["RUTA"]);
+                        if (requestParams.ContainsKey("JSONFORMAT") == false)
+                        {
+                            requestParams.Add("JSONFORMAT", "0");
+                        }
+                        string[] services = requestParams["DEVICE"].Split(',');
+                        if (Convert.ToInt32(requestParams["METHOD"]) == -1)
+                        {
+                            if (Alive != null)
+                            {
+                                Alive.Abort();
+                            }
+                            if (ReaderFingerS1 != null)
+                            {
+                                ReaderFingerS1.abort();
+                            }
+                            if (ReaderIris1 != null)
+                            {
+                                ReaderIris1.abort(); 
+                            }
+                            if (ReaderCodeBar1 != null)
+                            {
+                               ReaderCodeBar1.abort(); 
+                            }
+                            if (ThreadCodebar1 != null)
+                            {
+                                ThreadCodebar1.Abort();
+                            }
+                            if (ThreadFinger1 != null)
+                            {
+                                ThreadFinger1.Abort();
+                            }
+                            if (ThreadIris != null)
+                            {
+                                 ThreadIris.Abort();
+                             }
+                            if (ThreadFace != null)
+                            {
+                               ThreadFace.Abort();
+                            }
+                            if (ThreadFile != null)
+                            {
+                                ThreadFile.Abort();
+                            }
+                            if (ThreadVoice != null)
+                            {
+                                ThreadVoice.Abort();
+                            }
+                            if (ThreadDocumment != null)
+                            {
+                               ThreadDocumment.Abort();
+                            }
+                            if (ThreadPrinter != null)
+                            {
+                                ThreadPrinter.Abort();
+                            }
+                            if (ThreadSigner != null)
+                            {
+                                 ThreadSigner.Abort();
+                             }
+                          
+                            System.Diagnostics.Process thisprocess = System.Diagnostics.Process.GetCurrentProcess();
+                            thisprocess.Kill();
+
+                        }
+                       
+                        foreach (string service in services)
+                        {
+                            switch ((Commons.DEVICE)Convert.ToInt32(service))
+                            {
+                                case Commons.DEVICE.FINGERREAD:
+                                    ThreadFinger.Start(requestParams);
+                                    break;
+                                case Commons.DEVICE.IRISREAD:
+                                    threadIris.Start(requestParams);
+                                    break;
+                                case Commons.DEVICE.CODEBARREAD:
+                                    ThreadCodebar.Start(requestParams);
+                                    break;
+                                case Commons.DEVICE.CAM:
+                                    ThreadFace.Start(requestParams);
+                                    break;
+                                case Commons.DEVICE.FILE:
+                                    ThreadFile.Start(requestParams);
+                                    break;
+                                case Commons.DEVICE.VOICE:
+                                    ThreadVoice.Start(requestParams);
+                                    break;
+                                case Commons.DEVICE.DOCUMMENTSCANNER:
+                                    ThreadDocumment.Start(requestParams);
+                                    break;
+                                case Commons.DEVICE.PRINTER:
+                                    ThreadPrinter.Start(requestParams);
+                                    break;
+                                case Commons.DEVICE.SIGNER:
+                                    ThreadSigner.Start(requestParams);
+                                    break;
+                            }
+                        }
+                        if (Convert.ToBoolean(Convert.ToInt32(requestParams["WAIT"])) == true)
+                        {
+                            alv = true;
+                            Alive = new Thread(monitor);
+                            Alive.Start();
+                        }
+                        rstthread.WaitOne();
+                        if (Alive != null)
+                        {
+                            Alive.Abort();
+                        }
+                        if (ReaderFingerS1 != null)
+                        {
+                            ReaderFingerS1.abort();
+                        }
+                        if (ReaderIris1 != null)
+                        {
+                            ReaderIris1.abort();
+                        }
+                        if (ReaderCodeBar1 != null)
+                        {
+                            ReaderCodeBar1.abort();
+                        }
+                        if (ThreadCodebar1 != null)
+                        {
+                            ThreadCodebar1.Abort();
+                        }
+                        if (ThreadFinger1 != null)
+                        {
+                            ThreadFinger1.Abort();
+                        }
+                        if (ThreadIris != null)
+                        {
+                            ThreadIris.Abort();
+                        }
+                        if (ThreadFace != null)
+                        {
+                            ThreadFace.Abort();
+                        }
+                        if (ThreadVoice != null)
+                        {
+                            ThreadVoice.Abort();
+                        }
+                        if (ThreadPrinter != null)
+                        {
+                            ThreadPrinter.Abort();
+                        }
+                        if (ThreadSigner != null)
+                        {
+                            ThreadSigner.Abort();
+                        }
+                    }
+                    catch (System.InvalidCastException)
+                    {
+                        rp.Result = false;
+                        rp.Errors.Add("Valor de los parametros Inválido");
+
+                    }
+                    catch (System.ArgumentException)
+                    {   
+                        rp.Result = false;
+                        rp.Errors.Add("No se encotro el parametro");
+                    }
+                }
+                else
+                {
+                    rp.Result = false;
+                    rp.Errors.Add("no hay parametros");
+                }
+                if (rp.Result == false && rp.Errors.Count > 0)
+                {
+                    ResponseRequest.Clear();
+                    ResponseRequest.Add(rp);
+                    MethodRequest = Commons.METHOD.UNKNOWN;
+                     rstthread.Set();
+                }
+             }
+            catch (System.InvalidCastException)
+            {
+                MethodRequest = Commons.METHOD.UNKNOWN;
+                rp.Result = false;
+                ResponseRequest.Clear();
+                ResponseRequest.Add(rp);
+                rp.Errors.Add("Parametos invalidos, El valor de los parametros es invalido porcessor invalid cast");
+                rstthread.Set();
+            }
+            catch (System.ArgumentException)
+            {
+                rp.Result = false;
+                ResponseRequest.Clear();
+                MethodRequest = Commons.METHOD.UNKNOWN;
+                ResponseRequest.Add(rp);
+                rp.Errors.Add("Parametos invalidos, El valor de los parametros es invalido processor argument exeption");
+                rstthread.Set();
+            }
+            catch (System.FormatException)
+            {
+                rp.Result = false;
+                ResponseRequest.Clear();
+                MethodRequest = Commons.METHOD.UNKNOWN;
+                ResponseRequest.Add(rp);
+                rp.Errors.Add("Parametos invalidos, El valor de los parametros es invalido porcessor formta exception");
+                rstthread.Set();
+
+            }
+            catch (System.Collections.Generic.KeyNotFoundException)
+            {
+                rp.Result = false;
+                ResponseRequest.Clear();
+                MethodRequest = Commons.METHOD.UNKNOWN;
+                ResponseRequest.Add(rp);
+                rp.Errors.Add("Parametos invalidos, El valor de los parametros es invalido processor key not found");
+                rstthread.Set();
+            }
+            catch (Exception)
+            {
+            }
+            try
+            {
+
+                //procesar la respuesta 
+                byte[] buffer = new byte[0];
+                if (MethodRequest != Commons.METHOD.GETDEVICES)
+                {
+                    if (requestParams.ContainsKey("JSONFORMAT") == false)
+                    {
+                        requestParams.Add("JSONFORMAT", "0");
+                    }
+                    if (Convert.ToInt32(requestParams["JSONFORMAT"]) == 1)
+                    {
+                        buffer = System.Text.Encoding.Default.GetBytes(GetStringResponse(ResponseRequest));
+                    }
+                    else
+                    {
+                        buffer = System.Text.Encoding.Default.GetBytes("localjsonpCallback({\"response\":\"" + GetStringResponse(ResponseRequest).Replace("{", "\\{").Replace("}", "\\}").Replace("[", "\\[").Replace("]", "\\]").Replace("(", "\\(").Replace(")", "\\)").Replace("\"", "\\\"") + "\"})");
+                    }
+
+                }
+                else
+                {
+                    if (Convert.ToInt32(requestParams["JSONFORMAT"]) == 1)
+                    {
+                        buffer = System.Text.Encoding.Default.GetBytes(GetStringResponse(rpDevicesConnected));
+                    }
+                    else 
+                    {
+                        buffer = System.Text.Encoding.Default.GetBytes("localjsonpCallback({\"response\":\"" + GetStringResponse(rpDevicesConnected).Replace("{", "\\{").Replace("}", "\\}").Replace("[", "\\[").Replace("]", "\\]").Replace("(", "\\(").Replace(")", "\\)").Replace("\"", "\\\"") + "\"})");
+                    }
+                }
+                context.Response.Headers.Add("Access-Control-Allow-Origin", "*");
+                context.Response.Headers.Add("Access-Control-Allow-Headers", "X-Requested-With");
+                context.Response.ContentLength64 = buffer.Length;
+                context.Response.OutputStream.Write(buffer, 0, buffer.Length);
+                context.Response.OutputStream.Close();
+                context.Response.OutputStream.Flush();
+
+            }
+            catch (Exception)
+            {
+                rstthread.Set();
+            }
+        }
+        #region acttions SIGN
+        private void SingerAction(Object paramsx)
+        {
+            System.Collections.Generic.Dictionary<String, String> @params = (System.Collections.Generic.Dictionary<String, String>)paramsx;
+            rpSigner = new Response(_CurrentMachine);
+            TotalErrorsSigner = new List<string>();
+            try
+            {
+                if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.IDENTIFY)
+                {
+                    MethodRequest = Commons.METHOD.IDENTIFY;
+                    List<String> errors = new List<string>();
+                    String _ImagePrint = @params["DATATOPRINT"];
+                    int _ImagePrintLenght = _ImagePrint.Length;
+                    byte[] image = null;
+                    byte[] firm = SignDeviceReader.GetSingImage(Convert.ToInt32(@params["USEDEV"]));
+                    TotalErrorsSigner.AddRange(errors);
+                    if (TotalErrorsSigner.Count <= 0)
+                    {
+                        if (TotalErrorsSigner.Count > 0)
+                        {
+                            rpSigner.Result = false;
+                            rpSigner.Errors.AddRange(TotalErrorsPrinter);
+                        }
+                        else
+                        {
+                            rpSigner.Result = true;
+                            rpSigner.ImageSign = Convert.ToBase64String(firm);
+                        }
+                    }
+                    else
+                    {
+                        rpSigner.Result = false;
+                        rpSigner.Errors.AddRange(TotalErrorsSigner);
+                    }
+                }
+
+                if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETDEVICES)
+                {
+
+                    MethodRequest = Commons.METHOD.GETDEVICES;
+                    List<string> errors = new List<string>();
+                    List<Calrilix.Signpad.SignPad> devices = new List<SignPad>();
+                    devices = SignDeviceReader.GetSignDevicesConncetd();
+                    bool estate = false;
+                    if (devices.Count > 0)
+                    {
+                        estate = true;
+                    }
+                    List<Device> Listdev = new List<Device>();
+                    foreach (var item in devices)
+                    {
+                        Listdev.Add(new Device() { Id = item.Id, Nombre = item.SerialNumber });
+                    }
+                    rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.SIGNER, State = estate, ListDev = Listdev });
+                }
+                rpSigner.DevSource = Commons.DEVICE.SIGNER;
+                ResponseRequest.Add(rpSigner);
+                if (Convert.ToInt32(@params["METHOD"]) != (int)Commons.METHOD.GETDEVICES)
+                {
+                    Thread.Sleep(100);
+                }
+                if (Convert.ToBoolean(Convert.ToInt32(@params["WAIT"])) != true || Convert.ToBoolean(Convert.ToInt32(@params["WAIT_WITH_CODE"])))
+                {
+                    rstthread.Set();
+                }
+            }
+            catch (System.Collections.Generic.KeyNotFoundException)
+            {
+                rpSigner.Result = false;
+                rpSigner.Errors.Add("Parametos invalidos, no se encontro uno o más parametros de entrada");
+                rstthread.Set();
+                ResponseRequest.Add(rpSigner);
+            }
+            catch (Exception e)
+            {
+                rpSigner.Result = false;
+                rpSigner.Errors.Add("Parametos invalidos, El valor de los parametros es invalido " + e.ToString());
+                rstthread.Set();
+                ResponseRequest.Add(rpSigner);
+            }
+        }
+       
+        #endregion
+        #region acttions printer
+        private void PrinterAcction(Object paramsx)
+        {
+            System.Collections.Generic.Dictionary<String, String> @params = (System.Collections.Generic.Dictionary<String, String>)paramsx;
+            rpPrinter = new Response(_CurrentMachine);
+            TotalErrorsPrinter = new List<string>();
+            try
+            {
+                if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.IDENTIFY)
+                {
+                    MethodRequest = Commons.METHOD.IDENTIFY;
+                    List<String> errors = new List<string>();
+                    String _ImagePrint = @params["DATATOPRINT"];
+                    int _ImagePrintLenght = _ImagePrint.Length;
+                    byte[] image = Convert.FromBase64String(_ImagePrint);
+                    byte[] firm=null;
+                    PrinterDevice.print(image, (Calrilix.Printer.DefaultPrinter.DocumentType)Convert.ToInt32(@params["FILETYPE"]), Convert.ToInt32(@params["USEDEV"]));
+                    TotalErrorsPrinter.AddRange(errors);
+                    if (TotalErrorsPrinter.Count <= 0)
+                    {
+                        if (TotalErrorsPrinter.Count > 0)
+                        {
+                            rpPrinter.Result = false;
+                            rpPrinter.Errors.AddRange(TotalErrorsPrinter);
+                        }
+                        else
+                        {
+                            rpPrinter.Result = true;
+                        }
+                    }
+                    else
+                    {
+                        rpPrinter.Result = false;
+                        rpPrinter.Errors.AddRange(TotalErrorsPrinter);
+                    }
+                }
+
+                if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETDEVICES)
+                {
+
+                    MethodRequest = Commons.METHOD.GETDEVICES;
+                    List<String> errors = new List<string>();
+                    List<Calrilix.Printer.PrinterDevice> devices = new List<PrinterDevice>();
+                    devices=PrinterDevice.GetPrintersConncetd();
+                    bool estate=false;
+                    if(devices.Count>0)
+                    {
+                        estate = true;
+                    }
+                    List<Device> Listdev = new List<Device>();
+                    foreach (var item in devices)
+                    {
+                        Listdev.Add(new Device() { Id = item.Id_printer, Nombre= item.Name_printer});
+                    }
+                    rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device=Commons.DEVICE.PRINTER,State=estate,ListDev=Listdev});
+                }
+                rpPrinter.DevSource = Commons.DEVICE.PRINTER;
+                ResponseRequest.Add(rpPrinter);
+                if (Convert.ToInt32(@params["METHOD"]) != (int)Commons.METHOD.GETDEVICES)
+                {
+                    Thread.Sleep(100);
+                }
+                if (Convert.ToBoolean(Convert.ToInt32(@params["WAIT"])) != true || Convert.ToBoolean(Convert.ToInt32(@params["WAIT_WITH_CODE"])))
+                {
+                    rstthread.Set();
+                }
+            }
+            catch (System.Collections.Generic.KeyNotFoundException)
+            {
+                rpPrinter.Result = false;
+                rpPrinter.Errors.Add("Parametos invalidos, no se encontro uno o más parametros de entrada");
+                rstthread.Set();
+                ResponseRequest.Add(rpPrinter);
+            }
+            catch (Exception e)
+            {
+                rpPrinter.Result = false;
+                rpPrinter.Errors.Add("Parametos invalidos, El valor de los parametros es invalido "+e.ToString());
+                rstthread.Set();
+                ResponseRequest.Add(rpPrinter);
+            }
+        }
+        private void DocummentAcction(Object paramsx)
+        {
+            System.Collections.Generic.Dictionary<String, String> @params = (System.Collections.Generic.Dictionary<String, String>)paramsx;
+            rpDocumment = new Response(_CurrentMachine);
+            TolatErrosDocumment = new List<string>();
+            try
+            {
+                if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.IDENTIFY)
+                {
+                    MethodRequest = Commons.METHOD.IDENTIFY;
+                    List<String> errors = new List<string>();
+                    byte[] ImageAndFace = null;
+                    byte[] face = null;
+                    bool init = docummentScanner.init(ref errors);
+                    ImageAndFace = docummentScanner.GetImageEnroll(Calrilix.DocummentScanner.DocummentScanner.SCANNERID.FICHA, ref errors);
+                    docummentScanner.deinit();
+                    TolatErrosDocumment.AddRange(errors);
+                    if (TolatErrosDocumment.Count <= 0)
+                    {
+                        if (TolatErrosDocumment.Count > 0)
+                        {
+                            rpDocumment.Result = false;
+                            rpDocumment.Errors.AddRange(TotalErrosFace);
+                        }
+                        else
+                        {
+                            rpDocumment.Result = true;
+                            int N = 0;
+                            rpDocumment.ImageDocumment = Convert.ToBase64String(ImageAndFace);
+                        }
+                    }
+                    else
+                    {
+                        rpDocumment.Result = false;
+                        rpDocumment.Errors.AddRange(TolatErrosDocumment);
+                    }
+                }
+                rpDocumment.DevSource = Commons.DEVICE.DOCUMMENTSCANNER;
+                ResponseRequest.Add(rpDocumment);
+                if (Convert.ToInt32(@params["METHOD"]) != (int)Commons.METHOD.GETDEVICES)
+                {
+                    Thread.Sleep(100);
+                }
+                if (Convert.ToBoolean(Convert.ToInt32(@params["WAIT"])) != true || Convert.ToBoolean(Convert.ToInt32(@params["WAIT_WITH_CODE"])))
+                {
+                    rstthread.Set();
+                }
+            }
+            catch (System.Collections.Generic.KeyNotFoundException)
+            {
+                rpDocumment.Result = false;
+                rpDocumment.Errors.Add("Parametos invalidos, no se encontro uno o más parametros de entrada");
+                rstthread.Set();
+                ResponseRequest.Add(rpDocumment);
+            }
+            catch (Exception)
+            {
+                rpDocumment.Result = false;
+                rpDocumment.Errors.Add("Parametos invalidos, El valor de los parametros es invalido");
+                rstthread.Set();
+                ResponseRequest.Add(rpDocumment);
+            }
+        }
+        #endregion
+        #region acttions FACE
+        private void FaceAction(Object paramsx)
+        {
+            System.Collections.Generic.Dictionary<String, String> @params = (System.Collections.Generic.Dictionary<String, String>)paramsx;
+            rpFace = new Response(_CurrentMachine);
+            TotalErrosFace = new List<string>();
+            try
+            {
+                if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.IDENTIFY)
+                {
+                    MethodRequest = Commons.METHOD.IDENTIFY;
+                    ReaderFace.Timeout=Convert.ToInt32(@params["TIMEOUT"]);
+                    List<String> errors = new List<string>();
+                    ReaderFace.GetListVideoCapture();
+                    byte[] image = null;
+                    byte[] face = null;
+                    ReaderFace.GetResolutions(Convert.ToInt32(@params["USEDEV"]));
+                    image = ReaderFace.Getimagenrroll(Convert.ToInt32(@params["RESOLUTION"]), ref errors, ref face);
+                    TotalErrosFace.AddRange(errors);
+                    if (TotalErrosFace.Count <= 0)
+                    {
+                        if (TotalErrosFace.Count > 0)
+                        {
+                            rpFace.Result = false;
+                            rpFace.Errors.AddRange(TotalErrosFace);
+                        }
+                        else
+                        {
+                            rpFace.Result = true;
+                            int N = 0;
+                            rpFace.ImageFacebs64Mini = Convert.ToBase64String(face);
+                            rpFace.ImageFacebs64 = Convert.ToBase64String(image);
+                            if (Convert.ToBoolean(Convert.ToInt32(@params["EXTRACTTEMPLATE"])))
+                            {
+                                System.Collections.Generic.Dictionary<Calrilix.Neuro.Funciones.MuestraBiometrica, byte[]> fingers = new System.Collections.Generic.Dictionary<MuestraBiometrica, byte[]>();
+                                fingers.Add(MuestraBiometrica.ImagenFacial, image);
+                                rpFace.Subjecttemplate = Neuro.CreaNTemplate(fingers, "");
+                            }
+                        }
+                    }
+                    else
+                    {
+                        rpFace.Result = false;
+                        rpFace.Errors.AddRange(TotalErrosFace);
+                    }
+                }
+                if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETDEVICES)
+                {
+                    MethodRequest = Commons.METHOD.GETDEVICES;
+                    List<String> errors = new List<string>();
+                    List<Calrilix.FaceReader.CaptureReaders> listdevice = new List<CaptureReaders>();
+                    listdevice = ReaderFace.GetListVideoCapture();
+                    bool estate = false;
+                    if (listdevice.Count > 0)
+                    {
+                        estate = true;
+                    }
+                    List<Device> ListDev = new List<Device>();
+                    foreach (var item in listdevice)
+                    {
+                        ListDev.Add(new Device() { Id = item.Id, Nombre = item.Nombre });
+                    }
+                    rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.CAM, State = estate, ListDev = ListDev });
+                }
+                if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETRESOLUTION)
+                {
+                    MethodRequest = Commons.METHOD.GETRESOLUTION;
+                    List<String> errors = new List<string>();
+                    List<Calrilix.FaceReader.resolutions> listdevice = new List<resolutions>();
+                    ReaderFace.GetListVideoCapture();
+                    listdevice = ReaderFace.GetResolutions(Convert.ToInt32(@params["USEDEV"]));
+                    if (listdevice.Count > 0)
+                    {
+                        rpFace.Result = true;
+                        rpFace.Resolutions.AddRange(listdevice);
+                    }
+                    else
+                    {
+                        rpFace.Result = true;
+                        rpFace.Errors.Add("No hay resoluciones disponibles");
+
+                    }
+                }
+                rpFace.DevSource = Commons.DEVICE.CAM;
+                ResponseRequest.Add(rpFace);
+                if (Convert.ToInt32(@params["METHOD"]) != (int)Commons.METHOD.GETDEVICES)
+                {
+                    Thread.Sleep(100);
+                }
+                if (Convert.ToBoolean(Convert.ToInt32(@params["WAIT"])) != true || Convert.ToBoolean(Convert.ToInt32(@params["WAIT_WITH_CODE"])))
+                {
+                    rstthread.Set();
+                }
+            }
+            catch (System.Collections.Generic.KeyNotFoundException)
+            {
+                rpFace.Result = false;
+                rpFace.Errors.Add("Parametos invalidos, no se encontro uno o más parametros de entrada");
+                rstthread.Set();
+                ResponseRequest.Add(rpFace);
+            }
+            catch (Exception)
+            {
+                rpFace.Result = false;
+                rpFace.Errors.Add("Parametos invalidos, El valor de los parametros es invalido");
+                rstthread.Set();
+                ResponseRequest.Add(rpFace);
+            }
+        }
+        #endregion
+        #region acttions Voice
+        private void VoiceAcction(Object paramsx)
+        {
+            System.Collections.Generic.Dictionary<String, String> @params = (System.Collections.Generic.Dictionary<String, String>)paramsx;
+            rpVoice = new Response(_CurrentMachine);
+            TotalErrosVoice = new List<string>();
+            try
+            {
+                if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.IDENTIFY)
+                {
+                    MethodRequest = Commons.METHOD.IDENTIFY;
+                    ReaderVoice.Timeout = Convert.ToInt32(@params["TIMEOUT"]);
+                    List<String> errors = new List<string>();
+                    ReaderVoice.GetListVideoCapture();
+                    byte[] image = null;
+                    byte[] face = null;
+                    ReaderVoice.GetResolutions(Convert.ToInt32(@params["USEDEV"]));
+                    image = ReaderVoice.GetVoceSampleEnrroll(Convert.ToInt32(@params["RESOLUTION"]), ref errors, ref face);
+                    TotalErrosVoice.AddRange(errors);
+                    if (TotalErrosVoice.Count <= 0)
+                    {
+                        if (TotalErrosVoice.Count > 0)
+                        {
+                            rpVoice.Result = false;
+                            rpVoice.Errors.AddRange(TotalErrosVoice);
+                        }
+                        else
+                        {
+                            rpVoice.Result = true;
+                            int N = 0;
+                            rpVoice.SampleVoicebs64 = Convert.ToBase64String(image);
+                            if (Convert.ToBoolean(Convert.ToInt32(@params["EXTRACTTEMPLATE"])))
+                            {
+                                System.Collections.Generic.Dictionary<Calrilix.Neuro.Funciones.MuestraBiometrica, byte[]> fingers = new System.Collections.Generic.Dictionary<MuestraBiometrica, byte[]>();
+                                fingers.Add(MuestraBiometrica.MuestraVocal, image);
+                                rpVoice.Subjecttemplate = Neuro.CreaNTemplate(fingers, "");
+                            }
+                        }
+                    }
+                    else
+                    {
+                        rpVoice.Result = false;
+                        rpVoice.Errors.AddRange(TotalErrosVoice);
+                    }
+                }
+                if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETDEVICES)
+                {
+                    MethodRequest = Commons.METHOD.GETDEVICES;
+                    List<String> errors = new List<string>();
+                    List<Norratix.VoiceReader.CaptureReadersvoice> listdevice = new List<CaptureReadersvoice>();
+                    listdevice = ReaderVoice.GetListVideoCapture();
+                    bool estate = false;
+                    if (listdevice.Count > 0)
+                    {
+                        estate = true;
+                    }
+                    List<Device> ListDev = new List<Device>();
+                    foreach (var item in listdevice)
+                    {
+                        ListDev.Add(new Device() { Id = item.Id, Nombre = item.Nombre });
+                    }
+                    rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.CAM, State = estate, ListDev = ListDev });
+                }
+                if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETRESOLUTION)
+                {
+                    MethodRequest = Commons.METHOD.GETRESOLUTION;
+                    List<String> errors = new List<string>();
+                    List<Norratix.VoiceReader.resolutionsvoice> listdevice = new List<resolutionsvoice>();
+                    ReaderVoice.GetListVideoCapture();
+                    listdevice = ReaderVoice.GetResolutions(Convert.ToInt32(@params["USEDEV"]));
+                    if (listdevice.Count > 0)
+                    {
+                        rpVoice.Result = true;
+                        foreach (var item in listdevice)
+                        {
+                            rpVoice.Resolutions.Add(new Calrilix.FaceReader.resolutions { Id = item.Id, Nombre = item.Nombre });
+                        }
+                        
+                    }
+                    else
+                    {
+                        rpVoice.Result = true;
+                        rpVoice.Errors.Add("No hay resoluciones disponibles");
+
+                    }
+                }
+                rpVoice.DevSource = Commons.DEVICE.VOICE;
+                ResponseRequest.Add(rpVoice);
+                if (Convert.ToInt32(@params["METHOD"]) != (int)Commons.METHOD.GETDEVICES)
+                {
+                    Thread.Sleep(100);
+                }
+                if (Convert.ToBoolean(Convert.ToInt32(@params["WAIT"])) != true || Convert.ToBoolean(Convert.ToInt32(@params["WAIT_WITH_CODE"])))
+                {
+                    rstthread.Set();
+                }
+            }
+            catch (System.Collections.Generic.KeyNotFoundException)
+            {
+                rpVoice.Result = false;
+                rpVoice.Errors.Add("Parametos invalidos, no se encontro uno o más parametros de entrada");
+                rstthread.Set();
+                ResponseRequest.Add(rpVoice);
+            }
+            catch (Exception)
+            {
+                rpVoice.Result = false;
+                rpVoice.Errors.Add("Parametos invalidos, El valor de los parametros es invalido");
+                rstthread.Set();
+                ResponseRequest.Add(rpVoice);
+            }
+        }
+        #endregion
+
+        #region File
+        public void FileAcction(Object paramsx)
+        {
+            System.Collections.Generic.Dictionary<String, String> @params = (System.Collections.Generic.Dictionary<String, String>)paramsx;
+            rpFile = new Response(_CurrentMachine);
+            TotalErrosFile = new List<string>();
+            try
+            {
+                if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.IDENTIFY)
+                {
+                    MethodRequest = Commons.METHOD.IDENTIFY;
+                    List<String> errors = new List<string>();
+                    byte[] template = null;
+                    byte[] bImage = null;
+                    String PathCARPETAPRINCIPAL = ConfigurationManager.AppSettings["PathMasiveData"] + @params["RUTA"];
+                    if (!IsInsideFolder(ConfigurationManager.AppSettings["PathMasiveData"], PathCARPETAPRINCIPAL))
+                    {
+                        TotalErrosFile.Add("Ruta no valida");
+                    }
+                    if (TotalErrosFile.Count <= 0)
+                    {
+                        if (TotalErrosFile.Count > 0)
+                        {
+                            rpFile.Result = false;
+                            rpFile.Errors.AddRange(TotalErrosFile);
+                        }
+                        else
+                        {
+                            if (Convert.ToBoolean(Convert.ToInt32(@params["EXTRACTTEMPLATE"])))
+                            {
+                               
+                                try
+                                {
+                                    if (@params["RUTA"].Contains(".bmp"))
+                                    {
+                                        Dictionary<MuestraBiometrica, byte[]> fingers = new Dictionary<MuestraBiometrica, byte[]>();
+                                        fingers.Add(MuestraBiometrica.Huella, template);
+                                        rpFile.Subjecttemplate = Neuro.CreaNTemplate(fingers, PathCARPETAPRINCIPAL);
+                                        rpFile.Result = true;
+                                        rpFile.ImageFingerbs64.Add(new Dedo(MuestraBiometrica.Huella.ToString(), Convert.ToBase64String(Neuro.ObetnerImagen(PathCARPETAPRINCIPAL))));
+                                    }
+                                    else
+                                    {
+                                        Dictionary<MuestraBiometrica, byte[]> fingers = new Dictionary<MuestraBiometrica, byte[]>();
+                                        fingers.Add(MuestraBiometrica.ImagenFacial, template);
+                                        rpFile.Subjecttemplate = Neuro.CreaNTemplate(fingers, PathCARPETAPRINCIPAL);
+                                        rpFile.Result = true;
+                                        rpFile.ImageFacebs64 = Convert.ToBase64String(Neuro.ObetnerImagen(PathCARPETAPRINCIPAL));
+                                    }
+                                }
+                                catch(System.Exception e)
+                                {
+                                    rpFile.Result = false;
+                                    Console.WriteLine(e.ToString());
+                                    rpFile.Errors.Add("Error de extracción; Imágen no valida");
+                                }
+                            }
+                        }
+                    }
+                    else
+                    {
+                        rpFile.Result = false;
+                        rpFile.Errors.AddRange(TotalErrosFile);
+                    }
+                }
+                rpFile.DevSource = Commons.DEVICE.FILE;
+                ResponseRequest.Add(rpFile);
+                if (Convert.ToInt32(@params["METHOD"]) != (int)Commons.METHOD.GETDEVICES)
+                {
+                    Thread.Sleep(100);
+                }
+                if (Convert.ToBoolean(Convert.ToInt32(@params["WAIT"])) != true || Convert.ToBoolean(Convert.ToInt32(@params["WAIT_WITH_CODE"])))
+                {
+                    rstthread.Set();
+                }
+            }
+            catch (System.Collections.Generic.KeyNotFoundException)
+            {
+                rpFile.Result = false;
+                rpFile.Errors.Add("Parametos invalidos, no se encontro uno o más parametros de entrada");
+                rstthread.Set();
+                ResponseRequest.Add(rpFile);
+            }
+            catch (Exception)
+            {
+                rpFile.Result = false;
+                rpFile.Errors.Add("Parametos invalidos, El valor de los parametros es invalido");
+                rstthread.Set();
+                ResponseRequest.Add(rpFile);
+            }
+        }
+        #endregion
+        #region Acttions Finger
+        public static string GetStringResponse(System.Object ObjectS)
+        {
+            string str = "";
+            System.Web.Script.Serialization.JavaScriptSerializer jSearializer
+                                   = new System.Web.Script.Serialization.JavaScriptSerializer();
+            jSearializer.MaxJsonLength = Int32.MaxValue;
+            System.Text.StringBuilder sb = new System.Text.StringBuilder();
+            jSearializer.Serialize(ObjectS, sb);
+            str = sb.ToString();
+         
+            return str;
+        }
+        private void fingerAction(Object paramsx)
+        {
+            System.Collections.Generic.Dictionary<String, String> @params = (System.Collections.Generic.Dictionary<String, String>)paramsx;
+            rpFinger = new Response(_CurrentMachine);
+            TotalErrosFinger = new List<string>();
+            bool fi=true;
+            bool isper=false;
+            try
+            {
+                List<String> errors = new List<string>();
+                switch ((Commons.FINGER_DEV)Convert.ToInt32(@params["USEDEV"]))
+                {
+                    case Commons.FINGER_DEV.TORVINIX:
+                        if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.ENROLL)
+                        {
+                            MethodRequest = Commons.METHOD.ENROLL;
+                            ReaderFingerS.TimeOut = Convert.ToInt32(@params["TIMEOUT"]);
+                            errors = new List<string>();
+                            ReaderFingerS.init(ref errors, Operation.ENROLL);
+                            TotalErrosFinger.AddRange(errors);
+                            byte[] image = null;
+                            float quality = 0;
+                            if (TotalErrosFinger.Count <= 0)
+                            {
+                                byte[] template = ReaderFingerS.GetenrollTemplateEx(3, ref errors, ref image, ref quality, (ImageFormatTorvinix)Convert.ToInt32(@params["IMGFINGERFORMAT"]));
+                                TotalErrosFinger.AddRange(errors);
+                                ReaderFingerS.Uinit(ref errors);
+                                TotalErrosFinger.AddRange(errors);
+                                if (TotalErrosFinger.Count > 0)
+                                {
+                                    rpFinger.Result = false;
+                                    rpFinger.Errors.AddRange(TotalErrosFinger);
+                                }
+                                else
+                                {
+                                    rpFinger.Result = true;
+                                    rpFinger.QualityFinger = quality;
+                                    rpFinger.FingerTemplate = Convert.ToBase64String(template);
+                                    if (image != null)
+                                    {
+                                        rpFinger.ImageFingerbs64.Add(new Dedo(MuestraBiometrica.Huella.ToString(), Convert.ToBase64String(image)));
+                                        if (Convert.ToBoolean(Convert.ToInt32(@params["EXTRACTTEMPLATE"])))
+                                        {
+                                            Dictionary<MuestraBiometrica, byte[]> fingers = new Dictionary<MuestraBiometrica, byte[]>();
+                                            fingers.Add(MuestraBiometrica.AnularIzquierdo, image);
+                                            rpFinger.Subjecttemplate = Neuro.CreaNTemplate(fingers, "");
+                                        }
+                                     
+                                    }
+                                }
+                            }
+                            else
+                            {
+                                rpFinger.Result = false;
+                                rpFinger.Errors.AddRange(TotalErrosFinger);
+                            }
+                        }
+                        else if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.VERIFY)
+                        {
+                            MethodRequest = Commons.METHOD.VERIFY;
+                            errors = new List<string>();
+                            ReaderFingerS.TimeOut = Convert.ToInt32(@params["TIMEOUT"]);
+                            ReaderFingerS.init(ref errors, Operation.VERIFY);
+                            TotalErrosFinger.AddRange(errors);
+                            if (TotalErrosFinger.Count <= 0)
+                            {
+                                byte[] image = null;
+                                float quality = -1;
+                                byte[] template =ReaderFingerS.GetenrollTemplate(ref errors, ref image, ref quality, (ImageFormatTorvinix)Convert.ToInt32(@params["IMGFINGERFORMAT"]));
+                                TotalErrosFinger.AddRange(errors);
+                                bool result = ReaderFingerS.Verification(Response.GetByteTmp(@params["FINGERTEMPLATE"]),template, ref errors);
+                                TotalErrosFinger.AddRange(errors);
+                                ReaderFingerS.Uinit(ref errors);
+                                TotalErrosFinger.AddRange(errors);
+                                if (TotalErrosFinger.Count > 0)
+                                {
+                                    rpFinger.Result = false;
+                                    rpFinger.Errors.AddRange(TotalErrosFinger);
+                                }
+                                else
+                                {
+                                    rpFinger.Result = result;
+                                }
+                            }
+                            else
+                            {
+                                rpFinger.Result = false;
+                                rpFinger.Errors.AddRange(TotalErrosFinger);
+                            }
+                        }
+                        else if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.IDENTIFY)
+                        {
+                            MethodRequest = Commons.METHOD.IDENTIFY;
+                            errors = new List<string>();
+                            ReaderFingerS.TimeOut = Convert.ToInt32(@params["TIMEOUT"]);
+                            ReaderFingerS.init(ref errors, Operation.IDENTIFY);
+                            TotalErrosFinger.AddRange(errors);
+                            if (TotalErrosFinger.Count <= 0)
+                            {
+                                byte[] image = null;
+                                float quality = -1;
+                                byte[] template = ReaderFingerS.GetenrollTemplate(ref errors, ref image, ref quality, (ImageFormatTorvinix)Convert.ToInt32(@params["IMGFINGERFORMAT"]));
+                                TotalErrosFinger.AddRange(errors);
+                                ReaderFingerS.Uinit(ref errors);
+                                TotalErrosFinger.AddRange(errors);
+                                if (TotalErrosFinger.Count > 0)
+                                {
+                                    rpFinger.Result = false;
+                                    rpFinger.Errors.AddRange(TotalErrosFinger);
+                                }
+                                else
+                                {
+                                    rpFinger.Result = true;
+                                    rpFinger.QualityFinger = quality;
+                                    rpFinger.FingerTemplate = "";
+                                    if (image != null)
+                                    {
+                                        rpFinger.ImageFingerbs64.Add(new Dedo(MuestraBiometrica.Huella.ToString(), Convert.ToBase64String(image)));
+                                        if (Convert.ToBoolean(Convert.ToInt32(@params["EXTRACTTEMPLATE"])))
+                                        {
+                                            Dictionary<MuestraBiometrica, byte[]> fingers = new Dictionary<MuestraBiometrica, byte[]>();
+                                            fingers.Add(MuestraBiometrica.Huella, image);
+                                            switch ((Commons.TEMPLATE_LIB)Convert.ToInt32(@params["TEMPLATELIB"]))
+                                            {
+                                                case Commons.TEMPLATE_LIB.NEURO:
+                                                    rpFinger.FingerTemplate = Neuro.CreaNTemplate(fingers, "");
+                                                    break;
+                                                case Commons.TEMPLATE_LIB.MFPRO:
+                                                    System.Drawing.Image fingerImage = FromByteToBitmap(image);
+                                                    rpFinger.FingerTemplate = GetTemplate(fingerImage, out errors);
+                                                    TotalErrosFinger.AddRange(errors);
+                                                    if (TotalErrosFinger.Count > 0)
+                                                    {
+                                                        rpFinger.Result = false;
+                                                        rpFinger.Errors.AddRange(TotalErrosFinger);
+                                                    }
+                                                    if (rpFinger.FingerTemplate == null)
+                                                    {
+                                                        rpFinger.Result = false;
+                                                    }
+                                                    break;
+                                            }
+
+                                        }
+                                    }
+                                }
+                            }
+                            else
+                            {
+                                rpFinger.Result = false;
+                                rpFinger.Errors.AddRange(TotalErrosFinger);
+                            }
+                        }
+                        else if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETDEVICES)
+                        {
+                            MethodRequest = Commons.METHOD.GETDEVICES;
+                            bool estate = ReaderFingerS.getScaner();
+                            rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.FINGERREAD, State = estate });
+                        }
+                        rpFinger.DevSource = Commons.DEVICE.FINGERREAD;
+                        ResponseRequest.Add(rpFinger);
+                        if (Convert.ToInt32(@params["METHOD"]) != (int)Commons.METHOD.GETDEVICES)
+                        {
+                            Thread.Sleep(1000);
+                        }
+                        if (Convert.ToBoolean(Convert.ToInt32(@params["WAIT"])) != true || Convert.ToBoolean(Convert.ToInt32(@params["WAIT_WITH_CODE"])))
+                        {
+                            rstthread.Set();
+                        }
+                        break;
+                    case Commons.FINGER_DEV.FUTRONIC:
+                        ReaderFingerF.timeout = Convert.ToInt32(@params["TIMEOUT"]);
+                        if (ReaderFingerF.DeviceConnected==true)
+                        {
+                            #region Futronic
+                            isper = true;
+                            if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETDEVICES)
+                            {
+                                MethodRequest = Commons.METHOD.GETDEVICES;
+                                bool estate = true;
+                                rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.FINGERREAD, State = estate });
+                            }
+                            else
+                            {
+                                MethodRequest = Commons.METHOD.IDENTIFY;
+                                byte[] image = null;
+                            
+                                image = ReaderFingerF.GetImageEnrroll(ref errors);
+                                TotalErrosFinger.AddRange(errors);
+                                if (TotalErrosFinger.Count > 0)
+                                {
+                                    rpFinger.Result = false;
+                                    rpFinger.Errors.AddRange(TotalErrosFinger);
+                                }
+                                else
+                                {
+                                    rpFinger.Result = true;
+                                    rpFinger.QualityFinger = 0;
+                                    rpFinger.FingerTemplate = "";
+                                    if (image != null)
+                                    {
+                                        rpFinger.ImageFingerbs64.Add(new Dedo(MuestraBiometrica.Huella.ToString(), Convert.ToBase64String(image)));
+                                        if (Convert.ToBoolean(Convert.ToInt32(@params["EXTRACTTEMPLATE"])))
+                                        {
+                                            switch ((Commons.TEMPLATE_LIB)Convert.ToInt32(@params["TEMPLATELIB"]))
+                                            {
+                                                case Commons.TEMPLATE_LIB.NEURO:
+                                                    Dictionary<MuestraBiometrica, byte[]> fingers = new Dictionary<MuestraBiometrica, byte[]>();
+                                                    fingers.Add(MuestraBiometrica.AnularIzquierdo, image);
+                                                    rpFinger.Subjecttemplate = Neuro.CreaNTemplate(fingers, "");
+                                                    break;
+                                                case Commons.TEMPLATE_LIB.MFPRO:
+                                                    System.Drawing.Image fingerImage = FromByteToBitmap(image);
+                                                    rpFinger.FingerTemplate = GetTemplate(fingerImage, out errors);
+                                                    TotalErrosFinger.AddRange(errors);
+                                                    if (TotalErrosFinger.Count > 0)
+                                                    {
+                                                        rpFinger.Result = false;
+                                                        rpFinger.Errors.AddRange(TotalErrosFinger);
+                                                    }
+                                                    if (rpFinger.FingerTemplate == null)
+                                                    {
+                                                        rpFinger.Result = false;
+                                                    }
+                                                    break;
+                                            }
+                                        }
+                                    }
+                                }
+
+                                rpFinger.DevSource = Commons.DEVICE.FINGERREAD;
+                                ResponseRequest.Add(rpFinger);
+                            }
+                            if (Convert.ToInt32(@params["METHOD"]) != (int)Commons.METHOD.GETDEVICES)
+                            {
+                                Thread.Sleep(1000);
+                            }
+                            if (Convert.ToBoolean(Convert.ToInt32(@params["WAIT"])) != true || Convert.ToBoolean(Convert.ToInt32(@params["WAIT_WITH_CODE"])))
+                            {
+                                rstthread.Set();
+                            }
+                            #endregion
+                        }
+                        break;
+                    case Commons.FINGER_DEV.M34X4X2:
+                        if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETDEVICES)
+                        {
+                            MethodRequest = Commons.METHOD.GETDEVICES;
+                            ReaderFingerM3.getScaners(ref errors);
+                            Calrilix.FingerM34x4x2.scanner device = ReaderFingerM3.getFirstScaner();
+                            bool state = false;
+                            if (device != null)
+                            {
+                                state = true;
+                            }
+                            rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.FINGERREAD, State = state });
+                        }
+                        else
+                        {
+                            Dictionary<TipoMuestra, byte[]> imagesh = new Dictionary<TipoMuestra, byte[]>();
+                            byte[][] images;
+                            if (Convert.ToBoolean(Convert.ToInt32(@params["EXTRACTTEMPLATE"])) == false)
+                            {
+                                images = new byte[1][];
+                            }
+                            else
+                            {
+                                images = new byte[3][];
+                            }
+                            MethodRequest = Commons.METHOD.IDENTIFY;
+                            errors = new List<string>();
+                            ReaderFingerM3.timeout = Convert.ToInt32(@params["TIMEOUT"]);
+                            ReaderFingerM3.getScaners(ref errors);
+                            TotalErrosFinger.AddRange(errors);
+                            Calrilix.FingerM34x4x2.scanner device = ReaderFingerM3.getFirstScaner();
+                            ReaderFingerM3.init(device, ref errors);
+                            TotalErrosFinger.AddRange(errors);
+                            int NFinger = 4;
+                            int ImageType = 0;
+                            if (TotalErrosFinger.Count <= 0)
+                            {
+                                for (int i = 0; i < images.Length; i++)
+                                {
+                                    byte[] image = null;
+                                    float quality = -1;
+                                    if (Convert.ToBoolean(Convert.ToInt32(@params["EXTRACTTEMPLATE"])) == false)
+                                    {
+                                        NFinger = Convert.ToInt32(@params["NFINGER"]);
+                                        ImageType = Convert.ToInt32(@params["IMAGETYPE"]);
+                                    }
+                                    else
+                                    {
+                                        ImageType = i;
+                                        if (i > 1)
+                                        {
+                                            NFinger = 2;
+                                        }
+                                    }
+                                    image = ReaderFingerM3.GetImageEnroll(device, (Calrilix.FingerM34x4x2.Commons.TypeImage)ImageType, NFinger, ref errors);
+                                    TotalErrosFinger.AddRange(errors);
+                                    ReaderFingerM3.abort(device, ref errors);
+                                    TotalErrosFinger.AddRange(errors);
+                                    images[i] = image;
+                                    imagesh.Add((Calrilix.Neuro.Funciones.TipoMuestra)ImageType, image);
+                                }
+                                if (TotalErrosFinger.Count > 0)
+                                {
+                                    rpFinger.Result = false;
+                                    rpFinger.Errors.AddRange(TotalErrosFinger);
+                                }
+                                else
+                                {
+                                    rpFinger.Result = true;
+                                    if (Convert.ToBoolean(Convert.ToInt32(@params["EXTRACTTEMPLATE"])))
+                                    {
+                                        System.Collections.Generic.Dictionary<Calrilix.Neuro.Funciones.MuestraBiometrica, string> pg = new System.Collections.Generic.Dictionary<Calrilix.Neuro.Funciones.MuestraBiometrica, string>();
+                                        rpFinger.Subjecttemplate = Neuro.SplitFingers(imagesh, ref pg);
+                                        foreach (var item in pg)
+                                        {
+                                            rpFinger.ImageFingerbs64.Add(new Dedo(item.Key.ToString(), item.Value));
+                                        }
+                                    }
+                                }
+                            }
+                            else
+                            {
+                                rpFinger.Result = false;
+                                rpFinger.Errors.AddRange(TotalErrosFinger);
+                            }
+                            rpFinger.DevSource = Commons.DEVICE.FINGERREAD;
+                            ResponseRequest.Add(rpFinger);
+                        }
+
+                        if (Convert.ToInt32(@params["METHOD"]) != (int)Commons.METHOD.GETDEVICES)
+                        {
+                            Thread.Sleep(1000);
+                        }
+                        if (Convert.ToBoolean(Convert.ToInt32(@params["WAIT"])) != true || Convert.ToBoolean(Convert.ToInt32(@params["WAIT_WITH_CODE"])))
+                        {
+                            rstthread.Set();
+                        }
+                        break;
+
+
+
+                }
+
+            }
+            catch (System.Collections.Generic.KeyNotFoundException e)
+            {
+                rpFinger.Result = false;
+                rpFinger.Errors.Add("Parametos invalidos, no se encontro uno o más parametros de entrada");
+                Console.WriteLine(e.ToString());
+                rstthread.Set();
+            }
+            catch (Exception e)
+            {
+                rpFinger.Result = false;
+                rpFinger.Errors.Add("Parametos invalidos, El valor de los parametros es invalido ");
+                Console.WriteLine(e.ToString());
+                rstthread.Set();
+            }
+        }
+        #endregion
+
+        #region Iris
+        private void IrisAction(Object paramsx)
+        {
+            System.Collections.Generic.Dictionary<String, String> @params = (System.Collections.Generic.Dictionary<String, String>)paramsx;
+            rpIris = new Response(_CurrentMachine);
+            TotalErrosIris = new List<string>();
+            List<float> quality = new List<float>();
+            try
+            {
+                if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.ENROLL || Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.IDENTIFY)
+                {
+                    MethodRequest = Commons.METHOD.ENROLL;
+                    ReaderIris.TimeOut= Convert.ToInt32(@params["TIMEOUT"]);
+                    List<String> errors = new List<string>();
+                    ReaderIris.init(ref errors);
+                    TotalErrosIris.AddRange(errors);
+                    List<byte[]> images = null;
+
+                    if (TotalErrosIris.Count <= 0)
+                    {
+                        List<byte[]> files = ReaderIris.GetenrollTemplate(Convert.ToInt32(@params["EYESUBTYPE"]), ref errors, ref images, ref quality);
+                        TotalErrosIris.AddRange(errors);
+                        ReaderIris.DetenerCaptura(ref errors);
+                        TotalErrosIris.AddRange(errors);
+                        if (TotalErrosIris.Count > 0)
+                        {
+                            rpIris.Result = false;
+                            rpIris.Errors.AddRange(TotalErrosIris);
+                        }
+                        else
+                        {
+                            rpIris.Result = true;
+                            foreach (float item in quality)
+                            {
+                                bool isq=true;
+                                rpIris.QualityIris.Add(item);
+                            }
+                            int I = 0;
+                            foreach (byte[] item in files)
+                            {
+                                if (I == 1)
+                                {
+                                    if (item != null)
+                                    {
+                                        rpIris.IrisLeftTemplatebs64 = Convert.ToBase64String(item);
+                                    }
+                                    else
+                                    {
+                                        rpIris.IrisLeftTemplatebs64 = null;
+                                    }
+                                }
+                                else if (I == 0)
+                                {
+                                    if (item != null)
+                                    {
+                                        rpIris.IrisRigthTemplatebs64 = Convert.ToBase64String(item);
+                                    }
+                                    else
+                                    {
+                                        rpIris.IrisRigthTemplatebs64 = null;
+                                    }
+                                }
+                                I++;
+                            }
+                            I = 0;
+                            foreach (byte[] item in images)
+                            {
+
+                                if (I == 1)
+                                {
+                                    if (item != null)
+                                    {
+                                        rpIris.ImageLeftIrisbs64 = Convert.ToBase64String(item);
+                                    }
+                                    else
+                                    {
+                                        rpIris.ImageLeftIrisbs64 = null;
+                                    }
+                                }
+                                else if (I == 0)
+                                {
+                                    if (item != null)
+                                    {
+                                        rpIris.ImageRigthIrisbs64 = Convert.ToBase64String(item);
+                                    }
+                                    else
+                                    {
+                                        rpIris.ImageRigthIrisbs64 = null;
+                                    }
+                                }
+                                I++;
+                            }
+                        }
+                    }
+                    else
+                    {
+                        rpIris.Result = false;
+                        rpIris.Errors.AddRange(TotalErrosIris);
+                    }
+                }
+                else if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.VERIFY)
+                {
+                    MethodRequest = Commons.METHOD.VERIFY;
+                    ReaderIris.TimeOut = Convert.ToInt32(@params["TIMEOUT"]);
+                    List<String> errors = new List<string>();
+                    ReaderIris.init(ref errors);
+                    TotalErrosIris.AddRange(errors);
+                    if (TotalErrosIris.Count <= 0)
+                    {
+                        bool result = ReaderIris.Verification(Convert.ToInt32(@params["EYESUBTYPE"]), Response.GetByteTmp(@params["IRISTEMPLATE"]), ref errors,ref quality);
+                        TotalErrosIris.AddRange(errors);
+                        ReaderIris.DetenerCaptura(ref errors);
+                        TotalErrosIris.AddRange(errors);
+                        rpIris.Result = result;
+                        if (errors.Count > 0)
+                        {
+                            rpIris.Result = false;
+                            rpIris.Errors.AddRange(TotalErrosIris);
+                        }
+                    }
+                    else
+                    {
+                        rpIris.Result = false;
+                        rpIris.Errors.AddRange(TotalErrosIris);
+                    }
+                }
+                else if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETDEVICES)
+                {
+                    MethodRequest = Commons.METHOD.GETDEVICES;
+                    List<String> errors = new List<string>();
+                    bool estate = ReaderIris.GetScaner(ref errors);
+                    rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.IRISREAD, State = estate });
+                }
+                rpIris.DevSource = Commons.DEVICE.IRISREAD;
+
+                ResponseRequest.Add(rpIris);
+
+                if (Convert.ToInt32(@params["METHOD"]) != (int)Commons.METHOD.GETDEVICES)
+                {
+                    Thread.Sleep(100);
+                }
+                if (Convert.ToBoolean(Convert.ToInt32(@params["WAIT"])) != true || Convert.ToBoolean(Convert.ToInt32(@params["WAIT_WITH_CODE"])))
+                {
+                    rstthread.Set();
+                }
+
+            }
+            catch (System.Collections.Generic.KeyNotFoundException )
+            {
+                rpIris.Result = false;
+                rpIris.Errors.Add("Parametos invalidos, no se encontro uno o más parametros de entrada");
+                rstthread.Set();
+            }
+            catch (Exception )
+            {
+                rpIris.Result = false;
+                rpIris.Errors.Add("Parametos invalidos, El valor de los parametros es invalido");
+                rstthread.Set();
+            }
+        }
+
+        #endregion
+        #region codeBar
+        private void CodeBarAction(Object paramsx)
+        {
+            System.Collections.Generic.Dictionary<String, String> @params = (System.Collections.Generic.Dictionary<String, String>)paramsx;
+            TolatErrosCodebar = new List<string>();
+            rpCodebar = new Response(_CurrentMachine);
+            try
+            {
+
+                if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETDEVICES)
+                {
+                    MethodRequest = Commons.METHOD.GETDEVICES;
+                    bool estate = ReaderCodeBar.getdev();
+                    rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.CODEBARREAD, State = estate });
+                }
+                else
+                {
+                    MethodRequest = Commons.METHOD.IDENTIFY;
+                    List<String> errors = new List<string>();
+                    ReaderCodeBar.timeout= Convert.ToInt32(@params["TIMEOUT"]);
+                    Person person = ReaderCodeBar.Getidentity(ref errors);
+                    TolatErrosCodebar.AddRange(errors);
+
+                    if (person != null)
+                    {
+                        rpCodebar.Result = true;
+                        rpCodebar.Identity = person;
+                    }
+                    else
+                    {
+                        rpCodebar.Result = false;
+                        rpCodebar.Errors.AddRange(TolatErrosCodebar);
+                    }
+                    ResponseRequest.Add(rpCodebar);
+                }
+                rpCodebar.DevSource = Commons.DEVICE.CODEBARREAD;
+                if (Convert.ToBoolean(Convert.ToInt32(@params["WAIT"])) != true)
+                {
+                    rstthread.Set();
+                }
+            }
+            catch (System.Collections.Generic.KeyNotFoundException )
+            {
+                rpCodebar.Result = false;
+                rpCodebar.Errors.Add("Parametos invalidos, no se encontro uno o más parametros de entrada");
+                rstthread.Set();
+            }
+            catch (Exception )
+            {
+                rpCodebar.Result = false;
+                rpCodebar.Errors.Add("Parametos invalidos, El valor de los parametros es invalido");
+                rstthread.Set();
+            }
+        }
+        #endregion
+        #region TemplatePhonix
+        private static int ByteArrayCompare(byte[] b1, byte[] b2)
+        {
+            for (int i = 0; i < b1.Length; i++)
+            {
+                if (b1[i] != b2[i])
+                {
+                    return i;
+                }
+            }
+            return -1;
+        }
+        #endregion
+        private static bool IsInsideFolder(string baseFolder, string filePath)
+        {
+            string root = Path.GetFullPath(String.IsNullOrEmpty(baseFolder) ? Environment.CurrentDirectory : baseFolder);
+            if (!root.EndsWith(Path.DirectorySeparatorChar.ToString()) && !root.EndsWith(Path.AltDirectorySeparatorChar.ToString()))
+            {
+                root += Path.DirectorySeparatorChar;
+            }
+            return Path.GetFullPath(filePath).StartsWith(root, StringComparison.OrdinalIgnoreCase);
+        }
+        private System.Drawing.Image FromByteToBitmap(byte[] bitmap)
+        {
+            System.Drawing.Bitmap imag = null;
+            if (bitmap != null)
+            {
+                MemoryStream ms1 = new MemoryStream(bitmap);
+                ms1.Seek(0, System.IO.SeekOrigin.Begin);
+                imag = new System.Drawing.Bitmap(ms1);
+            }
+            return imag;
+        }
+        [STAThread]
+        public string GetTemplate(System.Drawing.Image imagen, out List<string> errors)
+        {
+            System.Console.WriteLine("Generando Template");
+            errors = new List<string>();
+            string template;
+            try
+            {
+                if (imagen != null)
+                {
+                    Calrilix.Biometry.MFUsbDevice usbDevice = new Calrilix.Biometry.MFUsbDevice();
+                    Calrilix.Fingers.Finger.m_fingerTypes fingerType = Calrilix.Fingers.Finger.m_fingerTypes.RIGHT_INDEX_FINGER;
+                    System.Console.WriteLine("enroll");
+                    Calrilix.Biometry.TemplateContainer container = usbDevice.Enroll(ref imagen, 1, ref fingerType, 0, 0);
+                    System.Console.WriteLine("fin enroll");
+                    if (container.ErrorCode == Calrilix.Biometry.ErrorCode.NoError)
+                    {
+                        System.Console.WriteLine("obetniendo template");
+                        template = container.StringForm;
+                        System.Console.WriteLine("fin template");
+                    }
+                    else
+                    {
+                        template = "33";
+                    }
+                    imagen.Dispose();
+                }
+                else
+                {
+                    template = "33";
+                    errors.Add("No se capturo la huella");
+                }
+            }
+            catch (Exception e)
+            {
+                template = null;
+                errors.Add(e.Message);
+                Console.WriteLine(e.ToString());
+            }
+            return template;
+        }
+    }
+}
+#endregion

@@ -1,0 +1,136 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Xml;
+using System.IO;
+namespace Calrilix.ReaderCodeBar.XmlReader
+{
+    /// <summary>
+    /// Loads every *.xml in the folder keyed by file name. "Mapeador.xml" lists the tag names
+    /// holding the ID; the others are sample formats matched by top-level node names.
+    /// </summary>
+    class GestorXml : IReaderFormat
+    {
+        private string _Path;
+        private XmlDocument _Mapeador;
+        private Dictionary<string, XmlDocument> _Formats;
+
+        public GestorXml(string path)
+        {
+            _Path = path;
+            _Formats = new Dictionary<string, XmlDocument>();
+            try
+            {
+                var fileEntries = Directory.GetFiles(_Path, "*.xml");
+                foreach (var item in fileEntries)
+                {
+                    // Key is the file name after the last backslash.
+                    var val = item.Substring(item.LastIndexOf("\\") + 1);
+                    _Formats.Add(val, loadXML(item));
+                }
+            }
+            catch (Exception e)
+            {
+
+            }
+        }
+
+        private XmlDocument loadXML(string Path)
+        {
+            XmlDocument ff = new XmlDocument();
+            ff.Load(Path);
+            return ff;
+        }
+
+        /// <summary>
+        /// Returns the key of the first format whose top-level child names all match the scan's, ""
+        /// if none matches, or an error text if the scan is not valid XML.
+        /// </summary>
+        private string getMap(string data, out XmlDocument Document)
+        {
+            Document = null;
+            try
+            {
+                Document = new XmlDocument();
+                // With no resolver, external entities and DTDs in scanned XML are not fetched.
+                Document.XmlResolver = null;
+                Document.LoadXml(data);
+                var val = false;
+                foreach (var item in _Formats)
+                {
+                    if (item.Key != "Mapeador.xml")
+                    {
+                        foreach (object n in Document.ChildNodes)
+                        {
+                            foreach (object k in item.Value.ChildNodes)
+                            {
+                                XmlElement m = (XmlElement)n;
+                                XmlElement kk = (XmlElement)k;
+                                if (kk.Name == m.Name)
+                                {
+                                    val = true;
+                                }
+                                else
+                                {
+                                    val = false;
+                                    break;
+                                }
+                            }
+                            if (val) { return item.Key; }
+                        }
+                    }
+                }
+
+            }
+            catch (Exception e)
+            {
+                return "No se encontro ningun papa que coincida con la los datos de entrada";
+            }
+            return "";
+        }
+
+        #region IReaderFormat Members
+
+        public string getIdentify(string datarequired)
+        {
+            // XML scans may carry leading bytes, so parsing starts at the first '<'.
+            if (datarequired.Contains("<"))
+            {
+                datarequired = datarequired.Substring(datarequired.IndexOf("<"));
+                XmlDocument ss = null;
+                var values = getMap(datarequired, out ss);
+                if (values != null)
+                {
+                    // Returns the text of the first element in the scan whose tag name equals any
+                    // Id entry in any Mapa, in file order.
+                    var np = _Formats["Mapeador.xml"].GetElementsByTagName("Mapa");
+                    foreach (object k in np)
+                    {
+                        XmlElement mm = (XmlElement)k;
+                        var nodeList = mm.GetElementsByTagName("Id");
+                        foreach (object i in nodeList)
+                        {
+                            XmlElement m = (XmlElement)i;
+                            var points = ss.GetElementsByTagName(m.InnerText);
+                            foreach (object n in points)
+                            {
+                                XmlElement pp = (XmlElement)n;
+                                return pp.InnerText;
+                            }
+                        }
+                    }
+                }
+            }
+            else
+            {
+                // Non-XML data is taken as the ID itself with all line breaks and spaces removed.
+                var vacio = datarequired.Replace('\n', ' ');
+                vacio = vacio.Replace(" ", "");
+                return vacio;
+            }
+            return "";
+        }
+
+        #endregion
+    }
+}
