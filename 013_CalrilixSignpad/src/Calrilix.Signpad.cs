@@ -331,7 +331,7 @@ namespace Calrilix.Signpad
                 {
                     // The file is re-encoded into memory and the bitmap is disposed. The returned
                     // bytes are a BMP copy that does not depend on the file.
-                    System.Drawing.Bitmap bmpfirma = (System.Drawing.Bitmap)system.Drawing.Image.FromFile(pathResources + "\\Signature.bmp");
+                    System.Drawing.Bitmap bmpfirma = (System.Drawing.Bitmap)system.Drawing.Image.FromStream(new system.IO.MemoryStream(system.IO.File.ReadAllBytes(pathResources + "\\Signature.bmp")));
                     bmpfirma.Save(ms, System.Drawing.Imaging.ImageFormat.Bmp);
                     image = new byte[ms.ToArray().Length];
                     ms.ToArray().CopyTo(image, 0);
