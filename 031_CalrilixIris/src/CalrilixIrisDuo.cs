@@ -485,6 +485,7 @@ namespace Calrilix.Iris
         public void init(out List<String> Exceptions)
         {
             Exceptions = new List<string>();
+            reset();
             timeruot.Interval = _TimeOut;
             timeruot.Enabled = true;
             // Enabled then Stop leaves the timer armed with the new interval but not running; it
@@ -617,8 +618,8 @@ namespace Calrilix.Iris
                 byte[] Templates = GetTemplate(out match, out quality);
                 
             }
-            // Shared callback and quality errors are always appended, including those left by
-            // earlier captures, since reset runs only in the constructor.
+            // Shared callback and quality errors are always appended; init clears those of earlier
+            // captures.
             Exceptions.AddRange(ExpecProc);
             return match;
         }
