@@ -147,7 +147,7 @@ namespace Calrilix.FingerReaderF
 
                     // Throws if no file was written, for example after a timeout; the catch then
                     // adds "Lectora ocupada".
-                    Image finalimage = Image.FromFile(Environment.CurrentDirectory + "\\temp.bmp");
+                    Image finalimage = Image.FromStream(new MemoryStream(File.ReadAllBytes(Environment.CurrentDirectory + "\\temp.bmp")));
                     using (var ms = new MemoryStream())
                     {
                         finalimage.Save(ms, ImageFormat.Bmp);

@@ -373,8 +373,8 @@ namespace Calrilix.FingerReader
             bool match = false;
             string error_msg = "";
 
-            int template_size1 = 0;
-            int template_size2 = 0;
+            int template_size1 = Template1.Length;
+            int template_size2 = Template2.Length;
 
             UFM_STATUS status = UFM_STATUS.ERR_INVALID_PARAM;
             UFMatcher mat = new UFMatcher();
