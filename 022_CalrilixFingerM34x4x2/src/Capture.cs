@@ -33,7 +33,7 @@ namespace Calrilix.FingerM34x4x2
         /// </summary>
         public int timeout { set { _timeout = value * 1000; } }
         private System.Timers.Timer timerout      = new System.Timers.Timer();
-        private CG4ScannerType m_ScannerType      = CG4ScannerType.USB_CG4ScannerType_Invalid;
+        private CG4ScannerType m_ScannerType      = CG4ScannerType.CG4_SCANNER_NULL;
         public CG4_CallbackResultImage _CallbackResultImageDelegate =null;
         private Image _resultimage               = null;
 	private List<string> globalerrors;
@@ -54,10 +54,10 @@ namespace Calrilix.FingerM34x4x2
             // earlier call changes along with it.
             _ScanerConnected.Clear();
             error     = new List<string>();
-            ReturnCodes result = ReturnCodes.OK;
+            ReturnCodes result = ReturnCodes.CG4_STATUS_OK;
             String devtype = "";
             result = CG4_M_Main_GetConnectedScanner(ref _tScannerExist);
-            if (result != ReturnCodes.OK)
+            if (result != ReturnCodes.CG4_STATUS_OK)
             {
                 error.Add("CG4_M_Main_GetConnectedScanner failed, returned code: " + result);
             }
@@ -67,43 +67,43 @@ namespace Calrilix.FingerM34x4x2
                 // driver for this enumeration only.
                 for (int i = 0; i < _tScannerExist.nDevConnected; i++)
                 {
-                    if (_tScannerExist.scannerType[i] == CG4ScannerType.USB_CG4ScannerType_CS500I)
+                    if (_tScannerExist.scannerType[i] == CG4ScannerType.CG4_SCANNER_CS500I)
                     {
                         devtype = "CS500I";
                     }
-                    else if (_tScannerExist.scannerType[i] == CG4ScannerType.USB_CG4ScannerType_CS500E)
+                    else if (_tScannerExist.scannerType[i] == CG4ScannerType.CG4_SCANNER_CS500E)
                     {
                         devtype = "CS500E";
                     }
-                    else if (_tScannerExist.scannerType[i] == CG4ScannerType.USB_CG4ScannerType_CSD450)
+                    else if (_tScannerExist.scannerType[i] == CG4ScannerType.CG4_SCANNER_CSD450)
                     {
                         devtype = "CSD450";
                     }
-                    else if (_tScannerExist.scannerType[i] == CG4ScannerType.USB_CG4ScannerType_CSD330)
+                    else if (_tScannerExist.scannerType[i] == CG4ScannerType.CG4_SCANNER_CSD330)
                     {
                         devtype = "CSD330";
                     }
-                    else if (_tScannerExist.scannerType[i] == CG4ScannerType.USB_CG4ScannerType_CSD200)
+                    else if (_tScannerExist.scannerType[i] == CG4ScannerType.CG4_SCANNER_CSD200)
                     {
                         devtype = "CSD200";
                     }
-                    else if (_tScannerExist.scannerType[i] == CG4ScannerType.USB_CG4ScannerType_CS500P)
+                    else if (_tScannerExist.scannerType[i] == CG4ScannerType.CG4_SCANNER_CS500P)
                     {
                         devtype = "CS500P";
                     }
-                    else if (_tScannerExist.scannerType[i] == CG4ScannerType.USB_CG4ScannerType_CS1000P)
+                    else if (_tScannerExist.scannerType[i] == CG4ScannerType.CG4_SCANNER_CS1000P)
                     {
                         devtype = "CS1000P";
                     }
-                    else if (_tScannerExist.scannerType[i] == CG4ScannerType.USB_CG4ScannerType_CSD100)
+                    else if (_tScannerExist.scannerType[i] == CG4ScannerType.CG4_SCANNER_CSD100)
                     {
                         devtype = "CSD100";
                     }
-                    else if (_tScannerExist.scannerType[i] == CG4ScannerType.USB_CG4ScannerType_CSD450K)
+                    else if (_tScannerExist.scannerType[i] == CG4ScannerType.CG4_SCANNER_CSD450K)
                     {
                         devtype = "CSD450K";
                     }
-                    else if (_tScannerExist.scannerType[i] == CG4ScannerType.USB_CG4ScannerType_CSD1000E)
+                    else if (_tScannerExist.scannerType[i] == CG4ScannerType.CG4_SCANNER_CS1000E)
                     {
                         devtype = "CSD1000e";
                     }
@@ -129,12 +129,12 @@ namespace Calrilix.FingerM34x4x2
         }
         public bool startCapture(scanner currentscanner, int count_fingers, out List<string> errors)
         {
-            ReturnCodes result = ReturnCodes.OK;
+            ReturnCodes result = ReturnCodes.CG4_STATUS_OK;
             errors = new List<string>();
             try
             {
                 result = CG4_M_Capture_Start(currentscanner.Id, count_fingers, true);
-                if (result == ReturnCodes.OK)
+                if (result == ReturnCodes.CG4_STATUS_OK)
                 {
                     return true;
 
@@ -155,13 +155,13 @@ namespace Calrilix.FingerM34x4x2
 
         public bool abort(scanner currentscaner, out List<string> erros)
         {
-            ReturnCodes result = ReturnCodes.OK;
+            ReturnCodes result = ReturnCodes.CG4_STATUS_OK;
             erros = new List<string>();
             try
             {
                 result = CG4_M_Capture_Abort(currentscaner.Id);
 
-                if (result == ReturnCodes.OK)
+                if (result == ReturnCodes.CG4_STATUS_OK)
                 {
                     return true;
                 }
@@ -196,13 +196,13 @@ namespace Calrilix.FingerM34x4x2
 		    switch (typeimg)
             {
                 case Commons.TypeImage.RIGTH_HAND:
-                    setmode(count_fingers,currentscaner, CG4ImageType.USB_CG4ImageType_SlapRight,out erros);
+                    setmode(count_fingers,currentscaner, CG4ImageType.CG4_FLAT_RIGHT_FINGERS,out erros);
                     break;
                 case Commons.TypeImage.LEFT_HAND:
-                    setmode(count_fingers, currentscaner, CG4ImageType.USB_CG4ImageType_SlapLeft, out erros);
+                    setmode(count_fingers, currentscaner, CG4ImageType.CG4_FLAT_LEFT_FINGERS, out erros);
                     break;
                 case Commons.TypeImage.THUMB:
-                    setmode(count_fingers, currentscaner, CG4ImageType.USB_CG4ImageType_Thumb, out erros);
+                    setmode(count_fingers, currentscaner, CG4ImageType.CG4_FLAT_TWO_THUMBS, out erros);
                     break;
             }
             errors.AddRange(erros);
@@ -222,7 +222,7 @@ namespace Calrilix.FingerM34x4x2
                 // The method then returns null instead of a bitmap, with the reasons in errors.
                 if (_resultimage != null)
                 {
-                    _resultimage.Save(ms, ImageFormat.Bmp);
+                    _resultimage.Save(ms, System.Drawing.Imaging.ImageFormat.Bmp);
                     result = ms.ToArray();
                 	ms.Close();
 					ms.Dispose();
@@ -237,8 +237,8 @@ namespace Calrilix.FingerM34x4x2
         }
         private void SetFingerLed(int status)
         {
-            ReturnCodes res = ReturnCodes.OK;
-            res = CG4_Controls_SetLEDs(CG4LedType.USB_CG4LEDs_LowerArea, status);
+            ReturnCodes res = ReturnCodes.CG4_STATUS_OK;
+            res = CG4_Controls_SetLEDs(CG4LedType.CG4_LED_FINGER, status);
         }
         public int strstr(String str1, String str2)
         {
@@ -285,46 +285,46 @@ namespace Calrilix.FingerM34x4x2
             // "CSD450k". The CSD450K branch below can never be reached for such a model.
             if (strstr(Model, "CS500e") > 0)
             {
-                m_ScannerType = CG4ScannerType.USB_CG4ScannerType_CS500E;
+                m_ScannerType = CG4ScannerType.CG4_SCANNER_CS500E;
             }
             else if (strstr(Model, "CSD330") > 0)
             {
-                m_ScannerType = CG4ScannerType.USB_CG4ScannerType_CSD330;
+                m_ScannerType = CG4ScannerType.CG4_SCANNER_CSD330;
             }
             else if (strstr(Model, "CS500i") > 0)
             {
-                m_ScannerType = CG4ScannerType.USB_CG4ScannerType_CS500I;
+                m_ScannerType = CG4ScannerType.CG4_SCANNER_CS500I;
             }
             else if (strstr(Model, "CS500p") > 0)
             {
-                m_ScannerType = CG4ScannerType.USB_CG4ScannerType_CS500P;
+                m_ScannerType = CG4ScannerType.CG4_SCANNER_CS500P;
             }
             else if (strstr(Model, "CSD200") > 0)
             {
-                m_ScannerType = CG4ScannerType.USB_CG4ScannerType_CSD200;
+                m_ScannerType = CG4ScannerType.CG4_SCANNER_CSD200;
             }
             else if (strstr(Model, "CSD450") > 0)
             {
-                m_ScannerType = CG4ScannerType.USB_CG4ScannerType_CSD450;
+                m_ScannerType = CG4ScannerType.CG4_SCANNER_CSD450;
             }
             else if (strstr(Model, "CSD100") > 0)
             {
-                m_ScannerType = CG4ScannerType.USB_CG4ScannerType_CSD100;
+                m_ScannerType = CG4ScannerType.CG4_SCANNER_CSD100;
             }
             else if (strstr(Model, "CSD450k") > 0)
             {
-                m_ScannerType = CG4ScannerType.USB_CG4ScannerType_CSD450K;
+                m_ScannerType = CG4ScannerType.CG4_SCANNER_CSD450K;
             }
             else if (strstr(Model, "CS1000p") > 0)
             {
-                m_ScannerType = CG4ScannerType.USB_CG4ScannerType_CS1000P;
+                m_ScannerType = CG4ScannerType.CG4_SCANNER_CS1000P;
             }
 
             // This test is separate from the chain above, so it overrides any earlier match when
             // the model contains "CS1000e".
             if (strstr(Model, "CS1000e") > 0)
             {
-                m_ScannerType = CG4ScannerType.USB_CG4ScannerType_CSD1000E;
+                m_ScannerType = CG4ScannerType.CG4_SCANNER_CS1000E;
             }
 
             return;
@@ -332,11 +332,11 @@ namespace Calrilix.FingerM34x4x2
         private bool setmode(int count_fingers,scanner currentscaner, CG4ImageType imagetype , out List<string> erros)
         {
             erros = new List<string>();
-            ReturnCodes result = ReturnCodes.OK;
+            ReturnCodes result = ReturnCodes.CG4_STATUS_OK;
             // This default is always replaced by the imagetype argument before SetMode is called.
-            CG4ImageType imageType = CG4ImageType.USB_CG4ImageType_SlapRight;
+            CG4ImageType imageType = CG4ImageType.CG4_FLAT_RIGHT_FINGERS;
 
-            CG4ImageResolution imageResolution = CG4ImageResolution.USB_CG4ImageResolution_500ppi;
+            CG4ImageResolution imageResolution = CG4ImageResolution.CG4_IMAGE_RESOLUTION_500;
 
             unsafe
             {
@@ -357,15 +357,15 @@ namespace Calrilix.FingerM34x4x2
                 capExtFrame = true;
                 switch (imagetype)
                 {
-                    case CG4ImageType.USB_CG4ImageType_SlapRight:
+                    case CG4ImageType.CG4_FLAT_RIGHT_FINGERS:
                         //Selects the lamp ON for Right hand
                         SetFingerLed(0xF7);
                         break;
-                    case CG4ImageType.USB_CG4ImageType_SlapLeft:
+                    case CG4ImageType.CG4_FLAT_LEFT_FINGERS:
                         //Selects the lamp ON for Left hand
                         SetFingerLed(0xFE);
                         break;
-                    case CG4ImageType.USB_CG4ImageType_Thumb:
+                    case CG4ImageType.CG4_FLAT_TWO_THUMBS:
                         //Selects the lamp ON for both Thumb
                         SetFingerLed(0x0F);
                         break;
@@ -391,15 +391,15 @@ namespace Calrilix.FingerM34x4x2
         }
         private void SetstatusLed(int status)
         {
-            ReturnCodes res = ReturnCodes.OK;
-            res = CG4_Controls_SetLEDs(CG4LedType.USB_CG4LEDs_UpperArea, status);
+            ReturnCodes res = ReturnCodes.CG4_STATUS_OK;
+            res = CG4_Controls_SetLEDs(CG4LedType.CG4_LED_STATUS, status);
         }
 
         public bool init(scanner currentscaner, out List<string> erros)
         {
             int texin = 0;
             erros = new List<string>();
-            ReturnCodes result = ReturnCodes.OK;
+            ReturnCodes result = ReturnCodes.CG4_STATUS_OK;
             GetDeviceType(currentscaner);
             result = CG4_M_Main_Initialize(currentscaner.Id, ref texin);
 
@@ -408,9 +408,9 @@ namespace Calrilix.FingerM34x4x2
             // An already-initialised device is accepted, but the callback and roll parameters are
             // only registered on a fresh initialise. They are assumed to still be set from the
             // earlier time.
-            if ((result == ReturnCodes.OK) || (result == ReturnCodes.DEVICE_ALREADY_INITILIZED))
+            if ((result == ReturnCodes.CG4_STATUS_OK) || (result == ReturnCodes.CG4_ERR_IS_INITIALIZED))
             {
-                if (result == ReturnCodes.OK)
+                if (result == ReturnCodes.CG4_STATUS_OK)
                 {
                     // texin is the handle filled in by Initialize and is used for registration.
                     // Other calls use scanner.Id instead. The return code from the callback
@@ -428,7 +428,7 @@ namespace Calrilix.FingerM34x4x2
 
                     result = CG4_M_Capture_SetRollParameters(texin, rollParameter);
 
-                    if (result != ReturnCodes.OK)
+                    if (result != ReturnCodes.CG4_STATUS_OK)
                     {
                         erros.Add("CG4_M_Capture_SetRollParameters failed, returned code: " + result);
                         return false;
@@ -449,7 +449,7 @@ namespace Calrilix.FingerM34x4x2
                 return true;
 
             }
-            else if (result == (ReturnCodes)DEVICE_CODE.USB_CG4DeviceCode_LowSpeedUsb)
+            else if (result == ReturnCodes.CG4_ERR_USB_VERSION_NO_SUPPORT)
             {
                 erros.Add("This device can NOT run on the full speed mode. Code = " + result);
                 return false;
@@ -463,14 +463,14 @@ namespace Calrilix.FingerM34x4x2
 
         public bool uinit(scanner currentscanner, out List<string> erros)
         {
-            ReturnCodes result = ReturnCodes.OK;
+            ReturnCodes result = ReturnCodes.CG4_STATUS_OK;
             erros = new List<string>();
 
             try
             {
                 result = CG4_M_Main_DeInitialize(currentscanner.Id);
 
-                if (result == ReturnCodes.OK)
+                if (result == ReturnCodes.CG4_STATUS_OK)
                 {
                     return true;
                 }
