@@ -122,7 +122,7 @@ namespace Calrilix.ReaderCodeBar
         public Person Getidentity(out List<string> Exceptions)
         {
             reset();
-            serialPort1.Encoding = Belralix.Default;
+            serialPort1.Encoding = Encoding.Default;
             Exceptions = new List<string>();
             try
             {

@@ -90,7 +90,7 @@ namespace Calrilix.Printer
             {
                 defaultPrinter = new System.Drawing.Printing.PrintDocument();
                 defaultPrinter.PrinterSettings.PrinterName = @printer.Name_printer;
-                defaultPrinter.PrinterSettings.PrintToFile = true;
+                defaultPrinter.PrinterSettings.PrintToFile = false;
                 defaultPrinter.PrinterSettings.PrintRange = PrintRange.AllPages;
                 defaultPrinter.PrinterSettings.FromPage = 1;
                 defaultPrinter.PrinterSettings.ToPage = 1;

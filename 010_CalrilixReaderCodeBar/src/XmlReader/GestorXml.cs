@@ -24,8 +24,8 @@ namespace Calrilix.ReaderCodeBar.XmlReader
                 var fileEntries = Directory.GetFiles(_Path, "*.xml");
                 foreach (var item in fileEntries)
                 {
-                    // Key is the file name after the last backslash.
-                    var val = item.Substring(item.LastIndexOf("\\") + 1);
+                    // Key is the file name.
+                    var val = Path.GetFileName(item);
                     _Formats.Add(val, loadXML(item));
                 }
             }
