@@ -13,7 +13,7 @@ for proj in tests/*/*.*proj; do
   if grep -q '<TargetFramework>net10.0' "$proj"; then
     dotnet test "$proj" --no-build -nologo --logger "trx;LogFileName=$results/$name.trx" > "$results/$name.log" 2>&1
   else
-    (cd "$dir/bin/Debug" && xvfb-run -a mono "$runner" "$name.dll" -noappdomain -parallel none -nologo -xml "$results/$name.xml") > "$results/$name.log" 2>&1
+    (cd "$dir/bin/Debug" && xvfb-run -a mono "$runner" "$name.dll" -noshadow -parallel none -nologo -xml "$results/$name.xml") > "$results/$name.log" 2>&1
   fi
   cat "$results/$name.log" | grep -vE '^\s*$' | tail -n 15
 done

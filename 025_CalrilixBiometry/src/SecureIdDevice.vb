@@ -101,7 +101,7 @@ Partial Public Class SecureIdDevice
                 If IsNumeric(m_SecureIdRequest.GetRequestResult(m_CurrentRequestId)) Then
                     m_IdentifiedId = m_SecureIdRequest.GetRequestResult(m_CurrentRequestId)
                 End If
-                If m_IdentifiedId >= 0 Then
+                If m_IdentifiedId > 0 Then
                     Exit While
                 End If
                 System.Threading.Thread.Sleep(1000)
