@@ -11,8 +11,13 @@ Namespace AxZKFPEngXControl
 
     Public Class AxZKFPEngX
         Inherits Control
+        Implements ComponentModel.ISupportInitialize
 
-        Private m_lastImage As String
+        Public Sub BeginInit() Implements ComponentModel.ISupportInitialize.BeginInit
+        End Sub
+
+        Public Sub EndInit() Implements ComponentModel.ISupportInitialize.EndInit
+        End Sub
 
         Public Property OcxState As AxHost.State
         Public Property SensorIndex As Integer
@@ -29,9 +34,7 @@ Namespace AxZKFPEngXControl
         ''' <summary>True when the file holds a finger image (an image with ridges to read).</summary>
         Public Function AddImageFile(ByVal fileName As String, ByVal dpi As Integer) As Boolean
             Dim gray As Byte() = ZKFPEngXControl.ZKFPEngX.ReadGray(fileName, Nothing, Nothing)
-            If gray Is Nothing OrElse ZKFPEngXControl.ZKFPEngX.Contrast(gray) < 10 Then Return False
-            m_lastImage = fileName
-            Return True
+            Return gray IsNot Nothing AndAlso ZKFPEngXControl.ZKFPEngX.Contrast(gray) >= 10
         End Function
 
         Public Function GenRegTemplateAsStringFromFile(ByVal fileName As String, ByVal dpi As Integer, ByRef template As String) As Boolean
