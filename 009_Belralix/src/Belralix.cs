@@ -90,7 +90,8 @@ namespace Belralix
             TORVINIX = 0,
             FUTRONIC = 1,
             DIGITALPERSONA = 2,
-            M34X4X2 = 3
+            M34X4X2 = 3,
+            SECUGEN = 4
         }
         public enum JSONFORMAT
         {

@@ -24,6 +24,8 @@ using Calrilix.DocummentScanner;
 using System.ServiceModel;
 using System.Net;
 using System.Windows.Forms;
+using Calrilix.Biometrics;
+using Calrilix.Comunes;
 
 
 namespace Belralix
@@ -210,6 +212,8 @@ namespace Belralix
             ReaderFingerM3 = new Calrilix.FingerM34x4x2.ReaderM3(Environment.CurrentDirectory);
             ReaderIris = new Calrilix.Iris.CalrilixIrisDuo(irisScore, IrisArea);
             ReaderFace = new Calrilix.FaceReader.CalrilixCamCapture();
+            ReaderVoice = new Norratix.VoiceReader.CalrilixVoiceCapture();
+            Neuro = new Calrilix.Neuro.Funciones.FuncionesNeuro();
             PrinterDevice = new Calrilix.Printer.DefaultPrinter(ConfigurationManager.AppSettings["Path"]);
             SignerReader = new Signpad(ConfigurationManager.AppSettings["Path"]);
         }
@@ -257,7 +261,7 @@ namespace Belralix
                 TotalErros = new List<string>();
                 rp = new Response(_CurrentMachine);
                 ResponseRequest = new List<Response>();
-                context.Response.ContentEncoding = System.Text.Encoding.Unicode;
+                context.Response.ContentEncoding = System.Text.Encoding.Default;
                 string RequestLog = context.Request.HttpMethod + " " + context.Request.Url;
                 string method = context.Request.HttpMethod;
                 Stream StreamData = context.Request.InputStream;
@@ -292,7 +296,7 @@ namespace Belralix
                     foreach (string POST in POSTs)
                     {
                         string[] ParamsKeyValue=null;
-                        if(POST.Contains("DATATOPRINT"))
+                        if(POST.Contains("DATATOPRINT") || POST.ToUpper().Contains("TEMPLATE="))
                         {
                             ParamsKeyValue=POST.Split('=');
                             ParamsKeyValue[1]=POST.Substring(POST.IndexOf('=')+1,POST.Length-(POST.IndexOf('=')+1));
@@ -767,8 +771,9 @@ namespace Belralix
                     List<String> errors = new List<string>();
                     byte[] ImageAndFace = null;
                     byte[] face = null;
-                    bool init = docummentScanner.init(ref errors);
-                    ImageAndFace = docummentScanner.GetImageEnroll(Calrilix.DocummentScanner.DocummentScanner.SCANNERID.FICHA, ref errors);
+                    bool init = docummentScanner.init(out errors);
+                    TolatErrosDocumment.AddRange(errors);
+                    ImageAndFace = docummentScanner.GetImageEnroll(Calrilix.DocummentScanner.DocummentScanner.SCANNERID.ONE, out errors);
                     docummentScanner.deinit();
                     TolatErrosDocumment.AddRange(errors);
                     if (TolatErrosDocumment.Count <= 0)
@@ -835,7 +840,7 @@ namespace Belralix
                     byte[] image = null;
                     byte[] face = null;
                     ReaderFace.GetResolutions(Convert.ToInt32(@params["USEDEV"]));
-                    image = ReaderFace.Getimagenrroll(Convert.ToInt32(@params["RESOLUTION"]), ref errors, ref face);
+                    image = ReaderFace.Getimagenrroll(Convert.ToInt32(@params["RESOLUTION"]), out errors, out face);
                     TotalErrosFace.AddRange(errors);
                     if (TotalErrosFace.Count <= 0)
                     {
@@ -853,7 +858,7 @@ namespace Belralix
                             if (Convert.ToBoolean(Convert.ToInt32(@params["EXTRACTTEMPLATE"])))
                             {
                                 System.Collections.Generic.Dictionary<Calrilix.Neuro.Funciones.MuestraBiometrica, byte[]> fingers = new System.Collections.Generic.Dictionary<MuestraBiometrica, byte[]>();
-                                fingers.Add(MuestraBiometrica.ImagenFacial, image);
+                                fingers.Add(MuestraBiometrica.Rostro, image);
                                 rpFace.Subjecttemplate = Neuro.CreaNTemplate(fingers, "");
                             }
                         }
@@ -945,7 +950,7 @@ namespace Belralix
                     byte[] image = null;
                     byte[] face = null;
                     ReaderVoice.GetResolutions(Convert.ToInt32(@params["USEDEV"]));
-                    image = ReaderVoice.GetVoceSampleEnrroll(Convert.ToInt32(@params["RESOLUTION"]), ref errors, ref face);
+                    image = ReaderVoice.GetVoceSampleEnrroll(Convert.ToInt32(@params["RESOLUTION"]), out errors, out face);
                     TotalErrosVoice.AddRange(errors);
                     if (TotalErrosVoice.Count <= 0)
                     {
@@ -962,7 +967,7 @@ namespace Belralix
                             if (Convert.ToBoolean(Convert.ToInt32(@params["EXTRACTTEMPLATE"])))
                             {
                                 System.Collections.Generic.Dictionary<Calrilix.Neuro.Funciones.MuestraBiometrica, byte[]> fingers = new System.Collections.Generic.Dictionary<MuestraBiometrica, byte[]>();
-                                fingers.Add(MuestraBiometrica.MuestraVocal, image);
+                                fingers.Add(MuestraBiometrica.Voice, image);
                                 rpVoice.Subjecttemplate = Neuro.CreaNTemplate(fingers, "");
                             }
                         }
@@ -1078,15 +1083,15 @@ namespace Belralix
                                     if (@params["RUTA"].Contains(".bmp"))
                                     {
                                         Dictionary<MuestraBiometrica, byte[]> fingers = new Dictionary<MuestraBiometrica, byte[]>();
-                                        fingers.Add(MuestraBiometrica.Huella, template);
+                                        fingers.Add(MuestraBiometrica.Dedo_UNK, template);
                                         rpFile.Subjecttemplate = Neuro.CreaNTemplate(fingers, PathCARPETAPRINCIPAL);
                                         rpFile.Result = true;
-                                        rpFile.ImageFingerbs64.Add(new Dedo(MuestraBiometrica.Huella.ToString(), Convert.ToBase64String(Neuro.ObetnerImagen(PathCARPETAPRINCIPAL))));
+                                        rpFile.ImageFingerbs64.Add(new Dedo(MuestraBiometrica.Dedo_UNK.ToString(), Convert.ToBase64String(Neuro.ObetnerImagen(PathCARPETAPRINCIPAL))));
                                     }
                                     else
                                     {
                                         Dictionary<MuestraBiometrica, byte[]> fingers = new Dictionary<MuestraBiometrica, byte[]>();
-                                        fingers.Add(MuestraBiometrica.ImagenFacial, template);
+                                        fingers.Add(MuestraBiometrica.Rostro, template);
                                         rpFile.Subjecttemplate = Neuro.CreaNTemplate(fingers, PathCARPETAPRINCIPAL);
                                         rpFile.Result = true;
                                         rpFile.ImageFacebs64 = Convert.ToBase64String(Neuro.ObetnerImagen(PathCARPETAPRINCIPAL));
@@ -1165,15 +1170,15 @@ namespace Belralix
                             MethodRequest = Commons.METHOD.ENROLL;
                             ReaderFingerS.TimeOut = Convert.ToInt32(@params["TIMEOUT"]);
                             errors = new List<string>();
-                            ReaderFingerS.init(ref errors, Operation.ENROLL);
+                            ReaderFingerS.init(out errors, Operation.GetTemplateEx);
                             TotalErrosFinger.AddRange(errors);
                             byte[] image = null;
                             float quality = 0;
                             if (TotalErrosFinger.Count <= 0)
                             {
-                                byte[] template = ReaderFingerS.GetenrollTemplateEx(3, ref errors, ref image, ref quality, (ImageFormatTorvinix)Convert.ToInt32(@params["IMGFINGERFORMAT"]));
+                                byte[] template = ReaderFingerS.GetenrollTemplateEx(3, out errors, out image, out quality, (ImageFormatTorvinix)Convert.ToInt32(@params["IMGFINGERFORMAT"]));
                                 TotalErrosFinger.AddRange(errors);
-                                ReaderFingerS.Uinit(ref errors);
+                                ReaderFingerS.Uinit(out errors);
                                 TotalErrosFinger.AddRange(errors);
                                 if (TotalErrosFinger.Count > 0)
                                 {
@@ -1187,11 +1192,11 @@ namespace Belralix
                                     rpFinger.FingerTemplate = Convert.ToBase64String(template);
                                     if (image != null)
                                     {
-                                        rpFinger.ImageFingerbs64.Add(new Dedo(MuestraBiometrica.Huella.ToString(), Convert.ToBase64String(image)));
+                                        rpFinger.ImageFingerbs64.Add(new Dedo(MuestraBiometrica.Dedo_UNK.ToString(), Convert.ToBase64String(image)));
                                         if (Convert.ToBoolean(Convert.ToInt32(@params["EXTRACTTEMPLATE"])))
                                         {
                                             Dictionary<MuestraBiometrica, byte[]> fingers = new Dictionary<MuestraBiometrica, byte[]>();
-                                            fingers.Add(MuestraBiometrica.AnularIzquierdo, image);
+                                            fingers.Add(MuestraBiometrica.Dedo_IAN, image);
                                             rpFinger.Subjecttemplate = Neuro.CreaNTemplate(fingers, "");
                                         }
                                      
@@ -1209,17 +1214,17 @@ namespace Belralix
                             MethodRequest = Commons.METHOD.VERIFY;
                             errors = new List<string>();
                             ReaderFingerS.TimeOut = Convert.ToInt32(@params["TIMEOUT"]);
-                            ReaderFingerS.init(ref errors, Operation.VERIFY);
+                            ReaderFingerS.init(out errors, Operation.Verify);
                             TotalErrosFinger.AddRange(errors);
                             if (TotalErrosFinger.Count <= 0)
                             {
                                 byte[] image = null;
                                 float quality = -1;
-                                byte[] template =ReaderFingerS.GetenrollTemplate(ref errors, ref image, ref quality, (ImageFormatTorvinix)Convert.ToInt32(@params["IMGFINGERFORMAT"]));
+                                byte[] template =ReaderFingerS.GetenrollTemplate(out errors, out image, out quality, (ImageFormatTorvinix)Convert.ToInt32(@params["IMGFINGERFORMAT"]));
                                 TotalErrosFinger.AddRange(errors);
-                                bool result = ReaderFingerS.Verification(Response.GetByteTmp(@params["FINGERTEMPLATE"]),template, ref errors);
+                                bool result = ReaderFingerS.Verification(Response.GetByteTmp(@params["FINGERTEMPLATE"]),template, out errors);
                                 TotalErrosFinger.AddRange(errors);
-                                ReaderFingerS.Uinit(ref errors);
+                                ReaderFingerS.Uinit(out errors);
                                 TotalErrosFinger.AddRange(errors);
                                 if (TotalErrosFinger.Count > 0)
                                 {
@@ -1242,15 +1247,15 @@ namespace Belralix
                             MethodRequest = Commons.METHOD.IDENTIFY;
                             errors = new List<string>();
                             ReaderFingerS.TimeOut = Convert.ToInt32(@params["TIMEOUT"]);
-                            ReaderFingerS.init(ref errors, Operation.IDENTIFY);
+                            ReaderFingerS.init(out errors, Operation.Indentify);
                             TotalErrosFinger.AddRange(errors);
                             if (TotalErrosFinger.Count <= 0)
                             {
                                 byte[] image = null;
                                 float quality = -1;
-                                byte[] template = ReaderFingerS.GetenrollTemplate(ref errors, ref image, ref quality, (ImageFormatTorvinix)Convert.ToInt32(@params["IMGFINGERFORMAT"]));
+                                byte[] template = ReaderFingerS.GetenrollTemplate(out errors, out image, out quality, (ImageFormatTorvinix)Convert.ToInt32(@params["IMGFINGERFORMAT"]));
                                 TotalErrosFinger.AddRange(errors);
-                                ReaderFingerS.Uinit(ref errors);
+                                ReaderFingerS.Uinit(out errors);
                                 TotalErrosFinger.AddRange(errors);
                                 if (TotalErrosFinger.Count > 0)
                                 {
@@ -1264,11 +1269,11 @@ namespace Belralix
                                     rpFinger.FingerTemplate = "";
                                     if (image != null)
                                     {
-                                        rpFinger.ImageFingerbs64.Add(new Dedo(MuestraBiometrica.Huella.ToString(), Convert.ToBase64String(image)));
+                                        rpFinger.ImageFingerbs64.Add(new Dedo(MuestraBiometrica.Dedo_UNK.ToString(), Convert.ToBase64String(image)));
                                         if (Convert.ToBoolean(Convert.ToInt32(@params["EXTRACTTEMPLATE"])))
                                         {
                                             Dictionary<MuestraBiometrica, byte[]> fingers = new Dictionary<MuestraBiometrica, byte[]>();
-                                            fingers.Add(MuestraBiometrica.Huella, image);
+                                            fingers.Add(MuestraBiometrica.Dedo_UNK, image);
                                             switch ((Commons.TEMPLATE_LIB)Convert.ToInt32(@params["TEMPLATELIB"]))
                                             {
                                                 case Commons.TEMPLATE_LIB.NEURO:
@@ -1334,7 +1339,7 @@ namespace Belralix
                                 MethodRequest = Commons.METHOD.IDENTIFY;
                                 byte[] image = null;
                             
-                                image = ReaderFingerF.GetImageEnrroll(ref errors);
+                                image = ReaderFingerF.GetImageEnrroll(out errors);
                                 TotalErrosFinger.AddRange(errors);
                                 if (TotalErrosFinger.Count > 0)
                                 {
@@ -1348,14 +1353,14 @@ namespace Belralix
                                     rpFinger.FingerTemplate = "";
                                     if (image != null)
                                     {
-                                        rpFinger.ImageFingerbs64.Add(new Dedo(MuestraBiometrica.Huella.ToString(), Convert.ToBase64String(image)));
+                                        rpFinger.ImageFingerbs64.Add(new Dedo(MuestraBiometrica.Dedo_UNK.ToString(), Convert.ToBase64String(image)));
                                         if (Convert.ToBoolean(Convert.ToInt32(@params["EXTRACTTEMPLATE"])))
                                         {
                                             switch ((Commons.TEMPLATE_LIB)Convert.ToInt32(@params["TEMPLATELIB"]))
                                             {
                                                 case Commons.TEMPLATE_LIB.NEURO:
                                                     Dictionary<MuestraBiometrica, byte[]> fingers = new Dictionary<MuestraBiometrica, byte[]>();
-                                                    fingers.Add(MuestraBiometrica.AnularIzquierdo, image);
+                                                    fingers.Add(MuestraBiometrica.Dedo_IAN, image);
                                                     rpFinger.Subjecttemplate = Neuro.CreaNTemplate(fingers, "");
                                                     break;
                                                 case Commons.TEMPLATE_LIB.MFPRO:
@@ -1391,11 +1396,42 @@ namespace Belralix
                             #endregion
                         }
                         break;
+                    case Commons.FINGER_DEV.SECUGEN:
+                        {
+                            MethodRequest = Commons.METHOD.IDENTIFY;
+                            Calrilix.FingerReader.Secugen.SecugenReader secugen = new Calrilix.FingerReader.Secugen.SecugenReader();
+                            secugen.TimeOut = Convert.ToInt32(@params["TIMEOUT"]);
+                            secugen.init();
+                            byte[] image;
+                            int quality;
+                            byte[] template = secugen.GetImageEnroll(out errors, out image, out quality);
+                            secugen.uinit();
+                            TotalErrosFinger.AddRange(errors);
+                            if (TotalErrosFinger.Count > 0)
+                            {
+                                rpFinger.Result = false;
+                                rpFinger.Errors.AddRange(TotalErrosFinger);
+                            }
+                            else
+                            {
+                                rpFinger.Result = true;
+                                rpFinger.QualityFinger = quality;
+                                rpFinger.ImageFingerbs64.Add(new Dedo(MuestraBiometrica.Dedo_UNK.ToString(), Convert.ToBase64String(image)));
+                                rpFinger.FingerTemplate = Convert.ToBase64String(template);
+                            }
+                            rpFinger.DevSource = Commons.DEVICE.FINGERREAD;
+                            ResponseRequest.Add(rpFinger);
+                            if (Convert.ToBoolean(Convert.ToInt32(@params["WAIT"])) != true || Convert.ToBoolean(Convert.ToInt32(@params["WAIT_WITH_CODE"])))
+                            {
+                                rstthread.Set();
+                            }
+                        }
+                        break;
                     case Commons.FINGER_DEV.M34X4X2:
                         if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETDEVICES)
                         {
                             MethodRequest = Commons.METHOD.GETDEVICES;
-                            ReaderFingerM3.getScaners(ref errors);
+                            ReaderFingerM3.getScaners(out errors);
                             Calrilix.FingerM34x4x2.scanner device = ReaderFingerM3.getFirstScaner();
                             bool state = false;
                             if (device != null)
@@ -1419,10 +1455,10 @@ namespace Belralix
                             MethodRequest = Commons.METHOD.IDENTIFY;
                             errors = new List<string>();
                             ReaderFingerM3.timeout = Convert.ToInt32(@params["TIMEOUT"]);
-                            ReaderFingerM3.getScaners(ref errors);
+                            ReaderFingerM3.getScaners(out errors);
                             TotalErrosFinger.AddRange(errors);
                             Calrilix.FingerM34x4x2.scanner device = ReaderFingerM3.getFirstScaner();
-                            ReaderFingerM3.init(device, ref errors);
+                            ReaderFingerM3.init(device, out errors);
                             TotalErrosFinger.AddRange(errors);
                             int NFinger = 4;
                             int ImageType = 0;
@@ -1445,9 +1481,9 @@ namespace Belralix
                                             NFinger = 2;
                                         }
                                     }
-                                    image = ReaderFingerM3.GetImageEnroll(device, (Calrilix.FingerM34x4x2.Commons.TypeImage)ImageType, NFinger, ref errors);
+                                    image = ReaderFingerM3.GetImageEnroll(device, (Calrilix.FingerM34x4x2.Commons.TypeImage)ImageType, NFinger, out errors);
                                     TotalErrosFinger.AddRange(errors);
-                                    ReaderFingerM3.abort(device, ref errors);
+                                    ReaderFingerM3.abort(device, out errors);
                                     TotalErrosFinger.AddRange(errors);
                                     images[i] = image;
                                     imagesh.Add((Calrilix.Neuro.Funciones.TipoMuestra)ImageType, image);
@@ -1463,7 +1499,7 @@ namespace Belralix
                                     if (Convert.ToBoolean(Convert.ToInt32(@params["EXTRACTTEMPLATE"])))
                                     {
                                         System.Collections.Generic.Dictionary<Calrilix.Neuro.Funciones.MuestraBiometrica, string> pg = new System.Collections.Generic.Dictionary<Calrilix.Neuro.Funciones.MuestraBiometrica, string>();
-                                        rpFinger.Subjecttemplate = Neuro.SplitFingers(imagesh, ref pg);
+                                        rpFinger.Subjecttemplate = Neuro.SplitFingers(imagesh, out pg);
                                         foreach (var item in pg)
                                         {
                                             rpFinger.ImageFingerbs64.Add(new Dedo(item.Key.ToString(), item.Value));
@@ -1526,15 +1562,15 @@ namespace Belralix
                     MethodRequest = Commons.METHOD.ENROLL;
                     ReaderIris.TimeOut= Convert.ToInt32(@params["TIMEOUT"]);
                     List<String> errors = new List<string>();
-                    ReaderIris.init(ref errors);
+                    ReaderIris.init(out errors);
                     TotalErrosIris.AddRange(errors);
                     List<byte[]> images = null;
 
                     if (TotalErrosIris.Count <= 0)
                     {
-                        List<byte[]> files = ReaderIris.GetenrollTemplate(Convert.ToInt32(@params["EYESUBTYPE"]), ref errors, ref images, ref quality);
+                        List<byte[]> files = ReaderIris.GetenrollTemplate(Convert.ToInt32(@params["EYESUBTYPE"]), out errors, out images, out quality);
                         TotalErrosIris.AddRange(errors);
-                        ReaderIris.DetenerCaptura(ref errors);
+                        ReaderIris.DetenerCaptura(out errors);
                         TotalErrosIris.AddRange(errors);
                         if (TotalErrosIris.Count > 0)
                         {
@@ -1617,13 +1653,13 @@ namespace Belralix
                     MethodRequest = Commons.METHOD.VERIFY;
                     ReaderIris.TimeOut = Convert.ToInt32(@params["TIMEOUT"]);
                     List<String> errors = new List<string>();
-                    ReaderIris.init(ref errors);
+                    ReaderIris.init(out errors);
                     TotalErrosIris.AddRange(errors);
                     if (TotalErrosIris.Count <= 0)
                     {
-                        bool result = ReaderIris.Verification(Convert.ToInt32(@params["EYESUBTYPE"]), Response.GetByteTmp(@params["IRISTEMPLATE"]), ref errors,ref quality);
+                        bool result = ReaderIris.Verification(Convert.ToInt32(@params["EYESUBTYPE"]), Response.GetByteTmp(@params["IRISTEMPLATE"]), out errors,out quality);
                         TotalErrosIris.AddRange(errors);
-                        ReaderIris.DetenerCaptura(ref errors);
+                        ReaderIris.DetenerCaptura(out errors);
                         TotalErrosIris.AddRange(errors);
                         rpIris.Result = result;
                         if (errors.Count > 0)
@@ -1642,7 +1678,7 @@ namespace Belralix
                 {
                     MethodRequest = Commons.METHOD.GETDEVICES;
                     List<String> errors = new List<string>();
-                    bool estate = ReaderIris.GetScaner(ref errors);
+                    bool estate = ReaderIris.GetScaner(out errors);
                     rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.IRISREAD, State = estate });
                 }
                 rpIris.DevSource = Commons.DEVICE.IRISREAD;
@@ -1694,7 +1730,7 @@ namespace Belralix
                     MethodRequest = Commons.METHOD.IDENTIFY;
                     List<String> errors = new List<string>();
                     ReaderCodeBar.timeout= Convert.ToInt32(@params["TIMEOUT"]);
-                    Person person = ReaderCodeBar.Getidentity(ref errors);
+                    Person person = ReaderCodeBar.Getidentity(out errors);
                     TolatErrosCodebar.AddRange(errors);
 
                     if (person != null)
@@ -1773,11 +1809,11 @@ namespace Belralix
                 if (imagen != null)
                 {
                     Calrilix.Biometry.MFUsbDevice usbDevice = new Calrilix.Biometry.MFUsbDevice();
-                    Calrilix.Fingers.Finger.m_fingerTypes fingerType = Calrilix.Fingers.Finger.m_fingerTypes.RIGHT_INDEX_FINGER;
+                    Calrilix.Fingers.Finger.m_fingerTypes fingerType = Calrilix.Fingers.Finger.m_fingerTypes.Valid;
                     System.Console.WriteLine("enroll");
                     Calrilix.Biometry.TemplateContainer container = usbDevice.Enroll(ref imagen, 1, ref fingerType, 0, 0);
                     System.Console.WriteLine("fin enroll");
-                    if (container.ErrorCode == Calrilix.Biometry.ErrorCode.NoError)
+                    if (container.ErrorCode == Calrilix.Biometry.ErrorCode.SUCCEED)
                     {
                         System.Console.WriteLine("obetniendo template");
                         template = container.StringForm;

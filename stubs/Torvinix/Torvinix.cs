@@ -177,6 +177,7 @@ namespace Torvinix
         {
             templateSize = 0;
             quality = 0;
+            if (template == null) return UFS_STATUS.ERR_INVALID_PARAM;
             byte[] gray = BufferGray(out int width, out int height);
             if (gray == null) return UFS_STATUS.ERR_NO_IMAGE;
             byte[] code = FingerCode.Template(gray, width, height);
