@@ -66,7 +66,7 @@ namespace BiometrizeUI
 
                             // Only the first image in "ImageFingerbs64" is returned, even though
                             // the request asks for NFINGER=4.
-                            Dictionary<string, object> objet = (Dictionary<string, object>)((object[])responseUSB["ImageFingerbs64"])[0];
+                            Dictionary<string, object> objet = (Dictionary<string, object>)(new System.Collections.ArrayList((System.Collections.ICollection)responseUSB["ImageFingerbs64"]).ToArray())[0];
                             return (string)objet["ImageDedo"];
                         }
                         else
@@ -141,7 +141,7 @@ namespace BiometrizeUI
                         {
                             Form1 message = new Form1(false, false, false, false);
 
-                            Dictionary<string, object> objet = (Dictionary<string, object>)((object[])response["ImageFingerbs64"])[0];
+                            Dictionary<string, object> objet = (Dictionary<string, object>)(new System.Collections.ArrayList((System.Collections.ICollection)response["ImageFingerbs64"]).ToArray())[0];
                             // The template is read from the top-level response, not from the image
                             // entry.
                             string fpTemplate = (string)response["FingerTemplate"];
@@ -206,8 +206,8 @@ namespace BiometrizeUI
                         {
                             Dictionary<string, object> data = (Dictionary<string, object>)(response["Identity"]);
                             Person p = new Person((string)data["NoIdentity"]);
-                            object[] names = ((object[])data["Names"]);
-                            object[] lastname = ((object[])data["LastName"]);
+                            object[] names = (new System.Collections.ArrayList((System.Collections.ICollection)data["Names"]).ToArray());
+                            object[] lastname = (new System.Collections.ArrayList((System.Collections.ICollection)data["LastName"]).ToArray());
                             p.RH = (string)data["RH"];
                             p.Birthdate = (string)data["Birthdate"];
                             p.Gender = (string)data["Gender"];
@@ -229,7 +229,7 @@ namespace BiometrizeUI
                         }
                         else
                         {
-                            object[] errors = (object[])response["Errors"];
+                            object[] errors = new System.Collections.ArrayList((System.Collections.ICollection)response["Errors"]).ToArray();
                             string message = errors[0].ToString();
                             // Matching is by substring of the service's own Spanish error text,
                             // spelling included; if that text changes, the missing-reader case
@@ -263,7 +263,7 @@ namespace BiometrizeUI
                         // service's error, and if that read also throws, the outer handler shows
                         // "Error en el proceso".
                         response = (Dictionary<string, object>)sResponse[0];
-                        object[] errors = (object[])response["Errors"];
+                        object[] errors = new System.Collections.ArrayList((System.Collections.ICollection)response["Errors"]).ToArray();
                         string message = errors[0].ToString();
                         if (message.Contains("No se pudo Encotrar el lector de codigo de barras"))
                         {
@@ -373,7 +373,7 @@ namespace BiometrizeUI
                         Dictionary<string, object> response = (Dictionary<string, object>)sResponse[0];
                         try
                         {
-                            object[] data = (object[])response["ListDev"];
+                            object[] data = new System.Collections.ArrayList((System.Collections.ICollection)response["ListDev"]).ToArray();
                             return data;
                         }
                         catch (Exception ex)
@@ -415,7 +415,7 @@ namespace BiometrizeUI
 
                     // Contiene la respuesta del ws
                     Dictionary<string, object> response = (Dictionary<string, object>)sResponse[0];
-                    object[] errors = (object[])response["Errors"];
+                    object[] errors = new System.Collections.ArrayList((System.Collections.ICollection)response["Errors"]).ToArray();
                     var message = (string)errors[0];
                     // The probe asks for a capture with TimeOut=1, so when a reader is attached
                     // the service gives up almost at once and reports this exact timeout text;

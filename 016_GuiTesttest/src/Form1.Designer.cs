@@ -1,4 +1,4 @@
-namespace GuiTest_test
+namespace BiometrizeUI
 {
     partial class Form1
     {

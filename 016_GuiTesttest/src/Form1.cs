@@ -17,7 +17,7 @@ using System.Text;
 using System.Threading;
 using System.Windows.Forms;
 
-namespace GuiTest_test
+namespace BiometrizeUI
 {
     public partial class Form1 : Form
     {
@@ -233,7 +233,7 @@ namespace GuiTest_test
                 // The fields are joined with no separator before UTF-8 and base64 encoding. For
                 // example, "123" + "ANA" + "" ... gives "123ANA...".
                 String info = person.Identification + person.Name1 + person.Name2 + person.LastName1 + person.LastName2 + person.Birthdate + person.Gender + person.RH;
-                byte[] plainTextBytes = Belralix.UTF8.GetBytes(info);
+                byte[] plainTextBytes = Encoding.UTF8.GetBytes(info);
                 BC2D = Convert.ToBase64String(plainTextBytes);
             }
 

@@ -175,17 +175,17 @@ namespace CaltaRen
             , FingerIndex2
             , fechaActual
             , FingerReaderSerial
-            , Belralix.ASCII.GetString(hash_Huella1)
-            , Belralix.ASCII.GetString(hash_Huella2)
-            , Belralix.ASCII.GetString(hash_template)
-            , Belralix.ASCII.GetString(hash_FOTO)
-            , Belralix.ASCII.GetString(hash_FIRMA)
-            , Belralix.ASCII.GetString(hash_BC2D)
+            , Encoding.ASCII.GetString(hash_Huella1)
+            , Encoding.ASCII.GetString(hash_Huella2)
+            , Encoding.ASCII.GetString(hash_template)
+            , Encoding.ASCII.GetString(hash_FOTO)
+            , Encoding.ASCII.GetString(hash_FIRMA)
+            , Encoding.ASCII.GetString(hash_BC2D)
             , RUNT
             );
             String stringToHAsh = HASH;
             byte[] hashEncrypt = GetHash(stringToHAsh);
-            HASH += String.Format("<{0}>", Belralix.ASCII.GetString(hashEncrypt));
+            HASH += String.Format("<{0}>", Encoding.ASCII.GetString(hashEncrypt));
             SecureString securestring = GetSecureString(HASH);
             return securestring;
 
@@ -222,12 +222,12 @@ namespace CaltaRen
             , FingerIndex2
             , fechaActual
             , FingerReaderSerial
-            , Belralix.ASCII.GetString(hash_template)
-            , Belralix.ASCII.GetString(hash_int)
+            , Encoding.ASCII.GetString(hash_template)
+            , Encoding.ASCII.GetString(hash_int)
             ); //cadena de caracteres a encriptar
             String stringToHash = HASH;
             byte[] hashEncrypt = GetHash(stringToHash);
-            HASH += String.Format("<{0}>", Belralix.ASCII.GetString(hashEncrypt));
+            HASH += String.Format("<{0}>", Encoding.ASCII.GetString(hashEncrypt));
             SecureString securestring = GetSecureString(HASH);
             return securestring;
 
@@ -292,7 +292,7 @@ namespace CaltaRen
 
         private byte[] GetHash(string input)
         {
-            byte[] stringbytes = Belralix.UTF8.GetBytes(input);
+            byte[] stringbytes = Encoding.UTF8.GetBytes(input);
             byte[] hashedBytes;
             using (HashAlgorithm hash = new System.Security.Cryptography.SHA1CryptoServiceProvider())
                 hashedBytes = hash.ComputeHash(stringbytes);

@@ -1,4 +1,4 @@
-using BiometrizeCapture;
+using CaltaRen;
 using System;
 using System.IO;
 using System.Linq;
@@ -71,7 +71,7 @@ namespace BiometrizeCaptureToolConfig
                 _Password.AppendChar(c);
             }
 
-            var c1 = new BiometrizeCapture.SolicitantesTramites();
+            var c1 = new CaltaRen.SolicitantesTramites();
             while (true)
             {
                 // The same protected input is sent on every pass. Each result is shown, then a key

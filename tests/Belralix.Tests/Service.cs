@@ -18,9 +18,11 @@ public class Service : IDisposable
     public readonly int Port;
     public readonly Process Process;
 
-    public Service()
+    public Service() : this(FreePort()) { }
+
+    protected Service(int port)
     {
-        Port = FreePort();
+        Port = port;
         Directory.CreateDirectory(Devices);
         Microphone(Reader("microphone", "Mic A"));
         Copy(AppDomain.CurrentDomain.BaseDirectory, Home);
