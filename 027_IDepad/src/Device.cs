@@ -44,6 +44,13 @@ namespace IDepad
         private readonly ManualResetEvent _captureWait = new(false);
         private bool? _lastCaptureAcceptResponse;
 
+        public Device()
+        {
+            esCapture = new esCaptureClass();
+            pad = new PadClass();
+            pad.OnHandleData += Pad_OnHandleData;
+        }
+
         /// <summary>
         /// Captures a signature from the device.
         /// </summary>
@@ -80,7 +87,7 @@ namespace IDepad
             // The COM call returns an untyped array, and each element is cast to byte to build the
             // image payload.
             byte[] imageSign = esCapture!
-                .GetImageBytes(WidthSign, HeightSign, TypeImage, QualitySign, Convert.ToInt32(Transparency))
+                .GetImageBytes(WidthSign, HeightSign, (int)TypeImage, QualitySign, Convert.ToInt32(Transparency))
                 .Cast<byte>()
                 .ToArray();
 
@@ -145,11 +152,11 @@ namespace IDepad
 
                     esCapture.SetSignAppearanceOptions(0, 0, 0, 0, 0, 0, 0);
                     pad.Light = State.LightON;
-                    pad.FontName = TextFont;
-                    pad.TextAlignment = TextAlignment;
+                    pad.FontName = (FontNameS)TextFont;
+                    pad.TextAlignment = (_TextAlignment)TextAlignment;
                     // Screen id 1001 must match the id checked in Pad_OnHandleData, or no answer
                     // will ever release the wait.
-                    pad.CreateScreen(ScreenType.SignatureDisplay, ButtonType.ButtonYesNo, text, TextSize, 1001);
+                    pad.CreateScreen(ScreenType.SignatureDisplay, ButtonType.ButtonYesNo, text, (FontSize)TextSize, 1001);
 
                     // The event is reset before each wait so a button press from an earlier screen
                     // or attempt cannot end this wait at once.
@@ -207,7 +214,7 @@ namespace IDepad
                     esCapture.CloseConnection();
                 }
                 catch { }
-                Marshal.ReleaseComObject(esCapture);
+                if (Marshal.IsComObject(esCapture)) Marshal.ReleaseComObject(esCapture);
                 esCapture = null;
 
                 GC.Collect();
