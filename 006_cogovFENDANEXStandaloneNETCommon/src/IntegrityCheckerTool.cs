@@ -81,7 +81,7 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities
         public static IntegrityCheckerConfiguration GetConfiguration()
         {
             var jsonSerializerSettings = new JsonSerializerSettings { Culture = CultureInfo.CurrentCulture };
-            var configuration = JsonConvert.DeserializeObject<IntegrityCheckerConfiguration>(_aes.descifrar(RegistryTools.GetCompanyValue(RegistryTools.CompanyValue.ModCfg), Convert.ToBase64String(Belralix.UTF8.GetBytes(Seguridad.DesEncriptarSimple(RegistryTools.GetCompanyValue(RegistryTools.CompanyValue.SysRef)))), 1), jsonSerializerSettings);
+            var configuration = JsonConvert.DeserializeObject<IntegrityCheckerConfiguration>(_aes.descifrar(RegistryTools.GetCompanyValue(RegistryTools.CompanyValue.ModCfg), Convert.ToBase64String(Encoding.UTF8.GetBytes(Seguridad.DesEncriptarSimple(RegistryTools.GetCompanyValue(RegistryTools.CompanyValue.SysRef)))), 1), jsonSerializerSettings);
 
             if (configuration == null)
             {
@@ -107,7 +107,7 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities
         [SupportedOSPlatform("windows")]
         public static void SetConfiguration(IntegrityCheckerConfiguration configuration)
         {
-            string value = _aes.cifrar(JsonConvert.SerializeObject(configuration), Convert.ToBase64String(Belralix.UTF8.GetBytes(Seguridad.DesEncriptarSimple(RegistryTools.GetCompanyValue(RegistryTools.CompanyValue.SysRef)))), 1);
+            string value = _aes.cifrar(JsonConvert.SerializeObject(configuration), Convert.ToBase64String(Encoding.UTF8.GetBytes(Seguridad.DesEncriptarSimple(RegistryTools.GetCompanyValue(RegistryTools.CompanyValue.SysRef)))), 1);
 
             RegistryTools.SetCompanyValue(RegistryTools.CompanyValue.ModCfg, value);
         }
@@ -118,7 +118,7 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities
             var inventory = RegistryTools.GetCompanyValue(RegistryTools.CompanyValue.LocalInventory);
             if (!string.IsNullOrEmpty(inventory))
             {
-                return JsonConvert.DeserializeObject<VersionSolicitadaResponse>(_aes.descifrar(inventory, Convert.ToBase64String(Belralix.UTF8.GetBytes(Seguridad.DesEncriptarSimple(RegistryTools.GetCompanyValue(RegistryTools.CompanyValue.SysRef)))), 1));
+                return JsonConvert.DeserializeObject<VersionSolicitadaResponse>(_aes.descifrar(inventory, Convert.ToBase64String(Encoding.UTF8.GetBytes(Seguridad.DesEncriptarSimple(RegistryTools.GetCompanyValue(RegistryTools.CompanyValue.SysRef)))), 1));
             }
 
             return null;
@@ -127,13 +127,13 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities
         [SupportedOSPlatform("windows")]
         public static void SetLocalInventory(VersionSolicitadaResponse configuration)
         {
-            RegistryTools.SetCompanyValue(RegistryTools.CompanyValue.LocalInventory, _aes.cifrar(JsonConvert.SerializeObject(configuration), Convert.ToBase64String(Belralix.UTF8.GetBytes(Seguridad.DesEncriptarSimple(RegistryTools.GetCompanyValue(RegistryTools.CompanyValue.SysRef)))), 1));
+            RegistryTools.SetCompanyValue(RegistryTools.CompanyValue.LocalInventory, _aes.cifrar(JsonConvert.SerializeObject(configuration), Convert.ToBase64String(Encoding.UTF8.GetBytes(Seguridad.DesEncriptarSimple(RegistryTools.GetCompanyValue(RegistryTools.CompanyValue.SysRef)))), 1));
         }
 
         [SupportedOSPlatform("windows")]
         public static void SetTechMode(string techModeValue)
         {
-            RegistryTools.SetCompanyValue(RegistryTools.CompanyValue.TechMode, _aes.cifrar(techModeValue, Convert.ToBase64String(Belralix.UTF8.GetBytes(Seguridad.DesEncriptarSimple(RegistryTools.GetCompanyValue(RegistryTools.CompanyValue.SysRef)))), 1));
+            RegistryTools.SetCompanyValue(RegistryTools.CompanyValue.TechMode, _aes.cifrar(techModeValue, Convert.ToBase64String(Encoding.UTF8.GetBytes(Seguridad.DesEncriptarSimple(RegistryTools.GetCompanyValue(RegistryTools.CompanyValue.SysRef)))), 1));
         }
 
         [SupportedOSPlatform("windows")]
@@ -143,7 +143,7 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities
 
             if (!string.IsNullOrEmpty(techModeEncrypted))
             {
-                return _aes.descifrar(techModeEncrypted, Convert.ToBase64String(Belralix.UTF8.GetBytes(Seguridad.DesEncriptarSimple(RegistryTools.GetCompanyValue(RegistryTools.CompanyValue.SysRef)))), 1);
+                return _aes.descifrar(techModeEncrypted, Convert.ToBase64String(Encoding.UTF8.GetBytes(Seguridad.DesEncriptarSimple(RegistryTools.GetCompanyValue(RegistryTools.CompanyValue.SysRef)))), 1);
             }
 
             return string.Empty;
@@ -630,7 +630,7 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities
                     return false;
                 }
 
-                string jsonDescifrado = _aes.descifrar(apiResponse.Data, Convert.ToBase64String(Belralix.UTF8.GetBytes(Seguridad.DesEncriptarSimple(RegistryTools.GetCompanyValue(RegistryTools.CompanyValue.SysRef)))), 1);
+                string jsonDescifrado = _aes.descifrar(apiResponse.Data, Convert.ToBase64String(Encoding.UTF8.GetBytes(Seguridad.DesEncriptarSimple(RegistryTools.GetCompanyValue(RegistryTools.CompanyValue.SysRef)))), 1);
 
                 var remoteConfig = JsonConvert.DeserializeObject<RemoteConfigurationResponse>(jsonDescifrado);
 

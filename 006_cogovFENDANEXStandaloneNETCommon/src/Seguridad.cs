@@ -17,7 +17,7 @@ public static class Seguridad
     public static string Encriptar(this string _cadenaAencriptar)
     {
         _ = string.Empty;
-        byte[] bytes = Belralix.Unicode.GetBytes(_cadenaAencriptar);
+        byte[] bytes = Encoding.Unicode.GetBytes(_cadenaAencriptar);
         string result = Convert.ToBase64String(bytes);
         return result;
     }
@@ -30,7 +30,7 @@ public static class Seguridad
     public static string DesEncriptarSimple(this string _cadenaAdesencriptar)
     {
         var base64EncodedBytes = Convert.FromBase64String(_cadenaAdesencriptar);
-        return Belralix.Unicode.GetString(base64EncodedBytes);
+        return Encoding.Unicode.GetString(base64EncodedBytes);
     }
 
     /// <summary>
@@ -40,7 +40,7 @@ public static class Seguridad
     {
         string cadenaDecoDabase64 = string.Empty;
         var base64EncodedBytes = Convert.FromBase64String(_cadenaAdesencriptar);
-        cadenaDecoDabase64 = Belralix.Unicode.GetString(base64EncodedBytes);
+        cadenaDecoDabase64 = Encoding.Unicode.GetString(base64EncodedBytes);
 
         int tieneCaracter = cadenaDecoDabase64.IndexOf('\uFFFD');
         char ultimoCaracter = cadenaDecoDabase64[cadenaDecoDabase64.Length - 1];

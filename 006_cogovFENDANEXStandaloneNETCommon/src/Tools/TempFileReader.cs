@@ -17,7 +17,7 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.Tools
             _fileName = fileName;
             // GetTempPath already ends with a separator, so this path contains a doubled
             // separator, which Windows accepts.
-            _fileFullPath = $"{System.IO.Path.GetTempPath()}\\{fileName}";
+            _fileFullPath = System.IO.Path.Combine(System.IO.Path.GetTempPath(), fileName);
             // FileShare.ReadWrite lets a TempFileWriter keep appending to the same file while it
             // is read.
             _stream = File.Open(_fileFullPath, FileMode.Open, FileAccess.Read, FileShare.ReadWrite);

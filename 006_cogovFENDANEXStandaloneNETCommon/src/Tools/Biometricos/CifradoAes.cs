@@ -43,7 +43,7 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.Tools.Biometricos
             {
                 cipherMode = 1; //CiofermodeCBC
             }
-            byte[] txtArray = Belralix.UTF8.GetBytes(plainText);
+            byte[] txtArray = Encoding.UTF8.GetBytes(plainText);
             byte[] keyBytes = ConvertUtils.stringToByte(ConvertUtils.decodeBase64(b64key));
 
             return Convert.ToBase64String(encrypt(txtArray, GetAesManaged(keyBytes, cipherMode)));
@@ -64,7 +64,7 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.Tools.Biometricos
             }
             byte[] encryptedBytes = Convert.FromBase64String(encryptedText);
             byte[] keyBytes = Convert.FromBase64String(b64key);
-            return Belralix.UTF8.GetString(decrypt(encryptedBytes, GetAesManaged(keyBytes, cipherMode)));
+            return Encoding.UTF8.GetString(decrypt(encryptedBytes, GetAesManaged(keyBytes, cipherMode)));
         }
     }
 }

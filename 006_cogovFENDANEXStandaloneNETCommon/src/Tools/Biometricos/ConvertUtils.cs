@@ -12,7 +12,7 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.Tools.Biometricos
         public static string decodeBase64(string encodedString)
         {
             byte[] decodedStringByte = Convert.FromBase64String(Repad(encodedString).Replace("\\n", ""));
-            string decodedString = Belralix.GetEncoding("ISO-8859-1").GetString(decodedStringByte);
+            string decodedString = Encoding.GetEncoding("ISO-8859-1").GetString(decodedStringByte);
             return decodedString;
         }
 
@@ -23,7 +23,7 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.Tools.Biometricos
         /// <returns>Texto codificado</returns>
         public static string encodeBase64(string plainString)
         {
-            return Convert.ToBase64String(Belralix.GetEncoding("ISO-8859-1").GetBytes(plainString));
+            return Convert.ToBase64String(Encoding.GetEncoding("ISO-8859-1").GetBytes(plainString));
         }
 
         /// <summary>
@@ -33,7 +33,7 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.Tools.Biometricos
         /// <returns></returns>
         public static byte[] stringToByte(string cadena)
         {
-            return Belralix.GetEncoding("ISO-8859-1").GetBytes(cadena);
+            return Encoding.GetEncoding("ISO-8859-1").GetBytes(cadena);
         }
         /// <summary>
         /// Re adapta un texto en base64

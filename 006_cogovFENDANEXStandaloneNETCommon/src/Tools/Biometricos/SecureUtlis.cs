@@ -24,7 +24,7 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.Tools.Biometricos
             }
 
             // Convierte el string a un array de bytes
-            byte[] plainTextBytes = Belralix.Unicode.GetBytes(plainText);
+            byte[] plainTextBytes = Encoding.Unicode.GetBytes(plainText);
 
             // Introduccion de encriptacion opcional adicional.
             byte[] protectedData = ProtectedData.Protect(plainTextBytes, null, DataProtectionScope.CurrentUser);
@@ -53,7 +53,7 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.Tools.Biometricos
 
             try
             {
-                return Belralix.Unicode.GetString(plainTextBytes);
+                return Encoding.Unicode.GetString(plainTextBytes);
             }
             finally
             {
