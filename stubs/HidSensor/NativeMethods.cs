@@ -13,6 +13,7 @@ using System.Linq;
 using System.Runtime.InteropServices;
 using System.Threading;
 using Com.Torvinix.Hid;
+using StandIn;
 
 namespace vc.cppcli.modopts
 {
@@ -49,7 +50,7 @@ namespace vc.cppcli.modopts
         {
             string folder = Folders().FirstOrDefault();
             string file = folder == null ? null : Directory.GetFiles(folder).OrderBy(f => f, StringComparer.Ordinal).FirstOrDefault();
-            return file == null ? null : new Bitmap(new MemoryStream(File.ReadAllBytes(file)));
+            return file == null ? null : FingerCode.Load(file);
         }
 
         private static Sensor Of(CTorvinixHidSensor* sensor)
@@ -148,13 +149,7 @@ namespace vc.cppcli.modopts
             {
                 width = finger.Width;
                 height = finger.Height;
-                var gray = new byte[width * height];
-                for (int y = 0; y < height; y++)
-                    for (int x = 0; x < width; x++)
-                    {
-                        Color c = finger.GetPixel(x, y);
-                        gray[y * width + x] = (byte)((c.R * 299 + c.G * 587 + c.B * 114) / 1000);
-                    }
+                byte[] gray = FingerCode.Gray(finger);
                 s.Captured = gray;
                 s.Width = width;
                 s.Height = height;
@@ -164,22 +159,13 @@ namespace vc.cppcli.modopts
             return (int)Error.CTRL_SUCCESS;
         }
 
-        // A template of the image: one bit per cell of a 16 x 16 grid (darker than the image),
-        // padded to the template size set.
+        // The template of the image (stubs/Common/FingerCode.cs), padded to the template size set.
         private static int Extract(Sensor s, byte[] gray, int width, int height)
         {
             if (gray == null) return (int)Error.CTRL_ERR_NO_FINGER_FOUND;
-            double mean = gray.Average(b => (double)b);
-            var template = new byte[Math.Max(32, s.Settings["templateSize"])];
-            int w = Math.Max(1, width / 16), h = Math.Max(1, height / 16);
-            for (int cell = 0; cell < 256; cell++)
-            {
-                double sum = 0; int n = 0;
-                for (int y = cell / 16 * h; y < Math.Min(height, (cell / 16 + 1) * h); y++)
-                    for (int x = cell % 16 * w; x < Math.Min(width, (cell % 16 + 1) * w); x++) { sum += gray[y * width + x]; n++; }
-                if (n > 0 && sum / n < mean) template[cell / 8] |= (byte)(1 << (cell % 8));
-            }
-            s.Template = template;
+            byte[] code = FingerCode.Template(gray, width, height);
+            Array.Resize(ref code, Math.Max(code.Length, s.Settings["templateSize"]));
+            s.Template = code;
             return (int)Error.CTRL_SUCCESS;
         }
 
