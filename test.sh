@@ -1,8 +1,10 @@
 #!/usr/bin/env bash
 # Builds every part and runs every test; ends with "N passed, N failed".
-# net48 test assemblies run under Mono (windows under Xvfb); net10.0 ones through dotnet test.
+# net48 test assemblies run under Mono, net10.0 ones through dotnet test.
 set -u
 cd "$(dirname "$0")"
+# One X server for every test: windows, and the programs the tests start, need a display.
+if [ -z "${DISPLAY:-}" ]; then exec xvfb-run -a "$PWD/$(basename "$0")" "$@"; fi
 export MONO_IOMAP=all
 dotnet build Program.slnx -nologo -v q || { echo "0 passed, 1 failed"; exit 1; }
 results=$(mktemp -d)
@@ -13,9 +15,9 @@ for proj in tests/*/*.*proj; do
   if grep -q '<TargetFramework>net10.0' "$proj"; then
     dotnet test "$proj" --no-build -nologo --logger "trx;LogFileName=$results/$name.trx" > "$results/$name.log" 2>&1
   else
-    (cd "$dir/bin/Debug" && xvfb-run -a mono "$runner" "$name.dll" -noshadow -parallel none -nologo -xml "$results/$name.xml") > "$results/$name.log" 2>&1
+    (cd "$dir/bin/Debug" && mono "$runner" "$name.dll" -noshadow -parallel none -nologo -xml "$results/$name.xml") > "$results/$name.log" 2>&1
   fi
-  cat "$results/$name.log" | grep -vE '^\s*$' | tail -n 15
+  if grep -qE '\[FAIL\]|Failed!' "$results/$name.log"; then grep -vE '^\s*$|^\s+at ' "$results/$name.log"; else grep -vE '^\s*$' "$results/$name.log" | tail -n 15; fi
 done
 python3 - "$results" <<'PY'
 import glob, sys, xml.etree.ElementTree as ET

@@ -1,9 +1,9 @@
 ' Stand-in for the QuadeRelScannerBi 2D ID scanner component (a device). A scanner is a folder
 ' $BIOMETRIZE_DEVICES/scannerbi/<name>/; when the scanner is started, the file lectura.xml in it is
 ' the document it reads: an XML whose elements Cedula, Nombre1, Nombre2, Apellido1, Apellido2,
-' GrupoSanguineo, Sexo and FechaNacimiento give the fields.
+' GrupoSanguineo, Sexo and FechaNacimiento give the fields; it is read, and DatosRecibidos raised,
+' as the scanner starts.
 Imports System.IO
-Imports System.Threading
 Imports System.Xml.Linq
 
 Namespace QuadeRelScannerBi
@@ -30,11 +30,7 @@ Namespace QuadeRelScannerBi
             End If
             m_iniciado = True
             Dim lectura As String = Path.Combine(carpeta, "lectura.xml")
-            If File.Exists(lectura) Then
-                Dim xml As String = File.ReadAllText(lectura)
-                Dim hilo As New Thread(Sub() Leer(xml)) With {.IsBackground = True}
-                hilo.Start()
-            End If
+            If File.Exists(lectura) Then Leer(File.ReadAllText(lectura))
             Return True
         End Function
 

@@ -47,7 +47,8 @@ public class Service : IDisposable
         {
             try { Get(""); return; } catch (WebException) { Thread.Sleep(200); }
         }
-        throw new InvalidOperationException("The service did not start.");
+        string log = Path.Combine(Home, "service.log");
+        throw new InvalidOperationException("The service did not start. " + (Process.HasExited ? "It exited: " : "") + (File.Exists(log) ? File.ReadAllText(log) : ""));
     }
 
     // The service's output, kept beside it.
