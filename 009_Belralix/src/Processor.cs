@@ -659,6 +659,10 @@ namespace Belralix
                     rstthread.Set();
                 }
             }
+            catch (ThreadAbortException)
+            {
+                // The request has its answer when its threads are aborted: the answer stays as it is.
+            }
             catch (System.Collections.Generic.KeyNotFoundException)
             {
                 rpSigner.Result = false;
@@ -743,6 +747,10 @@ namespace Belralix
                     rstthread.Set();
                 }
             }
+            catch (ThreadAbortException)
+            {
+                // The request has its answer when its threads are aborted: the answer stays as it is.
+            }
             catch (System.Collections.Generic.KeyNotFoundException)
             {
                 rpPrinter.Result = false;
@@ -806,6 +814,10 @@ namespace Belralix
                 {
                     rstthread.Set();
                 }
+            }
+            catch (ThreadAbortException)
+            {
+                // The request has its answer when its threads are aborted: the answer stays as it is.
             }
             catch (System.Collections.Generic.KeyNotFoundException)
             {
@@ -916,6 +928,10 @@ namespace Belralix
                 {
                     rstthread.Set();
                 }
+            }
+            catch (ThreadAbortException)
+            {
+                // The request has its answer when its threads are aborted: the answer stays as it is.
             }
             catch (System.Collections.Generic.KeyNotFoundException)
             {
@@ -1030,6 +1046,10 @@ namespace Belralix
                     rstthread.Set();
                 }
             }
+            catch (ThreadAbortException)
+            {
+                // The request has its answer when its threads are aborted: the answer stays as it is.
+            }
             catch (System.Collections.Generic.KeyNotFoundException)
             {
                 rpVoice.Result = false;
@@ -1122,6 +1142,10 @@ namespace Belralix
                 {
                     rstthread.Set();
                 }
+            }
+            catch (ThreadAbortException)
+            {
+                // The request has its answer when its threads are aborted: the answer stays as it is.
             }
             catch (System.Collections.Generic.KeyNotFoundException)
             {
@@ -1531,6 +1555,10 @@ namespace Belralix
                 }
 
             }
+            catch (ThreadAbortException)
+            {
+                // The request has its answer when its threads are aborted: the answer stays as it is.
+            }
             catch (System.Collections.Generic.KeyNotFoundException e)
             {
                 rpFinger.Result = false;
@@ -1695,6 +1723,10 @@ namespace Belralix
                 }
 
             }
+            catch (ThreadAbortException)
+            {
+                // The request has its answer when its threads are aborted: the answer stays as it is.
+            }
             catch (System.Collections.Generic.KeyNotFoundException )
             {
                 rpIris.Result = false;
@@ -1750,6 +1782,10 @@ namespace Belralix
                 {
                     rstthread.Set();
                 }
+            }
+            catch (ThreadAbortException)
+            {
+                // The request has its answer when its threads are aborted: the answer stays as it is.
             }
             catch (System.Collections.Generic.KeyNotFoundException )
             {
