@@ -212,6 +212,14 @@ Namespace DataAccess.DbStructure
                                     End Sub)
         End Function
 
+        ''' <summary>The column of the row whose key field holds the key; Nothing when there is no such row.</summary>
+        Friend Function SelectValue(ByVal table As String, ByVal keyField As String, ByVal key As Integer, ByVal column As String) As Object
+            Dim where As New WhereExpression
+            where.AddWhere(New SingularWhere(keyField, SingularConnector.Equal, key, False))
+            Dim rows As Table = SelectFrom(New List(Of String) From {table}, New List(Of String) From {column}, where, 0, 0, Nothing, True)
+            Return If(rows.GetRowCount() > 0, rows.GetElement(0, 0), Nothing)
+        End Function
+
         ''' <summary>
         ''' Rows of the columns asked, where the expression holds (all rows for none), ordered by
         ''' orderBy (ascending or not), from the row firstRow on and at most maxRows of them (0: all).

@@ -35,10 +35,7 @@ Namespace ReaderRequest
         End Function
 
         Private Function Column(ByVal requestId As Integer, ByVal name As String) As Object
-            Dim where As New WhereExpression
-            where.AddWhere(New SingularWhere("RRQ_NID", SingularConnector.Equal, requestId, False))
-            Dim rows As Table = m_dataProxy.SelectFrom(New List(Of String) From {"TBL_READER_REQUEST"}, New List(Of String) From {name}, where, 0, 0, Nothing, True)
-            Return If(rows.GetRowCount() > 0, rows.GetElement(0, 0), Nothing)
+            Return m_dataProxy.SelectValue("TBL_READER_REQUEST", "RRQ_NID", requestId, name)
         End Function
 
         ''' <summary>The request's state, as its code and name; empty for an unknown request.</summary>
@@ -117,10 +114,7 @@ Namespace SecureID.Request
         End Function
 
         Private Function Column(ByVal requestId As Integer, ByVal name As String) As Object
-            Dim where As New WhereExpression
-            where.AddWhere(New SingularWhere("SRQ_NID", SingularConnector.Equal, requestId, False))
-            Dim rows As Table = m_dataProxy.SelectFrom(New List(Of String) From {"TBL_SECUREID_REQUEST"}, New List(Of String) From {name}, where, 0, 0, Nothing, True)
-            Return If(rows.GetRowCount() > 0, rows.GetElement(0, 0), Nothing)
+            Return m_dataProxy.SelectValue("TBL_SECUREID_REQUEST", "SRQ_NID", requestId, name)
         End Function
 
         Public Function GetRequestState(ByVal requestId As Integer) As State
