@@ -118,10 +118,12 @@ public class ToolsTests
     }
 
     [Fact]
-    public void HostUtils_GivesThisMachinesName_AndGetDistanceIsTheGreatCircle()
+    public void HostUtils_GivesThisMachinesNameAndNetworkCard_AndGetDistanceIsTheGreatCircle()
     {
         var host = new HostUtils();
         Assert.Equal(Environment.MachineName, host.getNombeHost());
+        var card = ProcesosSO.GetNetworkInfo().First(a => a.Ip != "");
+        Assert.Equal((card.Ip, card.Mac), (host.getIPHost(), host.getMACHost()));
         Assert.InRange(Geolocator.GetDistance(4.0, -74.0, 5.0, -74.0), 111190, 111200);
         Assert.Equal(0, Geolocator.GetDistance(4.6, -74.1, 4.6, -74.1));
     }

@@ -15,8 +15,6 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.Tools
         public TempFileReader(string fileName)
         {
             _fileName = fileName;
-            // GetTempPath already ends with a separator, so this path contains a doubled
-            // separator, which Windows accepts.
             _fileFullPath = System.IO.Path.Combine(System.IO.Path.GetTempPath(), fileName);
             // FileShare.ReadWrite lets a TempFileWriter keep appending to the same file while it
             // is read.

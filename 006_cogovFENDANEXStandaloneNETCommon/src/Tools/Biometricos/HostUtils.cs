@@ -14,7 +14,7 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.Tools.Biometricos
             NetworkInterface[] cards = NetworkInterface.GetAllNetworkInterfaces();
             foreach (NetworkInterface networkCard in cards)
             {
-                if (networkCard.OperationalStatus == OperationalStatus.Up)
+                if (networkCard.OperationalStatus == OperationalStatus.Up && networkCard.NetworkInterfaceType != NetworkInterfaceType.Loopback)
                 {
                     mac = networkCard.GetPhysicalAddress().ToString();
 

@@ -133,6 +133,7 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.Tools.FirmaDigital
 
             finally
             {
+                GC.KeepAlive(streamInfo.pfnStreamOutput);
                 envelopedEncodeInfo.Dispose();
             }
         }
@@ -182,6 +183,9 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.Tools.FirmaDigital
 
             // Decrypt the message.
             Win32.Decrypt(m_hMsg);
+
+            // The callback is called until here.
+            GC.KeepAlive(streamInfo.pfnStreamOutput);
         }
 
         /// <summary>

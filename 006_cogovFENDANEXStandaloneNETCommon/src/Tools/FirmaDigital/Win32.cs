@@ -169,7 +169,8 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.FirmaDigital
             } while (left > 0);
         }
 
-        private static byte[] GetParam(SafeMsgHandle message, int type, int index)
+        // Reads a message parameter while its native buffer lives: pointers inside it stay valid in read.
+        private static T WithParam<T>(SafeMsgHandle message, int type, int index, Func<IntPtr, int, T> read)
         {
             int size = 0;
             if (!CryptMsgGetParam(message, type, index, IntPtr.Zero, ref size)) throw LastError("CryptMsgGetParam");
@@ -177,12 +178,17 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.FirmaDigital
             try
             {
                 if (!CryptMsgGetParam(message, type, index, buffer, ref size)) throw LastError("CryptMsgGetParam");
-                byte[] data = new byte[size];
-                Marshal.Copy(buffer, data, 0, size);
-                return data;
+                return read(buffer, size);
             }
             finally { Marshal.FreeHGlobal(buffer); }
         }
+
+        private static byte[] GetParam(SafeMsgHandle message, int type, int index) => WithParam(message, type, index, (buffer, size) =>
+        {
+            byte[] data = new byte[size];
+            Marshal.Copy(buffer, data, 0, size);
+            return data;
+        });
 
         private static int GetCount(SafeMsgHandle message, int type) => BitConverter.ToInt32(GetParam(message, type, 0), 0);
 
@@ -194,55 +200,51 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.FirmaDigital
             return certificates;
         }
 
-        /// <summary>The certificates of this user's store that the message's recipients name (issuer and serial number).</summary>
+        /// <summary>The certificates of the store that the message's recipient at the index names (issuer and serial number).</summary>
+        private static X509Certificate2Collection GetRecipientCerts(SafeMsgHandle message, X509Store store, int index) =>
+            WithParam(message, CMSG_RECIPIENT_INFO_PARAM, index, (buffer, _) =>
+            {
+                var head = Marshal.PtrToStructure<CERT_INFO_HEAD>(buffer);
+                byte[] serial = new byte[head.SerialNumber.cbData];
+                Marshal.Copy(head.SerialNumber.pbData, serial, 0, serial.Length);
+                Array.Reverse(serial);
+                return store.Certificates.Find(X509FindType.FindBySerialNumber, Convert.ToHexString(serial), false);
+            });
+
+        /// <summary>The certificates of this user's store that the message's recipients name.</summary>
         public static X509Certificate2Collection GetRecipientCerts(SafeMsgHandle message)
         {
             var recipients = new X509Certificate2Collection();
             using var store = new X509Store(StoreName.My, StoreLocation.CurrentUser);
             store.Open(OpenFlags.ReadOnly);
             int count = GetCount(message, CMSG_RECIPIENT_COUNT_PARAM);
-            for (int i = 0; i < count; i++)
-            {
-                byte[] info = GetParam(message, CMSG_RECIPIENT_INFO_PARAM, i);
-                var handle = GCHandle.Alloc(info, GCHandleType.Pinned);
-                try
-                {
-                    var head = Marshal.PtrToStructure<CERT_INFO_HEAD>(handle.AddrOfPinnedObject());
-                    byte[] serial = new byte[head.SerialNumber.cbData];
-                    Marshal.Copy(head.SerialNumber.pbData, serial, 0, serial.Length);
-                    Array.Reverse(serial);
-                    string serialHex = Convert.ToHexString(serial);
-                    recipients.AddRange(store.Certificates.Find(X509FindType.FindBySerialNumber, serialHex, false));
-                }
-                finally { handle.Free(); }
-            }
+            for (int i = 0; i < count; i++) recipients.AddRange(GetRecipientCerts(message, store, i));
             return recipients;
         }
 
         public static void CheckEnvelopeAlg(SafeMsgHandle message)
         {
-            byte[] data = GetParam(message, CMSG_ENVELOPE_ALGORITHM_PARAM, 0);
-            var handle = GCHandle.Alloc(data, GCHandleType.Pinned);
-            try
-            {
-                string? oid = Marshal.PtrToStructure<CRYPT_ALGORITHM_IDENTIFIER>(handle.AddrOfPinnedObject()).pszObjId;
-                if (oid != szOID_RSA_DES_EDE3_CBC && oid != szOID_RSA_RC2CBC) throw new Exception("CheckEnvelopeAlg error: Unsupported algorithm " + oid);
-            }
-            finally { handle.Free(); }
+            string? oid = WithParam(message, CMSG_ENVELOPE_ALGORITHM_PARAM, 0, (buffer, _) => Marshal.PtrToStructure<CRYPT_ALGORITHM_IDENTIFIER>(buffer).pszObjId);
+            if (oid != szOID_RSA_DES_EDE3_CBC && oid != szOID_RSA_RC2CBC) throw new Exception("CheckEnvelopeAlg error: Unsupported algorithm " + oid);
         }
 
-        /// <summary>Decrypts with the private key of the first recipient this user holds.</summary>
+        /// <summary>Decrypts with the private key of the first recipient this user holds, named by its index in the message.</summary>
         public static void Decrypt(SafeMsgHandle message)
         {
-            X509Certificate2Collection recipients = GetRecipientCerts(message);
-            for (int i = 0; i < recipients.Count; i++)
+            using var store = new X509Store(StoreName.My, StoreLocation.CurrentUser);
+            store.Open(OpenFlags.ReadOnly);
+            int count = GetCount(message, CMSG_RECIPIENT_COUNT_PARAM);
+            for (int i = 0; i < count; i++)
             {
-                if (!recipients[i].HasPrivateKey) continue;
-                if (!CryptAcquireCertificatePrivateKey(recipients[i].Handle, CRYPT_ACQUIRE_CACHE_FLAG, IntPtr.Zero, out IntPtr provider, out int keySpec, out _)) throw LastError("CryptAcquireCertificatePrivateKey");
-                var para = new CMSG_CTRL_DECRYPT_PARA { hCryptProv = provider, dwKeySpec = keySpec, dwRecipientIndex = i };
-                para.cbSize = Marshal.SizeOf(para);
-                if (!CryptMsgControl(message, 0, CMSG_CTRL_DECRYPT, ref para)) throw LastError("CryptMsgControl");
-                return;
+                foreach (X509Certificate2 certificate in GetRecipientCerts(message, store, i))
+                {
+                    if (!certificate.HasPrivateKey) continue;
+                    if (!CryptAcquireCertificatePrivateKey(certificate.Handle, CRYPT_ACQUIRE_CACHE_FLAG, IntPtr.Zero, out IntPtr provider, out int keySpec, out _)) throw LastError("CryptAcquireCertificatePrivateKey");
+                    var para = new CMSG_CTRL_DECRYPT_PARA { hCryptProv = provider, dwKeySpec = keySpec, dwRecipientIndex = i };
+                    para.cbSize = Marshal.SizeOf(para);
+                    if (!CryptMsgControl(message, 0, CMSG_CTRL_DECRYPT, ref para)) throw LastError("CryptMsgControl");
+                    return;
+                }
             }
             throw new Exception("Decrypt error: No recipient certificate with a private key");
         }
