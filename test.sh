@@ -3,8 +3,9 @@
 # net48 test assemblies run under Mono, net10.0 ones through dotnet test.
 set -u
 cd "$(dirname "$0")"
-# One X server for every test: windows, and the programs the tests start, need a display.
-if [ -z "${DISPLAY:-}" ]; then exec xvfb-run -a "$PWD/$(basename "$0")" "$@"; fi
+# One X server for every test: windows, and the programs the tests start, need a display. It does
+# not reset when its last client goes, so a program started then still finds it.
+if [ -z "${DISPLAY:-}" ]; then exec xvfb-run -a -s "-screen 0 1280x1024x24 -noreset" "$PWD/$(basename "$0")" "$@"; fi
 export MONO_IOMAP=all
 dotnet build Program.slnx -nologo -v q || { echo "0 passed, 1 failed"; exit 1; }
 results=$(mktemp -d)

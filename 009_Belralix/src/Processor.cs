@@ -667,15 +667,15 @@ namespace Belralix
             {
                 rpSigner.Result = false;
                 rpSigner.Errors.Add("Parametos invalidos, no se encontro uno o más parametros de entrada");
-                rstthread.Set();
                 ResponseRequest.Add(rpSigner);
+                rstthread.Set();
             }
             catch (Exception e)
             {
                 rpSigner.Result = false;
                 rpSigner.Errors.Add("Parametos invalidos, El valor de los parametros es invalido " + e.ToString());
-                rstthread.Set();
                 ResponseRequest.Add(rpSigner);
+                rstthread.Set();
             }
         }
        
@@ -755,15 +755,15 @@ namespace Belralix
             {
                 rpPrinter.Result = false;
                 rpPrinter.Errors.Add("Parametos invalidos, no se encontro uno o más parametros de entrada");
-                rstthread.Set();
                 ResponseRequest.Add(rpPrinter);
+                rstthread.Set();
             }
             catch (Exception e)
             {
                 rpPrinter.Result = false;
                 rpPrinter.Errors.Add("Parametos invalidos, El valor de los parametros es invalido "+e.ToString());
-                rstthread.Set();
                 ResponseRequest.Add(rpPrinter);
+                rstthread.Set();
             }
         }
         private void DocummentAcction(Object paramsx)
@@ -823,15 +823,15 @@ namespace Belralix
             {
                 rpDocumment.Result = false;
                 rpDocumment.Errors.Add("Parametos invalidos, no se encontro uno o más parametros de entrada");
-                rstthread.Set();
                 ResponseRequest.Add(rpDocumment);
+                rstthread.Set();
             }
             catch (Exception)
             {
                 rpDocumment.Result = false;
                 rpDocumment.Errors.Add("Parametos invalidos, El valor de los parametros es invalido");
-                rstthread.Set();
                 ResponseRequest.Add(rpDocumment);
+                rstthread.Set();
             }
         }
         #endregion
@@ -937,15 +937,15 @@ namespace Belralix
             {
                 rpFace.Result = false;
                 rpFace.Errors.Add("Parametos invalidos, no se encontro uno o más parametros de entrada");
-                rstthread.Set();
                 ResponseRequest.Add(rpFace);
+                rstthread.Set();
             }
             catch (Exception)
             {
                 rpFace.Result = false;
                 rpFace.Errors.Add("Parametos invalidos, El valor de los parametros es invalido");
-                rstthread.Set();
                 ResponseRequest.Add(rpFace);
+                rstthread.Set();
             }
         }
         #endregion
@@ -1054,15 +1054,15 @@ namespace Belralix
             {
                 rpVoice.Result = false;
                 rpVoice.Errors.Add("Parametos invalidos, no se encontro uno o más parametros de entrada");
-                rstthread.Set();
                 ResponseRequest.Add(rpVoice);
+                rstthread.Set();
             }
             catch (Exception)
             {
                 rpVoice.Result = false;
                 rpVoice.Errors.Add("Parametos invalidos, El valor de los parametros es invalido");
-                rstthread.Set();
                 ResponseRequest.Add(rpVoice);
+                rstthread.Set();
             }
         }
         #endregion
@@ -1151,15 +1151,15 @@ namespace Belralix
             {
                 rpFile.Result = false;
                 rpFile.Errors.Add("Parametos invalidos, no se encontro uno o más parametros de entrada");
-                rstthread.Set();
                 ResponseRequest.Add(rpFile);
+                rstthread.Set();
             }
             catch (Exception)
             {
                 rpFile.Result = false;
                 rpFile.Errors.Add("Parametos invalidos, El valor de los parametros es invalido");
-                rstthread.Set();
                 ResponseRequest.Add(rpFile);
+                rstthread.Set();
             }
         }
         #endregion
@@ -1419,6 +1419,16 @@ namespace Belralix
                             }
                             #endregion
                         }
+                        else
+                        {
+                            // No reader: a check says so, a capture gives the error, as the other readers do.
+                            MethodRequest = Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETDEVICES ? Commons.METHOD.GETDEVICES : Commons.METHOD.IDENTIFY;
+                            rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.FINGERREAD, State = false });
+                            rpFinger.Result = false;
+                            rpFinger.Errors.Add("No se encontró ningun dispositivo de captura de huella Conectado");
+                            ResponseRequest.Add(rpFinger);
+                            rstthread.Set();
+                        }
                         break;
                     case Commons.FINGER_DEV.SECUGEN:
                         {
@@ -1564,6 +1574,7 @@ namespace Belralix
                 rpFinger.Result = false;
                 rpFinger.Errors.Add("Parametos invalidos, no se encontro uno o más parametros de entrada");
                 Console.WriteLine(e.ToString());
+                ResponseRequest.Add(rpFinger);
                 rstthread.Set();
             }
             catch (Exception e)
@@ -1571,6 +1582,7 @@ namespace Belralix
                 rpFinger.Result = false;
                 rpFinger.Errors.Add("Parametos invalidos, El valor de los parametros es invalido ");
                 Console.WriteLine(e.ToString());
+                ResponseRequest.Add(rpFinger);
                 rstthread.Set();
             }
         }
@@ -1731,12 +1743,14 @@ namespace Belralix
             {
                 rpIris.Result = false;
                 rpIris.Errors.Add("Parametos invalidos, no se encontro uno o más parametros de entrada");
+                ResponseRequest.Add(rpIris);
                 rstthread.Set();
             }
             catch (Exception )
             {
                 rpIris.Result = false;
                 rpIris.Errors.Add("Parametos invalidos, El valor de los parametros es invalido");
+                ResponseRequest.Add(rpIris);
                 rstthread.Set();
             }
         }
@@ -1791,12 +1805,14 @@ namespace Belralix
             {
                 rpCodebar.Result = false;
                 rpCodebar.Errors.Add("Parametos invalidos, no se encontro uno o más parametros de entrada");
+                ResponseRequest.Add(rpCodebar);
                 rstthread.Set();
             }
             catch (Exception )
             {
                 rpCodebar.Result = false;
                 rpCodebar.Errors.Add("Parametos invalidos, El valor de los parametros es invalido");
+                ResponseRequest.Add(rpCodebar);
                 rstthread.Set();
             }
         }

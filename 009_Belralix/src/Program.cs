@@ -7,7 +7,8 @@ namespace Belralix
 {
     /// <summary>
     /// The service's host: listens on the prefix of its settings and hands every request to the
-    /// processor on a thread of its own, so that a reset can arrive while a capture waits.
+    /// processor on a thread of its own. The processor keeps one request at a time, so requests are
+    /// served one after another; only a reset (Method=-1) comes in while a capture waits.
     /// </summary>
     public static class Program
     {
@@ -24,7 +25,8 @@ namespace Belralix
             while (true)
             {
                 HttpListenerContext context = listener.GetContext();
-                new Thread(() => processor._ProcessRequest(ref context)).Start();
+                if (context.Request.QueryString["Method"] == "-1") new Thread(() => processor._ProcessRequest(ref context)).Start();
+                else new Thread(() => { lock (processor) processor._ProcessRequest(ref context); }).Start();
             }
         }
     }

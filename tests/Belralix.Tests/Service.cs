@@ -33,9 +33,12 @@ public class Service : IDisposable
   <add key=""SerialCOM"" value=""/dev/ttyNONE"" /><add key=""IrisScore"" value=""10"" /><add key=""IrisArea"" value=""10"" />
   <add key=""Prefix"" value=""https://+:{Port}/"" /><add key=""MFDatabase"" value=""MFEnterprise.db"" />
 </appSettings></configuration>");
-        Certificate(Port);
+        Certificate(Path.Combine(Home, ".config", ".mono", "httplistener"), Port);
         var start = new ProcessStartInfo("mono", "Belralix.exe") { WorkingDirectory = Home, UseShellExecute = false, RedirectStandardOutput = true, RedirectStandardError = true };
         start.EnvironmentVariables["BIOMETRIZE_DEVICES"] = Devices;
+        // A home of its own: the certificate served is this test's, and the user's stays as it is.
+        start.EnvironmentVariables["HOME"] = Home;
+        start.EnvironmentVariables.Remove("XDG_CONFIG_HOME");
         start.EnvironmentVariables["MONO_IOMAP"] = "all";
         Process = Process.Start(start);
         Process.OutputDataReceived += (s, e) => Log(e.Data);
@@ -43,11 +46,12 @@ public class Service : IDisposable
         Process.ErrorDataReceived += (s, e) => Log(e.Data);
         Process.BeginErrorReadLine();
         ServicePointManager.ServerCertificateValidationCallback = (sender, certificate, chain, errors) => true;
-        for (int i = 0; i < 100; i++)
+        for (int i = 0; i < 100 && !Process.HasExited; i++)
         {
             try { Get(""); return; } catch (WebException) { Thread.Sleep(200); }
         }
         string log = Path.Combine(Home, "service.log");
+        if (!Process.HasExited) Process.Kill();
         throw new InvalidOperationException("The service did not start. " + (Process.HasExited ? "It exited: " : "") + (File.Exists(log) ? File.ReadAllText(log) : ""));
     }
 
@@ -75,9 +79,8 @@ public class Service : IDisposable
     }
 
     // The certificate Mono's HttpListener serves on the port, as the start script makes it.
-    private static void Certificate(int port)
+    private static void Certificate(string dir, int port)
     {
-        string dir = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), ".config", ".mono", "httplistener");
         Directory.CreateDirectory(dir);
         string key = Path.Combine(dir, port + ".pem");
         Run("openssl", $"req -x509 -newkey rsa:2048 -nodes -days 2 -subj /CN=localhost -keyout \"{key}\" -out \"{key}.crt\"");

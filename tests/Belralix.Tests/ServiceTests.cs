@@ -37,6 +37,40 @@ public class ServiceTests : IClassFixture<Service>
     }
 
     [Fact]
+    public void ErrorsOfTheFingerIrisAndBarcodeActions_AreAnswered()
+    {
+        const string common = "RESOLUTION=0&Ruta=&Wait=1&wait_with_code=1&JSONFORMAT=1";
+        string missing = "Parametos invalidos, no se encontro uno o más parametros de entrada", invalid = "Parametos invalidos, El valor de los parametros es invalido";
+        Assert.Contains(missing, service.Get("Method=3&Device=2&usedev=0&" + common));
+        Assert.Contains(missing, service.Get("Method=3&Device=3&usedev=0&" + common));
+        Assert.Contains(invalid, service.Get("Method=3&Device=2&usedev=x&TimeOut=1&" + common));
+        Assert.Contains(missing, service.Get("Method=1&Device=1&usedev=0&" + common));
+    }
+
+    [Fact]
+    public void ACheckDuringACapture_WaitsItsTurn_AndBothAreAnswered()
+    {
+        string sensor = Path.Combine(service.Reader("secugen", "SG-1"), "finger.bmp");
+        File.Delete(sensor);
+        var later = DevicesFolder.FingerLater(sensor, 6, 3000);
+        var capture = Task.Run(() => Only(Capture, Finger, 4, ("EXTRACTTEMPLATE", "1"), ("TEMPLATELIB", "2")));
+        Thread.Sleep(1000);
+        var check = Only(Check, Barcode, 0);
+        Assert.True(capture.Wait(60000));
+        later.Join();
+        Assert.True((bool)capture.Result["Result"], string.Join(";", Errors(capture.Result)));
+        Assert.False((bool)check["State"]);
+    }
+
+    // The user's certificate for the port is not the test's (start.sh serves the user's).
+    [Fact]
+    public void TheUsersServiceCertificate_IsLeftAlone()
+    {
+        string users = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.UserProfile), ".config", ".mono", "httplistener");
+        Assert.False(File.Exists(Path.Combine(users, service.Port + ".cer")));
+    }
+
+    [Fact]
     public void TorvinixReader_EnrolsThenVerifiesTheSameFinger()
     {
         string sensor = Path.Combine(service.Reader("torvinix", "TV-1"), "finger.bmp");
@@ -77,8 +111,16 @@ public class ServiceTests : IClassFixture<Service>
         Assert.True((bool)Only(Check, Finger, 1)["State"]);
         DevicesFolder.Finger(sensor, 3);
         var captured = Only(Capture, Finger, 1);
-        Assert.True((bool)captured["Result"]);
+        Assert.True((bool)captured["Result"], string.Join(";", Errors(captured)));
         Assert.Equal("BM", Encoding.ASCII.GetString(FirstFinger(captured), 0, 2));
+    }
+
+    [Fact]
+    public void FutronicReader_WithNoReader_SaysSo()
+    {
+        if (Directory.Exists(Path.Combine(service.Devices, "futronic"))) Directory.Delete(Path.Combine(service.Devices, "futronic"), true);
+        Assert.False((bool)Only(Check, Finger, 1)["State"]);
+        Assert.Equal(new[] { "No se encontró ningun dispositivo de captura de huella Conectado" }, Errors(Only(Capture, Finger, 1)));
     }
 
     [Fact]
