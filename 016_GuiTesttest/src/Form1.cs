@@ -119,7 +119,7 @@ namespace BiometrizeUI
             String[] ports = SerialPort.GetPortNames();
             foreach (String port in ports)
             {
-                String nPuerto = port.Substring(port.LastIndexOf("M") + 1);
+                String nPuerto = port.Substring(port.TrimEnd("0123456789".ToCharArray()).Length);
                 int res = -1;
                 bool result = Int32.TryParse(nPuerto, out res);
                 if (result)

@@ -263,8 +263,8 @@ namespace CaltaRen
             input = input.Replace("{", "");
             input = input.Replace("}", "");
             input = input.Replace(">", "");
-            int int32 = Convert.ToInt16(input);
-            var digits = GetDigits(int32).ToList();
+            // One flag a character: a leading 0 is a flag of its own.
+            var digits = input.Select(c => (int)char.GetNumericValue(c)).ToList();
             return (digits);
         }
         private IEnumerable<int> GetDigits(int input)

@@ -46,12 +46,13 @@ public class ScreenTests : DevicesFolder
         Assert.Equal(new object[] { "320 x 240", "160 x 120" }, resolutions.Items.Cast<object>());
         resolutions.SelectedIndex = 1;
         Screen.Click(form, "btn_SaveConfig_Click");
+        // This machine's serial ports are listed (Mono names them /dev/ttyS0 and the like).
         var ports = Screen.Get<ComboBox>(form, "combo_barCode");
-        ports.Items.Add("/dev/ttyUSB0");
+        Assert.Equal(System.IO.Ports.SerialPort.GetPortNames(), ports.Items.Cast<string>());
         ports.SelectedIndex = 0;
         Screen.Click(form, "btn_saveFingerPReader_Click");
         Screen.Get<AForge.Controls.VideoSourcePlayer>(form, "videoCamConf").Stop();
-        Assert.Equal(new[] { "Camera: 0,1;", "SignPad: 0;", "Barcode: /dev/ttyUSB0;" }, File.ReadAllLines(config));
+        Assert.Equal(new[] { "Camera: 0,1;", "SignPad: 0;", $"Barcode: {ports.Items[0]};" }, File.ReadAllLines(config));
     }
 
     [Fact]
@@ -146,17 +147,18 @@ public class LicenceTests
     [Fact]
     public void TheConsoleAsksItsQuestions_AndEndsAtTheLicenceMessage()
     {
-        // The program's C:\temp\ path lands below its working directory.
         string dir = Path.Combine(Path.GetTempPath(), "console" + Guid.NewGuid().ToString("N"));
-        Directory.CreateDirectory(Path.Combine(dir, "C:", "temp"));
-        var start = new ProcessStartInfo("mono", "\"" + Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BiometrizeCaptureToolConfig.exe") + "\"")
+        Directory.CreateDirectory(dir);
+        string program = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "BiometrizeCaptureToolConfig.exe");
+        var start = new ProcessStartInfo("mono", "\"" + program + "\"")
         {
             WorkingDirectory = dir, UseShellExecute = false, RedirectStandardInput = true, RedirectStandardOutput = true,
         };
-        start.EnvironmentVariables["MONO_IOMAP"] = "all";
+        start.EnvironmentVariables.Remove("MONO_IOMAP"); // run as the README runs it
         using (var console = Process.Start(start))
         {
-            console.StandardInput.Write("1\n1\n1\n1\n");
+            // No barcode reader: the leading 0 is an answer of its own.
+            console.StandardInput.Write("0\n1\n1\n1\n");
             console.StandardInput.Flush();
             // First it says that the config file is missing, then makes it.
             Thread.Sleep(4000);
@@ -173,6 +175,9 @@ public class LicenceTests
             Assert.True(console.WaitForExit(10000));
             Assert.NotEqual(0, console.ExitCode);
         }
+        // The file the console made is the one its screen reads (Mono keeps the backslash path as a file name in the working directory).
+        string config = System.Configuration.ConfigurationManager.OpenExeConfiguration(program).AppSettings.Settings["config"].Value;
+        Assert.Contains(Path.Combine(dir, config), Directory.GetFiles(dir));
         Directory.Delete(dir, true);
     }
 }
