@@ -4,7 +4,7 @@ using System.Drawing.Imaging;
 using System.IO;
 using System.Threading;
 
-// Test helper: finger images for the reader stand-ins, and a devices folder per test.
+// Test helper: finger and eye images for the reader stand-ins, and a devices folder per test.
 public class DevicesFolder : IDisposable
 {
     public readonly string Root = Path.Combine(Path.GetTempPath(), "dev" + Guid.NewGuid().ToString("N"));
@@ -35,6 +35,28 @@ public class DevicesFolder : IDisposable
                     bmp.SetPixel(x, y, Color.FromArgb(v, v, v));
                 }
             bmp.Save(file, ImageFormat.Bmp);
+        }
+    }
+
+    // An eye: white round an iris whose texture (grey patches) the person number sets, and a dark pupil.
+    public static void Eye(string file, int person, int width = 320, int height = 240)
+    {
+        var random = new Random(person);
+        var texture = new int[8, 48];
+        for (int r = 0; r < 8; r++)
+            for (int a = 0; a < 48; a++) texture[r, a] = random.Next(60, 170);
+        int pupil = height / 10, iris = height / 3;
+        using (var bmp = new Bitmap(width, height))
+        {
+            for (int y = 0; y < height; y++)
+                for (int x = 0; x < width; x++)
+                {
+                    double d = Math.Sqrt((x - width / 2) * (x - width / 2) + (y - height / 2) * (y - height / 2));
+                    int sector = (int)((Math.Atan2(y - height / 2, x - width / 2) + Math.PI) / (2 * Math.PI) * 48) % 48;
+                    int v = d < pupil ? 20 : d < iris ? texture[(int)((d - pupil) * 8 / (iris - pupil)), sector] : 225;
+                    bmp.SetPixel(x, y, Color.FromArgb(v, v, v));
+                }
+            bmp.Save(file, ImageFormat.Png);
         }
     }
 

@@ -194,7 +194,8 @@ namespace Norratix.VoiceReader
             int MinimumSamplingRate = _Capture.AudioCaps.MinimumSamplingRate;
             int MaximumSamplingRate = _Capture.AudioCaps.MaximumSamplingRate;
 
-         
+            // The rates of this device only.
+            AudioFrecuencySample = new List<resolutionsvoice>();
 
             for (int i = 0; i < availableSamplerates.Count; i++)
             {

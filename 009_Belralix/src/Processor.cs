@@ -1010,7 +1010,7 @@ namespace Belralix
                     {
                         ListDev.Add(new Device() { Id = item.Id, Nombre = item.Nombre });
                     }
-                    rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.CAM, State = estate, ListDev = ListDev });
+                    rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.VOICE, State = estate, ListDev = ListDev });
                 }
                 if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETRESOLUTION)
                 {

@@ -325,6 +325,8 @@ namespace Calrilix.FingerReader
             {
                 UFS_STATUS retvKK = UFS_STATUS.ERR_GENERAL;
                 retvKK = ScannerManager.Init();
+                // Initialized before: the list is refreshed, as init() does, so it holds the readers there are now.
+                if (retvKK == UFS_STATUS.ERR_SCANAPI_ALREADY_INITIALIZED) ScannerManager.Update();
                 if (ScannerManager.Scanners.Count > 0 )
                 {
                     Scanner = ScannerManager.Scanners[0];

@@ -159,7 +159,8 @@ namespace Calrilix.Printer
         {
             if (image != null)
             {
-                e.Graphics.DrawImage(image ,0, 0);
+                // At its size in inches (the page's units are hundredths of an inch), as Windows draws it.
+                e.Graphics.DrawImage(image, 0, 0, image.Width * 100f / image.HorizontalResolution, image.Height * 100f / image.VerticalResolution);
             }
             // Set even when no image was loaded, so the caller waits for exactly one page and is
             // then released.

@@ -1,9 +1,9 @@
 // Stand-in for the Iddk2000DotNet iris camera SDK (a device). A camera is a folder
 // $BIOMETRIZE_DEVICES/iris/<name>/; the eyes it sees are the images right.* and left.* in it. A
 // capture finishes once the eyes asked for are there and is aborted by StopCapture otherwise.
-// Quality (contrast and usable area), the template (an iris code: one bit per cell of a 16 x 16
-// grid, set where the cell is brighter than the eye's mean) and the distance of a comparison (the
-// share of differing bits) are computed from the images.
+// Quality (contrast and usable area), the template (an iris code of the ring around the pupil, see
+// IrisCode) and the distance of a comparison (the share of differing bits, scaled so that 0.32 of
+// them, the usual decision point for iris codes, is 0.5) are computed from the images.
 using System;
 using System.Collections.Generic;
 using System.Drawing;
@@ -218,28 +218,47 @@ namespace Iddk2000DotNet
             for (int i = 0; i < code.Length; i++)
                 for (int bit = 0; bit < 8; bit++)
                     if (((code[i] ^ template.Data[i]) >> bit & 1) == 1) differing++;
-            distance = differing / (code.Length * 8f);
+            distance = differing / (code.Length * 8f) * 0.5f / 0.32f;
             return IddkResult.IDDKE_ERROR_SUCCESS;
         }
 
         private byte[] Code()
         {
             var code = new List<byte>();
-            foreach (IddkImage eye in eyes.Where(e => e != null))
-            {
-                double mean = eye.ImageData.Average(b => (double)b);
-                var bits = new byte[32];
-                for (int cell = 0; cell < 256; cell++)
-                {
-                    int cx = cell % 16, cy = cell / 16, w = Math.Max(1, eye.ImageWidth / 16), h = Math.Max(1, eye.ImageHeight / 16);
-                    double sum = 0; int n = 0;
-                    for (int y = cy * h; y < Math.Min(eye.ImageHeight, (cy + 1) * h); y++)
-                        for (int x = cx * w; x < Math.Min(eye.ImageWidth, (cx + 1) * w); x++) { sum += eye.ImageData[y * eye.ImageWidth + x]; n++; }
-                    if (n > 0 && sum / n > mean) bits[cell / 8] |= (byte)(1 << (cell % 8));
-                }
-                code.AddRange(bits);
-            }
+            foreach (IddkImage eye in eyes.Where(e => e != null)) code.AddRange(IrisCode(eye));
             return code.ToArray();
+        }
+
+        // The iris texture: the ring from 1.2 to 2 pupil radii round the pupil (the eye's darkest
+        // part), cut into 8 rings of 32 cells; a bit is set where a cell is brighter than the next
+        // one round its ring. 32 bytes an eye.
+        private static byte[] IrisCode(IddkImage eye)
+        {
+            byte[] data = eye.ImageData;
+            int width = eye.ImageWidth, min = data.Min(), max = data.Max(), dark = 0;
+            double sx = 0, sy = 0;
+            for (int i = 0; i < data.Length; i++)
+                if (data[i] <= min + (max - min) / 10) { sx += i % width; sy += i / width; dark++; }
+            double cx = sx / dark, cy = sy / dark, pupil = Math.Max(1, Math.Sqrt(dark / Math.PI));
+            var sum = new double[8, 32];
+            var count = new int[8, 32];
+            for (int i = 0; i < data.Length; i++)
+            {
+                double dx = i % width - cx, dy = i / width - cy, r = Math.Sqrt(dx * dx + dy * dy) / pupil;
+                if (r < 1.2 || r >= 2) continue;
+                int ring = (int)((r - 1.2) / 0.8 * 8), cell = (int)((Math.Atan2(dy, dx) + Math.PI) / (2 * Math.PI) * 32) % 32;
+                sum[ring, cell] += data[i];
+                count[ring, cell]++;
+            }
+            var bits = new byte[32];
+            for (int ring = 0; ring < 8; ring++)
+                for (int cell = 0; cell < 32; cell++)
+                {
+                    int next = (cell + 1) % 32;
+                    double here = count[ring, cell] > 0 ? sum[ring, cell] / count[ring, cell] : 0, there = count[ring, next] > 0 ? sum[ring, next] / count[ring, next] : 0;
+                    if (here > there) bits[ring * 4 + cell / 8] |= (byte)(1 << (cell % 8));
+                }
+            return bits;
         }
     }
 }

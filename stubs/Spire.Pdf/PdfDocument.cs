@@ -41,7 +41,9 @@ namespace Spire.Pdf
             }
             byte[] png = File.ReadAllBytes(output + ".png");
             File.Delete(output + ".png");
-            return new Bitmap(new MemoryStream(png));
+            var page = new Bitmap(new MemoryStream(png));
+            page.SetResolution(dpiX, dpiY);
+            return page;
         }
     }
 }

@@ -116,6 +116,18 @@ public class ServiceTests : IClassFixture<Service>
     }
 
     [Fact]
+    public void TorvinixReader_CheckSaysWhetherAReaderIsThereNow()
+    {
+        string readers = Path.Combine(service.Devices, "torvinix");
+        if (Directory.Exists(readers)) Directory.Delete(readers, true);
+        Assert.False((bool)Only(Check, Finger, 0)["State"]);
+        service.Reader("torvinix", "TV-2");
+        Assert.True((bool)Only(Check, Finger, 0)["State"]);
+        Directory.Delete(readers, true);
+        Assert.False((bool)Only(Check, Finger, 0)["State"]);
+    }
+
+    [Fact]
     public void FutronicReader_WithNoReader_SaysSo()
     {
         if (Directory.Exists(Path.Combine(service.Devices, "futronic"))) Directory.Delete(Path.Combine(service.Devices, "futronic"), true);
@@ -142,26 +154,12 @@ public class ServiceTests : IClassFixture<Service>
         Assert.False(string.IsNullOrEmpty((string)captured["FingerTemplate"]));
     }
 
-    private static void Eye(string file, int stripes)
-    {
-        using (var bmp = new Bitmap(64, 48))
-        {
-            for (int y = 0; y < 48; y++)
-                for (int x = 0; x < 64; x++)
-                {
-                    int v = (stripes > 0 ? x / stripes : y / -stripes) % 2 == 0 ? 40 : 210;
-                    bmp.SetPixel(x, y, Color.FromArgb(v, v, v));
-                }
-            bmp.Save(file, ImageFormat.Png);
-        }
-    }
-
     [Fact]
     public void IrisCamera_EnrolsBothEyes_AndVerifiesThemAgainstATemplate()
     {
         string dir = service.Reader("iris", "IRIS-1");
-        Eye(Path.Combine(dir, "right.png"), 4);
-        Eye(Path.Combine(dir, "left.png"), 6);
+        DevicesFolder.Eye(Path.Combine(dir, "right.png"), 1);
+        DevicesFolder.Eye(Path.Combine(dir, "left.png"), 2);
         Assert.True((bool)Only(Check, Iris, 0)["State"]);
         var enrolled = Only(Enroll, Iris, 0);
         Assert.True((bool)enrolled["Result"], string.Join(";", Errors(enrolled)));
@@ -170,8 +168,8 @@ public class ServiceTests : IClassFixture<Service>
 
         byte[] template = IrisTemplate("IRIS-1");
         Assert.True((bool)Only(Verify, Iris, 0, ("IrisTemplate", Convert.ToBase64String(template)))["Result"]);
-        Eye(Path.Combine(dir, "right.png"), -5);
-        Eye(Path.Combine(dir, "left.png"), -7);
+        DevicesFolder.Eye(Path.Combine(dir, "right.png"), 3);
+        DevicesFolder.Eye(Path.Combine(dir, "left.png"), 4);
         Assert.False((bool)Only(Verify, Iris, 0, ("IrisTemplate", Convert.ToBase64String(template)))["Result"]);
     }
 
@@ -229,8 +227,12 @@ public class ServiceTests : IClassFixture<Service>
     [Fact]
     public void Microphone_IsListed_GivesItsRates_AndRecordsASample()
     {
-        Assert.Equal("Mic A", ((Dictionary<string, object>)Arr(Only(Check, Voice, 0)["ListDev"])[0])["Nombre"]);
-        Assert.Equal("8 kHz", ((Dictionary<string, object>)Arr(Only(Resolutions, Voice, 0)["Resolutions"])[0])["Nombre"]);
+        var list = Only(Check, Voice, 0);
+        Assert.Equal(Voice, list["Device"]);
+        Assert.Equal("Mic A", ((Dictionary<string, object>)Arr(list["ListDev"])[0])["Nombre"]);
+        // Asked again, the rates are the microphone's own, not added to the last answer's.
+        for (int i = 0; i < 2; i++)
+            Assert.Equal(new object[] { "8 kHz" }, Arr(Only(Resolutions, Voice, 0)["Resolutions"]).Cast<Dictionary<string, object>>().Select(r => r["Nombre"]));
         var sample = Only(Capture, Voice, 0, ("RESOLUTION", "0"));
         Assert.True((bool)sample["Result"]);
         Assert.Equal("RIFF", Encoding.ASCII.GetString(Convert.FromBase64String((string)sample["SampleVoicebs64"]), 0, 4));

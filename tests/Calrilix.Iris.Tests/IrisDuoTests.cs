@@ -17,22 +17,19 @@ public class IrisDuoTests : IDisposable
 
     public void Dispose() { Directory.Delete(devices, true); }
 
-    // Eyes drawn as stripes; seed changes their direction and width.
-    private string Camera(string name, int seed, bool flat = false)
+    // The eyes of a person (right and left differ), or a flat grey.
+    private string Camera(string name, int person, bool flat = false)
     {
         string dir = Path.Combine(devices, "iris", name);
         Directory.CreateDirectory(dir);
         foreach (string eye in new[] { "right", "left" })
-            using (var bmp = new Bitmap(640, 480))
-            {
-                for (int y = 0; y < 480; y++)
-                    for (int x = 0; x < 640; x++)
-                    {
-                        int v = flat ? 128 : ((seed % 2 == 0 ? x : y) / (20 + seed * 7) % 2 == 0 ? 40 : 210);
-                        bmp.SetPixel(x, y, Color.FromArgb(v, v, v));
-                    }
-                bmp.Save(Path.Combine(dir, eye + ".png"), ImageFormat.Png);
-            }
+            if (flat)
+                using (var bmp = new Bitmap(640, 480))
+                {
+                    using (var g = Graphics.FromImage(bmp)) g.Clear(Color.FromArgb(128, 128, 128));
+                    bmp.Save(Path.Combine(dir, eye + ".png"), ImageFormat.Png);
+                }
+            else DevicesFolder.Eye(Path.Combine(dir, eye + ".png"), person * 2 + (eye == "left" ? 1 : 0), 640, 480);
         return dir;
     }
 
@@ -87,16 +84,20 @@ public class IrisDuoTests : IDisposable
     public void Verification_MatchesTheSameEyesOnly()
     {
         Camera("IRIS-1", 0);
-        Camera("IRIS-2", 1);
-        byte[] same = TemplateOf("IRIS-1"), other = TemplateOf("IRIS-2");
+        byte[] same = TemplateOf("IRIS-1");
         var iris = new CalrilixIrisDuo(10, 10);
         iris.init(out var errors);
         Assert.True(iris.Verification(Both, same, out errors, out var quality));
         Assert.Empty(errors);
         Assert.Equal(2, quality.Count);
-        iris.init(out errors);
-        Assert.False(iris.Verification(Both, other, out errors, out _));
-        Assert.Empty(errors);
+        // Other people's eyes share the layout (dark pupil, white round the iris), not the iris.
+        for (int person = 1; person <= 6; person++)
+        {
+            Camera("IRIS-2", person);
+            iris.init(out errors);
+            Assert.False(iris.Verification(Both, TemplateOf("IRIS-2"), out errors, out _), "person " + person);
+            Assert.Empty(errors);
+        }
     }
 
     [Fact]

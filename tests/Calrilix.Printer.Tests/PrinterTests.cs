@@ -32,24 +32,67 @@ public class PrinterTests
         Assert.Equal("Printer device not found", Assert.Throws<IOException>(() => printer.print(new byte[] { 1 }, DefaultPrinter.DocumentType.PNG, 99)).Message);
     }
 
+    // The last job's page as cups-pdf wrote it, rendered at 20 dpi: a pixel is 1/20 inch.
+    private static Bitmap PrintedPage()
+    {
+        string job = Directory.GetFiles(Output).OrderBy(File.GetLastWriteTime).Last(), png = Path.GetTempFileName();
+        for (int i = 0; i < 50 && !File.Exists(png + ".png"); i++) // until cups-pdf has written the whole job
+        {
+            Thread.Sleep(200);
+            using (var p = Process.Start(new ProcessStartInfo("pdftoppm", $"-r 20 -png -singlefile \"{job}\" \"{png}\"") { UseShellExecute = false, RedirectStandardError = true }))
+                p.WaitForExit();
+        }
+        var page = new Bitmap(new MemoryStream(File.ReadAllBytes(png + ".png")));
+        File.Delete(png + ".png");
+        return page;
+    }
+
+    // Printing may shift a colour a little.
+    private static void Near(Color expected, Color pixel) => Assert.True(Math.Abs(expected.R - pixel.R) + Math.Abs(expected.G - pixel.G) + Math.Abs(expected.B - pixel.B) < 60, $"{expected} expected, {pixel} printed");
+
+    // A one-page Letter PDF with a red square from 3 to 5 inches across and 4 to 6 inches down.
+    private static byte[] SquarePdf()
+    {
+        string content = "1 0 0 rg 216 360 144 144 re f";
+        string[] objects = { "<< /Type /Catalog /Pages 2 0 R >>", "<< /Type /Pages /Kids [3 0 R] /Count 1 >>",
+            "<< /Type /Page /Parent 2 0 R /MediaBox [0 0 612 792] /Contents 4 0 R >>", $"<< /Length {content.Length} >>\nstream\n{content}\nendstream" };
+        var pdf = new System.Text.StringBuilder("%PDF-1.4\n");
+        var offsets = new int[objects.Length];
+        for (int i = 0; i < objects.Length; i++) { offsets[i] = pdf.Length; pdf.Append($"{i + 1} 0 obj\n{objects[i]}\nendobj\n"); }
+        int xref = pdf.Length;
+        pdf.Append($"xref\n0 {objects.Length + 1}\n0000000000 65535 f \n");
+        foreach (int offset in offsets) pdf.Append($"{offset:D10} 00000 n \n");
+        pdf.Append($"trailer\n<< /Size {objects.Length + 1} /Root 1 0 R >>\nstartxref\n{xref}\n%%EOF\n");
+        return System.Text.Encoding.ASCII.GetBytes(pdf.ToString());
+    }
+
     [Fact]
-    public void AnImageAndAPdfArePrintedToTheQueue()
+    public void AnImageAndAPdfArePrintedAtTheirSize()
     {
         var printer = new DefaultPrinter(Path.GetTempPath() + "/");
-        using (var bmp = new Bitmap(120, 60))
+        using (var bmp = new Bitmap(192, 96))
         using (var ms = new MemoryStream())
         {
             using (var g = Graphics.FromImage(bmp)) g.Clear(Color.Blue);
+            bmp.SetResolution(96, 96);
             bmp.Save(ms, ImageFormat.Png);
             int before = Jobs();
             printer.print(ms.ToArray(), DefaultPrinter.DocumentType.PNG, -1);
             WaitForJob(before);
         }
-        string pdf = Directory.GetFiles(Output).OrderBy(File.GetLastWriteTime).Last();
+        // 2 by 1 inches at the page's top left corner.
+        using (var page = PrintedPage())
+        {
+            Near(Color.Blue, page.GetPixel(30, 15));
+            Near(Color.White, page.GetPixel(50, 30));
+        }
         int count = Jobs();
-        printer.print(File.ReadAllBytes(pdf), DefaultPrinter.DocumentType.PDF, -1);
+        printer.print(SquarePdf(), DefaultPrinter.DocumentType.PDF, -1);
         WaitForJob(count);
-        using (var page = Image.FromFile(Path.GetTempPath() + "/test.bmp"))
-            Assert.True(page.Width > 1000, "the PDF page is rendered at 500 dpi");
+        using (var page = PrintedPage())
+        {
+            Near(Color.Red, page.GetPixel(80, 100));
+            Near(Color.White, page.GetPixel(40, 60));
+        }
     }
 }
