@@ -10,7 +10,6 @@
 ' program whose database it serves (same MFDatabase setting).
 Imports System.IO
 Imports System.Threading
-Imports AxZKFPEngXControl
 Imports Calrilix.DataAccess.DbStructure
 Imports Calrilix.ReaderRequest
 Imports Calrilix.SecureID.Request
@@ -29,12 +28,6 @@ Public Module MFServers
             Thread.Sleep(500)
         End While
     End Sub
-
-    Public Function Start() As Thread
-        Dim worker As New Thread(AddressOf Serve) With {.IsBackground = True}
-        worker.Start()
-        Return worker
-    End Function
 
     Public Sub ServeOnce()
         ServeTerminals()
@@ -59,11 +52,7 @@ Public Module MFServers
 
     ''' <summary>The ZK template of an image file, or Nothing when it holds no finger.</summary>
     Private Function TemplateOf(ByVal imageFile As String) As String
-        Dim engine As New AxZKFPEngX
-        Dim template As String = ""
-        If Not engine.AddImageFile(imageFile, 500) Then Return Nothing
-        engine.GenRegTemplateAsStringFromFile(imageFile, 500, template)
-        Return template
+        Return ZKFPEngXControl.ZKFPEngX.TemplateOf(imageFile)
     End Function
 
     Private Function TemplateOf(ByVal image As Byte()) As String

@@ -85,6 +85,17 @@ Namespace ZKFPEngXControl
             End Try
         End Function
 
+        ''' <summary>
+        ''' The template of a finger image file, or Nothing when it holds no finger: what the control's
+        ''' AddImageFile and GenRegTemplateAsStringFromFile give, without a control (and a display).
+        ''' </summary>
+        Public Shared Function TemplateOf(ByVal fileName As String) As String
+            Dim width, height As Integer
+            Dim gray As Byte() = ReadGray(fileName, width, height)
+            If gray Is Nothing OrElse Contrast(gray) < 10 Then Return Nothing
+            Return Convert.ToBase64String(Code(gray, width, height))
+        End Function
+
         Friend Shared Function Contrast(ByVal gray As Byte()) As Double
             Dim mean As Double = gray.Average(Function(b) CDbl(b))
             Return Math.Sqrt(gray.Average(Function(b) (b - mean) * (b - mean)))

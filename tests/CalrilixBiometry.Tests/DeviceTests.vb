@@ -4,24 +4,41 @@ Imports Calrilix.DataAccess.DbStructure
 Imports Calrilix.Fingers
 Imports Xunit
 
-Public Class DeviceTests
+' The MF servers as the README starts them: "mono MFServers.exe" beside the program, with the
+' program's settings, and no display.
+Public Class MFServersProcess
     Implements IDisposable
 
-    Private Shared ReadOnly Servers As Threading.Thread = StartServers()
-    Private ReadOnly m_devices As String = Path.Combine(Path.GetTempPath(), "mf" & Guid.NewGuid().ToString("N"))
-
-    Private Shared Function StartServers() As Threading.Thread
-        MFTestDatabase.Reset()
-        Return MFServers.Start()
-    End Function
+    Public ReadOnly Devices As String = Path.Combine(Path.GetTempPath(), "mf" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly m_process As Process
 
     Public Sub New()
-        Directory.CreateDirectory(m_devices)
-        Environment.SetEnvironmentVariable("BIOMETRIZE_DEVICES", m_devices)
+        MFTestDatabase.Reset()
+        Directory.CreateDirectory(Devices)
+        Dim here As String = AppDomain.CurrentDomain.BaseDirectory
+        File.Copy(AppDomain.CurrentDomain.SetupInformation.ConfigurationFile, Path.Combine(here, "MFServers.exe.config"), True)
+        Dim start As New ProcessStartInfo("mono", "MFServers.exe") With {.WorkingDirectory = here, .UseShellExecute = False, .RedirectStandardOutput = True}
+        start.EnvironmentVariables.Remove("DISPLAY")
+        start.EnvironmentVariables("BIOMETRIZE_DEVICES") = Devices
+        m_process = Process.Start(start)
+        m_process.StandardOutput.ReadLine()
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
-        Directory.Delete(m_devices, True)
+        If Not m_process.HasExited Then m_process.Kill()
+        m_process.WaitForExit()
+        Directory.Delete(Devices, True)
+    End Sub
+End Class
+
+Public Class DeviceTests
+    Implements IClassFixture(Of MFServersProcess)
+
+    Private ReadOnly m_devices As String
+
+    Public Sub New(ByVal servers As MFServersProcess)
+        m_devices = servers.Devices
+        Environment.SetEnvironmentVariable("BIOMETRIZE_DEVICES", m_devices)
     End Sub
 
     ' Ridges as stripes; the finger number sets their direction and spacing.
