@@ -267,18 +267,6 @@ namespace CaltaRen
             var digits = input.Select(c => (int)char.GetNumericValue(c)).ToList();
             return (digits);
         }
-        private IEnumerable<int> GetDigits(int input)
-        {
-            int source = input;
-            List<int> list = new List<int>();
-            while (source != 0)
-            {
-                list.Add(source % 10);
-                source = source / 10;
-            }
-            list.Reverse();
-            return list;
-        }
 
         private SecureString GetSecureString(string unsecure)
         {

@@ -211,16 +211,18 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.FirmaDigital
                 return store.Certificates.Find(X509FindType.FindBySerialNumber, Convert.ToHexString(serial), false);
             });
 
-        /// <summary>The certificates of this user's store that the message's recipients name.</summary>
-        public static X509Certificate2Collection GetRecipientCerts(SafeMsgHandle message)
+        /// <summary>Each certificate of this user's store that a recipient of the message names, with the recipient's index in the message.</summary>
+        private static IEnumerable<(int Index, X509Certificate2 Certificate)> Recipients(SafeMsgHandle message)
         {
-            var recipients = new X509Certificate2Collection();
             using var store = new X509Store(StoreName.My, StoreLocation.CurrentUser);
             store.Open(OpenFlags.ReadOnly);
             int count = GetCount(message, CMSG_RECIPIENT_COUNT_PARAM);
-            for (int i = 0; i < count; i++) recipients.AddRange(GetRecipientCerts(message, store, i));
-            return recipients;
+            for (int i = 0; i < count; i++)
+                foreach (X509Certificate2 certificate in GetRecipientCerts(message, store, i)) yield return (i, certificate);
         }
+
+        /// <summary>The certificates of this user's store that the message's recipients name.</summary>
+        public static X509Certificate2Collection GetRecipientCerts(SafeMsgHandle message) => new(Recipients(message).Select(r => r.Certificate).ToArray());
 
         public static void CheckEnvelopeAlg(SafeMsgHandle message)
         {
@@ -231,20 +233,14 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.FirmaDigital
         /// <summary>Decrypts with the private key of the first recipient this user holds, named by its index in the message.</summary>
         public static void Decrypt(SafeMsgHandle message)
         {
-            using var store = new X509Store(StoreName.My, StoreLocation.CurrentUser);
-            store.Open(OpenFlags.ReadOnly);
-            int count = GetCount(message, CMSG_RECIPIENT_COUNT_PARAM);
-            for (int i = 0; i < count; i++)
+            foreach (var (index, certificate) in Recipients(message))
             {
-                foreach (X509Certificate2 certificate in GetRecipientCerts(message, store, i))
-                {
-                    if (!certificate.HasPrivateKey) continue;
-                    if (!CryptAcquireCertificatePrivateKey(certificate.Handle, CRYPT_ACQUIRE_CACHE_FLAG, IntPtr.Zero, out IntPtr provider, out int keySpec, out _)) throw LastError("CryptAcquireCertificatePrivateKey");
-                    var para = new CMSG_CTRL_DECRYPT_PARA { hCryptProv = provider, dwKeySpec = keySpec, dwRecipientIndex = i };
-                    para.cbSize = Marshal.SizeOf(para);
-                    if (!CryptMsgControl(message, 0, CMSG_CTRL_DECRYPT, ref para)) throw LastError("CryptMsgControl");
-                    return;
-                }
+                if (!certificate.HasPrivateKey) continue;
+                if (!CryptAcquireCertificatePrivateKey(certificate.Handle, CRYPT_ACQUIRE_CACHE_FLAG, IntPtr.Zero, out IntPtr provider, out int keySpec, out _)) throw LastError("CryptAcquireCertificatePrivateKey");
+                var para = new CMSG_CTRL_DECRYPT_PARA { hCryptProv = provider, dwKeySpec = keySpec, dwRecipientIndex = index };
+                para.cbSize = Marshal.SizeOf(para);
+                if (!CryptMsgControl(message, 0, CMSG_CTRL_DECRYPT, ref para)) throw LastError("CryptMsgControl");
+                return;
             }
             throw new Exception("Decrypt error: No recipient certificate with a private key");
         }
