@@ -8,13 +8,9 @@ here=$(cd "$(dirname "$0")" && pwd)
 port=${1:-10000}
 certs=~/.config/.mono/httplistener
 if [ ! -f "$certs/$port.cer" ] || [ ! -f "$certs/$port.pvk" ]; then
-  mkdir -p "$certs"
-  tmp=$(mktemp -d)
-  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj /CN=localhost -keyout "$tmp/key.pem" -out "$tmp/cert.pem" 2>/dev/null
-  openssl x509 -in "$tmp/cert.pem" -outform DER -out "$certs/$port.cer"
-  openssl rsa -in "$tmp/key.pem" -outform PVK -pvk-none -out "$certs/$port.pvk" 2>/dev/null
-  cert-sync --user "$tmp/cert.pem" >/dev/null
-  rm -r "$tmp"
+  "$here/certificate.sh" "$port" "$certs"
+  cert-sync --user "$certs/$port.pem.crt" >/dev/null
+  rm "$certs/$port.pem" "$certs/$port.pem.crt"
 fi
 export BIOMETRIZE_DEVICES=${BIOMETRIZE_DEVICES:-$PWD/devices}
 export MONO_IOMAP=all

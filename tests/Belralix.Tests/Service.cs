@@ -78,23 +78,12 @@ public class Service : IDisposable
         foreach (string dir in Directory.GetDirectories(from)) Copy(dir, Path.Combine(to, Path.GetFileName(dir)));
     }
 
-    // The certificate Mono's HttpListener serves on the port, as the start script makes it.
+    // The certificate Mono's HttpListener serves on the port, made by the start script's certificate.sh.
     private static void Certificate(string dir, int port)
     {
-        Directory.CreateDirectory(dir);
-        string key = Path.Combine(dir, port + ".pem");
-        Run("openssl", $"req -x509 -newkey rsa:2048 -nodes -days 2 -subj /CN=localhost -keyout \"{key}\" -out \"{key}.crt\"");
-        Run("openssl", $"x509 -in \"{key}.crt\" -outform DER -out \"{Path.Combine(dir, port + ".cer")}\"");
-        Run("openssl", $"rsa -in \"{key}\" -outform PVK -pvk-none -out \"{Path.Combine(dir, port + ".pvk")}\"");
-    }
-
-    private static void Run(string program, string arguments)
-    {
-        using (var p = Process.Start(new ProcessStartInfo(program, arguments) { UseShellExecute = false, RedirectStandardError = true }))
-        {
-            p.StandardError.ReadToEnd();
+        string script = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "009_Belralix", "certificate.sh"));
+        using (var p = Process.Start(new ProcessStartInfo("bash", $"\"{script}\" {port} \"{dir}\" 2") { UseShellExecute = false }))
             p.WaitForExit();
-        }
     }
 
     public string Get(string query)
