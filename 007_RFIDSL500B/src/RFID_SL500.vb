@@ -1,6 +1,7 @@
 Option Strict Off
 Option Explicit On
 
+Imports System.Runtime.CompilerServices
 Imports System.Threading
 ''' <summary>
 ''' Card-arrival payload. Both values are fixed in the constructor and never change.
@@ -33,7 +34,8 @@ Public Delegate Sub RFID_EventHandler(ByVal sender As Object, ByVal e As RFID_Ev
 
 ''' <summary>
 ''' Drives one reader through the MasterRD.dll calls. Block and purse operations need
-''' isCardDetected, which only a successful select sets.
+''' isCardDetected, which only a successful select sets. Selects, block and purse operations run
+''' one at a time, so the automatic mode's polling cannot come between the steps of another.
 ''' </summary>
 Public Class RFID_SL500
     Public Event card_detected As RFID_EventHandler
@@ -137,6 +139,7 @@ Public Class RFID_SL500
     ' ##############################################################################################
     '          CRUD SECTION
     ' ##############################################################################################
+    <MethodImpl(MethodImplOptions.Synchronized)>
     Public Function read_block(ByVal block As Integer, ByRef response As String) As String
 
         ' A card must have been selected first; only selectCard and the polling loop set this
@@ -183,6 +186,7 @@ Public Class RFID_SL500
         Return RESPONSE_OK
     End Function
 
+    <MethodImpl(MethodImplOptions.Synchronized)>
     Public Function write_block(ByVal block As Integer, ByVal data As String) As String
 
         If Not isCardDetected Then
@@ -236,6 +240,7 @@ Public Class RFID_SL500
     ' ##############################################################################################
     '          TAG HANDLE SECTION
     ' ##############################################################################################
+    <MethodImpl(MethodImplOptions.Synchronized)>
     Public Function selectCard(ByRef SN As String) As String
 
         If Not isConnected Then
@@ -277,6 +282,7 @@ Public Class RFID_SL500
         Return RESPONSE_OK
     End Function
 
+    <MethodImpl(MethodImplOptions.Synchronized)>
     Public Function selectCardInverted(ByRef SN_Inverted As String) As String
 
         If Not isConnected Then
@@ -379,6 +385,7 @@ Public Class RFID_SL500
     '          PURSE SECTION
     ' ##############################################################################################
 
+    <MethodImpl(MethodImplOptions.Synchronized)>
     Public Function incrementPurse(ByVal block As Integer, ByVal value As Integer) As String
 
         If Not isCardDetected Then
@@ -399,6 +406,7 @@ Public Class RFID_SL500
         Return RESPONSE_OK
     End Function
 
+    <MethodImpl(MethodImplOptions.Synchronized)>
     Public Function decrementPurse(ByVal block As Integer, ByVal value As Integer) As String
 
         If Not isCardDetected Then
@@ -419,6 +427,7 @@ Public Class RFID_SL500
         Return RESPONSE_OK
     End Function
 
+    <MethodImpl(MethodImplOptions.Synchronized)>
     Public Function initPurse(ByVal block As Integer, ByVal value As Integer)
 
         If Not isCardDetected Then
@@ -443,6 +452,7 @@ Public Class RFID_SL500
     ''' The balance is placed in retorno only on success; on any failure it keeps the caller's
     ''' value.
     ''' </summary>
+    <MethodImpl(MethodImplOptions.Synchronized)>
     Public Function balancePurse(ByVal block As Integer, ByRef retorno As Integer) As String
 
         If Not isCardDetected Then

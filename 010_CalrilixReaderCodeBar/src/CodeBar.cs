@@ -233,8 +233,17 @@ namespace Calrilix.ReaderCodeBar
                 else
                 {
                     // Data without the card pattern is passed to the mapping files; an empty
-                    // result still yields a Person.
-                    _Person = new Person(reader.getIdentify(data));
+                    // result still yields a Person, and formats that could not be loaded give an
+                    // error.
+                    try
+                    {
+                        _Person = new Person(reader.getIdentify(data));
+                    }
+                    catch (Exception e)
+                    {
+                        _Person = null;
+                        Errors.Add(e.Message);
+                    }
                 }
 
             }
@@ -279,6 +288,10 @@ namespace Calrilix.ReaderCodeBar
 
             if (disposing)
             {
+                serialPort1.Dispose();
+                timer1.Dispose();
+                timerOut.Dispose();
+                rst.Close();
             }
             disposed = true;
         }

@@ -72,13 +72,13 @@ namespace Calrilix.FingerReaderF
 
         private Timer TimerFoundImage;
         private Timer timerout;
-        private int _timeout = 10;
+        private int _timeout = 10000;
         public int timeout
         {
             set
             {
-                // Value is taken in seconds and stored in milliseconds, e.g. 15 becomes 15000. The
-                // field's initial 10 is used as milliseconds until this is set.
+                // Value is taken in seconds and stored in milliseconds, e.g. 15 becomes 15000. Until
+                // this is set the wait is 10 seconds.
                 _timeout = value * 1000;
             }
         }

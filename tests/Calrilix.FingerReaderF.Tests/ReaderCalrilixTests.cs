@@ -8,7 +8,8 @@ public class ReaderCalrilixTests : DevicesFolder
     [Fact]
     public void GetImageEnrroll_GivesTheFingerAsBmp()
     {
-        var reader = new ReaderCalrilix { timeout = 5 };
+        // No timeout set: the reader waits its default of 10 seconds.
+        var reader = new ReaderCalrilix();
         Assert.False(reader.DeviceConnected);
         string sensor = Path.Combine(Reader("futronic", "FS80"), "finger.bmp");
         Assert.True(reader.DeviceConnected);

@@ -10,9 +10,9 @@ public class CodeBarTests
 
     // The reader's data reach processidentity once the serial port has been quiet for a second;
     // Mono raises no DataReceived, so the tests hand the data to it directly.
-    private static Person Read(string data, out List<string> errors)
+    private static Person Read(string data, out List<string> errors, string formats = null)
     {
-        var codeBar = new CodeBar("/dev/ttyNONE", Formats);
+        var codeBar = new CodeBar("/dev/ttyNONE", formats ?? Formats);
         typeof(CodeBar).GetMethod("processidentity", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(codeBar, new object[] { data });
         errors = (List<string>)typeof(CodeBar).GetField("Errors", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(codeBar);
         return (Person)typeof(CodeBar).GetField("_Person", BindingFlags.NonPublic | BindingFlags.Instance).GetValue(codeBar);
@@ -56,5 +56,15 @@ public class CodeBarTests
     {
         Assert.Equal("987654321", Read("\u0002<Documento><NumeroDocumento>987654321</NumeroDocumento><Nombres>ANA</Nombres></Documento>", out _).NoIdentity);
         Assert.Equal("55443322", Read("5544 3322\n", out _).NoIdentity);
+        Assert.Equal("55443322", Read("5544 3322\r\n", out _).NoIdentity);
+    }
+
+    [Fact]
+    public void AnXmlScanWithoutItsFormatsIsAnError()
+    {
+        string missing = Path.Combine(Path.GetTempPath(), "no-formats");
+        Assert.Null(Read("<Documento><NumeroDocumento>987654321</NumeroDocumento></Documento>", out var errors, missing));
+        Assert.Single(errors);
+        Assert.StartsWith("No se pudieron cargar los formatos de " + missing, errors[0]);
     }
 }

@@ -94,6 +94,12 @@ Public Class RFID_SL500Tests
         Assert.Null(seen)
         File.WriteAllText(m_card, "serial 11223344" & vbLf)
         Assert.True(detected.WaitOne(5000))
+        ' Reads while the polling goes on are not broken by its selects.
+        Dim data As String = ""
+        Dim until As DateTime = DateTime.Now.AddSeconds(2)
+        While DateTime.Now < until
+            Assert.Equal(reader.RESPONSE_OK, reader.read_block(1, data))
+        End While
         reader.stop_automatic()
         Assert.Equal("11223344", seen)
         reader.disconnect()

@@ -14,6 +14,7 @@ namespace Calrilix.ReaderCodeBar.XmlReader
         private string _Path;
         private XmlDocument _Mapeador;
         private Dictionary<string, XmlDocument> _Formats;
+        private Exception _LoadError;
 
         public GestorXml(string path)
         {
@@ -31,7 +32,7 @@ namespace Calrilix.ReaderCodeBar.XmlReader
             }
             catch (Exception e)
             {
-
+                _LoadError = e;
             }
         }
 
@@ -96,6 +97,10 @@ namespace Calrilix.ReaderCodeBar.XmlReader
             // XML scans may carry leading bytes, so parsing starts at the first '<'.
             if (datarequired.Contains("<"))
             {
+                if (_LoadError != null)
+                {
+                    throw new InvalidOperationException("No se pudieron cargar los formatos de " + _Path + ": " + _LoadError.Message, _LoadError);
+                }
                 datarequired = datarequired.Substring(datarequired.IndexOf("<"));
                 XmlDocument ss = null;
                 var values = getMap(datarequired, out ss);
@@ -124,7 +129,7 @@ namespace Calrilix.ReaderCodeBar.XmlReader
             else
             {
                 // Non-XML data is taken as the ID itself with all line breaks and spaces removed.
-                var vacio = datarequired.Replace('\n', ' ');
+                var vacio = datarequired.Replace('\n', ' ').Replace('\r', ' ');
                 vacio = vacio.Replace(" ", "");
                 return vacio;
             }
