@@ -118,9 +118,10 @@ namespace Calrilix.FaceReader
                 this.videoSourcePlayer.VideoSource = this.videoDevice;
                 videoSourcePlayer.Start();
                 System.Drawing.Image im = null;
-                // Blocks the caller until a frame arrives, polling once a second. There is no
-                // upper bound, so a camera that never delivers keeps this looping.
-                while (im == null)
+                // Blocks the caller until a frame arrives, polling once a second for at most
+                // Timeout seconds.
+                int waited = 0;
+                while (im == null && waited++ < _timeout)
                 {
                     im = videoSourcePlayer.GetCurrentVideoFrame();
                     Thread.Sleep(1000);
@@ -130,6 +131,11 @@ namespace Calrilix.FaceReader
                 // kept.
                 disconnect();
                 videoSourcePlayer.Dispose();
+                if (im == null)
+                {
+                    Exceptions.Add("Tiempo de espera agotado para capturar la foto.");
+                    return null;
+                }
 
 
                 using (var stream = new MemoryStream())

@@ -29,8 +29,7 @@ namespace Calrilix.Neuro.Funciones
             // Registers the local cluster before Initialize, since settings are applied when the
             // client initializes.
             _biometricCliente.RemoteConnections.AddToCluster("LocalHost", 25452, 24932);            
-            // Matching settings only affect this constructor's client; ObtenerTemplate replaces it
-            // with a fresh one.
+            // One client, with these cluster and matching settings, serves every call.
             _biometricCliente.MatchingThreshold = 94;
             _biometricCliente.MatchingFirstResultOnly = true;
             _biometricCliente.MatchingMaximalResultCount = 5;
@@ -41,9 +40,8 @@ namespace Calrilix.Neuro.Funciones
 
         public string ObtenerTemplate(Dictionary<MuestraBiometrica, byte[]> MuestrasBiometricas, string path="")
         {
-            // Each entry recreates the subject and its finger, face and iris, so only the last
-            // entry's sample reaches the template; a dictionary with several samples yields a
-            // template for one.
+            // One subject holds every entry's sample; each entry gets its own finger, face and iris.
+            _sujeto = new NSubject();
             foreach (KeyValuePair<MuestraBiometrica , byte[]> item in MuestrasBiometricas)
             {
 
@@ -54,13 +52,9 @@ namespace Calrilix.Neuro.Funciones
                     imagen1 = NImage.FromFile(path);
                 }                
                                 
-                _sujeto = new NSubject();
                 _finger = new NFinger();
                 _face = new NFace();
                 _iris = new NIris();
-                // This new client is never initialized and drops the cluster and matching settings
-                // from the constructor.
-                _biometricCliente = new NBiometricClient();
 
                 if (item.Key == MuestraBiometrica.Dedo_DAN || item.Key == MuestraBiometrica.Dedo_DCO
                     || item.Key == MuestraBiometrica.Dedo_DIN || item.Key == MuestraBiometrica.Dedo_DME
@@ -115,8 +109,6 @@ namespace Calrilix.Neuro.Funciones
             // status name.
             if (task.Status != NBiometricStatus.Ok) { throw new Exception("Error Extracción: " + task.Status); }
             
-            // An empty dictionary leaves _sujeto null or from a previous call, so the result is
-            // not defined by the input.
             return Convert.ToBase64String(_sujeto.GetTemplateBuffer().ToArray());
         }
 
@@ -238,20 +230,21 @@ namespace Calrilix.Neuro.Funciones
 
                 _biometricCliente.PerformTask(taskCreateTemplateF);
                 NBiometricStatus statusF1 = taskCreateTemplateF.Status;
+                if (statusF1 != NBiometricStatus.Ok) { throw new Exception("Error Extracción: " + statusF1); }
             }
 
-            // Removal shifts indices: after removing 0, index 4 is the sixth original entry, and
-            // after that 8 is the tenth. This assumes three slaps each followed by four segments;
-            // fewer fingers throw ArgumentOutOfRangeException.
-            formSubject.Fingers.RemoveAt(0);
-            formSubject.Fingers.RemoveAt(4);
-            formSubject.Fingers.RemoveAt(8);
+            // The slap entries are removed, leaving the fingers segmented from them.
+            foreach (NFinger slap in formSubject.Fingers.Where(f => f.Position == NFPosition.PlainRightFourFingers || f.Position == NFPosition.PlainLeftFourFingers || f.Position == NFPosition.PlainThumbs).ToList())
+            {
+                formSubject.Fingers.Remove(slap);
+            }
 
             // The template is built only from the fingers still in the subject after the slap
             // entries are removed.
             NBiometricTask taskCreateTemplate = _biometricCliente.CreateTask(NBiometricOperations.CreateTemplate, formSubject);
             _biometricCliente.PerformTask(taskCreateTemplate);
             NBiometricStatus statusBD = taskCreateTemplate.Status;
+            if (statusBD != NBiometricStatus.Ok) { throw new Exception("Error Extracción: " + statusBD); }
 
             foreach (NFinger item in formSubject.Fingers)
             {

@@ -222,7 +222,7 @@ namespace IDepad
             }
         }
 
-        ~Device() => Dispose();
+        ~Device() => Dispose(false);
 
         #region helpers-methods
 

@@ -30,7 +30,7 @@ namespace Calrilix.FingerReader
         private const int MAX_IMAGE_HEIGTH = 640;
 
 
-        private int _TimeOut;
+        private int _TimeOut = 10000;
 
         private Operation _CurrentOperation;
         private List<string> CaptureExceptions;
@@ -108,9 +108,9 @@ namespace Calrilix.FingerReader
             CaptureExceptions = new List<string>();
             TimeOutCumplied = "";
             Exceptions = new List<string>();
-            // TimeOut stores milliseconds, so TimeOut = 10 gives an interval of 10000 ms. Enabling
-            // and then stopping resets the timer; it is started again only once a scanner is
-            // found.
+            // TimeOut stores milliseconds, so TimeOut = 10 gives an interval of 10000 ms; unset, it
+            // is 10 seconds. Enabling and then stopping resets the timer; it is started again only
+            // once a scanner is found.
             this.timerout.Interval = this._TimeOut;
             this.timerout.Enabled = true;
             this.timerout.Stop();
@@ -248,9 +248,11 @@ namespace Calrilix.FingerReader
                     string error_msg = "";
                     status = _Scanner.ExtractEx(MAX_TEMPLATE_SIZE, _Template, out template_size, out qvalue);
 
-                    // The status from ExtractEx is overwritten here, so only the BMP save decides
-                    // whether an error is reported.
-                    status = _Scanner.SaveCaptureImageBufferToBMP(temporalpath2);
+                    // The image is saved once the template is extracted; either failure is reported.
+                    if (status == UFS_STATUS.OK)
+                    {
+                        status = _Scanner.SaveCaptureImageBufferToBMP(temporalpath2);
+                    }
 
 
                     if (status != UFS_STATUS.OK)
@@ -383,8 +385,7 @@ namespace Calrilix.FingerReader
             mat.SecurityLevel = this._SecurityLeavel;
             mat.nTemplateType = mtype;
            
-            // Both sizes are passed as 0. The matcher uses template type mtype and the security
-            // level from init(), which is 3.
+            // The matcher uses template type mtype and the security level from init(), which is 3.
             status = mat.Verify(Template1, template_size1, Template2, template_size2, out match);
             if (status != UFM_STATUS.OK)
             {
@@ -398,8 +399,7 @@ namespace Calrilix.FingerReader
 
         private void setparameters(ref UFScanner Scanner )
         {
-            // Scanner.Timeout receives the millisecond value. Set TimeOut before init(), or this
-            // value and the timer interval stay at 0.
+            // Scanner.Timeout receives the millisecond value.
             Scanner.Timeout = _TimeOut;
             Scanner.TemplateSize = MAX_TEMPLATE_SIZE;
             Scanner.DetectCore = true;
@@ -447,9 +447,9 @@ namespace Calrilix.FingerReader
                 {
 
                     // Blocks until the capture callback, the timeout handler, abort() or
-                    // BeginInvoke sets mr. It has no wait limit of its own, so the timer armed in
-                    // init() is what releases it when no finger arrives.
-                    mr.WaitOne();
+                    // BeginInvoke sets mr. The timer armed in init() may have passed already, so
+                    // the wait itself ends after TimeOut as that timer would.
+                    if (!mr.WaitOne(_TimeOut)) { timeruot_Elapsed(timerout, null); }
                     imgdata = _imgdata;
                     
               
@@ -475,10 +475,14 @@ namespace Calrilix.FingerReader
             File.Delete(temporalpath2);
 
             quality = 0;
-            // nimages sizes the loop, but the input arrays were allocated in init() with the old
-            // count of 3. With a larger nimages, _EnrollTemplate_input[_extract_num] would index
-            // past their end.
+            // nimages sizes the loop; the input arrays allocated in init() grow to hold that many.
             MAX_TEMPLATE_INPUT_NUM = nimages;
+            if (_EnrollTemplate_input.Length < nimages)
+            {
+                Array.Resize(ref _EnrollTemplate_input, nimages);
+                Array.Resize(ref _EnrollTemplateSize_input, nimages);
+                for (int i = 0; i < nimages; i++) { if (_EnrollTemplate_input[i] == null) _EnrollTemplate_input[i] = new byte[MAX_TEMPLATE_SIZE]; }
+            }
             imgdata = null;
             _Template = null;
             Exceptions = new List<string>();
@@ -496,10 +500,12 @@ namespace Calrilix.FingerReader
                 // enrollment.
                 while (_extract_num < MAX_TEMPLATE_INPUT_NUM && !_timeFinished)
                 {
-                    Thread.Sleep(1000);
                     UFS_STATUS status = _Scanner.ClearCaptureImageBuffer();
                     //Extraigo la imagen capturada 1
                     status = _Scanner.StartCapturing();
+                    // The capture fills the buffer in the background; it gets a second before the
+                    // extraction.
+                    Thread.Sleep(1000);
 
                     //Extraigo el template en formato torvinix
                     status = _Scanner.ExtractEx(MAX_TEMPLATE_SIZE, pTemplate, out template_size, out qvalue);
@@ -537,10 +543,8 @@ namespace Calrilix.FingerReader
                                 if (status == UFS_STATUS.OK)
                                 {
                                     _Template = new byte[MAX_TEMPLATE_SIZE];
-                                    // Copies the first input template using the size of the last
-                                    // capture. The template chosen by SelectTemplateEx in
-                                    // _EnrollTemplate_output is not the one returned.
-                                    Array.Copy(_EnrollTemplate_input[0], 0, _Template, 0, template_size);
+                                    // Returns the template chosen by SelectTemplateEx.
+                                    Array.Copy(_EnrollTemplate_output[0], 0, _Template, 0, _EnrollTemplateSize_output[0]);
                                     System.Drawing.Bitmap _Image = null;
                                     int image_size = -1;
                                     // The image returned belongs to the last capture still in the

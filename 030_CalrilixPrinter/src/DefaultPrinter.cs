@@ -98,8 +98,9 @@ namespace Calrilix.Printer
 
                 defaultPrinter.PrintPage += new System.Drawing.Printing.PrintPageEventHandler(defaultPrinter_event);
 
-                // TXT has no case, so image keeps whatever the previous call loaded, or null on
-                // the first call, and in that case a blank page is printed.
+                // The previous call's image is released; TXT loads none, so its text is drawn.
+                if (image != null) image.Dispose();
+                image = null;
                 switch (documment_type)
                 {
                     case DocumentType.BMP:
@@ -107,11 +108,8 @@ namespace Calrilix.Printer
                     case DocumentType.PNG:
 
                         // The whole document is decoded as a single image for BMP, JPG and PNG
-                        // alike; the type only chooses this path.
-                        using (MemoryStream stream = new MemoryStream(document))
-                        {
-                            image = new Bitmap(stream);
-                        }
+                        // alike; the type only chooses this path. The bitmap keeps its stream.
+                        image = new Bitmap(new MemoryStream(document));
                         break;
                     case DocumentType.PDF:
                         image = (Bitmap)pdftoImage(document);
@@ -162,8 +160,13 @@ namespace Calrilix.Printer
                 // At its size in inches (the page's units are hundredths of an inch), as Windows draws it.
                 e.Graphics.DrawImage(image, 0, 0, image.Width * 100f / image.HorizontalResolution, image.Height * 100f / image.VerticalResolution);
             }
-            // Set even when no image was loaded, so the caller waits for exactly one page and is
-            // then released.
+            else
+            {
+                // A TXT document: its text within the page's margins.
+                e.Graphics.DrawString(System.Text.Encoding.Default.GetString(ar), SystemFonts.DefaultFont, Brushes.Black, e.MarginBounds);
+            }
+            // Set once the page is drawn, so the caller waits for exactly one page and is then
+            // released.
             rst.Set();
         }
     }

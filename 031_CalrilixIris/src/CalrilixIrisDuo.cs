@@ -142,14 +142,14 @@ namespace Calrilix.Iris
         static IddkDataBuffer _LastTemplate = new IddkDataBuffer();
         /// <summary>
         /// Runs on an SDK thread. Intermediate statuses return without signalling, so the waiting
-        /// caller is released only on FINISHED or ABORTED.
+        /// caller is released only on FINISHED, ABORTED or an error.
         /// </summary>
         private static void CaptureProc(Object param, List<IddkImage> images, IddkCaptureStatus captureStatus, IddkResult captureError)
         {
-            // Any reported error is logged and the event is not set; a caller waiting on rst keeps
-            // waiting unless a later callback signals it.
+            // Any reported error is logged and releases the caller waiting on rst.
             if (captureError !=  IddkResult.IDDKE_ERROR_SUCCESS) {
                 ExpecProc.Add(ProcesarExpecion(captureError));
+                rst.Set();
                 return;
             }
             // Placeholder code used only to build the abort message text.
@@ -183,8 +183,8 @@ namespace Calrilix.Iris
         /// <param name="e"></param>
         private void timeruot_Elapsed(object sender, ElapsedEventArgs e)
         {
-            // Timer callback runs on a thread-pool thread and stops the device while a capture may
-            // be in progress; it does not set rst.
+            // Timer callback runs on a thread-pool thread and stops the device while a capture is
+            // in progress, which then reports ABORTED; it does not set rst itself.
             _Device.StopCapture();
             _Device.DeinitCamera();
             ExpecProc.Add("Tiempo Expirado");
@@ -548,6 +548,7 @@ namespace Calrilix.Iris
             if (_Device != null)
             {
                 IddkResult result = IddkResult.IDDKE_ERROR_BASIC_UNDEFINED;
+                timeruot.Stop();
                 _Device.StopCapture();
                 result = _Device.DeinitCamera();
                 // A KEY_NOT_AUTHORIZED result from DeinitCamera is not reported as an error.
@@ -577,6 +578,7 @@ namespace Calrilix.Iris
             // Must be reset before starting capture, or a leftover signal would make WaitOne
             // return at once.
             rst.Reset();//es el evento que indica al cliente finalizar la captura
+            reset();
             enrollorVerify = true;
             _Subtype = (IddkEyeSubtype)EyeSubtype;
             IniciarCaptura(EyeSubtype, out Exceptions);
@@ -584,11 +586,11 @@ namespace Calrilix.Iris
             {
                 //Espero hasta que se genere el evento de culmación de captura o de Abortado de captura
                 rst.WaitOne();
+                timeruot.Stop();
                 bmp = getimageEnroll(out quality);
             }
-            // bmp stays null only when capture failed to start, so callback errors are added only
-            // in that case.
-            if (bmp == null) Exceptions.AddRange(ExpecProc);
+            // Errors of this capture: an abort, a timeout or an error of the callback.
+            Exceptions.AddRange(ExpecProc);
             // Always an empty list; the images are delivered through bmp.
             return Templates;
         }
@@ -603,6 +605,7 @@ namespace Calrilix.Iris
         public bool Verification(int EyeSubtype, byte[] Template, out List<String> Exceptions, out List<float> quality)
         {
             rst.Reset();//es el evento que indica al cliente finalizar la captura
+            reset();
             quality = new List<float>();
             enrollorVerify = false;
             bool match = false;
@@ -615,11 +618,11 @@ namespace Calrilix.Iris
             {
                 //Espero hasta que se genere el evento de culmación de captura o de Abortado de captura
                 rst.WaitOne();
+                timeruot.Stop();
                 byte[] Templates = GetTemplate(out match, out quality);
                 
             }
-            // Shared callback and quality errors are always appended; init clears those of earlier
-            // captures.
+            // Shared callback and quality errors of this capture are always appended.
             Exceptions.AddRange(ExpecProc);
             return match;
         }

@@ -42,7 +42,7 @@ public class CamCaptureTests : IDisposable
     public void Getimagenrroll_GivesTheFrameAsJpegAndA200PixelThumbnail()
     {
         Camera("Cam A", 640, 480);
-        var capture = new CalrilixCamCapture();
+        var capture = new CalrilixCamCapture { Timeout = 5 };
         capture.GetListVideoCapture();
         capture.GetResolutions(0);
         byte[] photo = capture.Getimagenrroll(1, out var errors, out byte[] thumbnail);
@@ -59,6 +59,17 @@ public class CamCaptureTests : IDisposable
             Assert.True(image.GetPixel(40, 100).R > 200);
             Assert.True(image.GetPixel(160, 100).B > 200);
         }
+    }
+
+    [Fact]
+    public void Getimagenrroll_WithNoFrameTimesOut()
+    {
+        Directory.CreateDirectory(Path.Combine(devices, "camera", "Cam A"));
+        var capture = new CalrilixCamCapture { Timeout = 2 };
+        capture.GetListVideoCapture();
+        Assert.NotNull(capture.getDev(0));
+        Assert.Null(capture.Getimagenrroll(-1, out var errors, out _));
+        Assert.Equal(new[] { "Tiempo de espera agotado para capturar la foto." }, errors);
     }
 
     [Fact]

@@ -2,6 +2,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Text;
+using System.Threading;
 using Calrilix.FingerReader;
 using Calrilix.FingerReader.Secugen;
 using Xunit;
@@ -22,7 +23,8 @@ public class ReaderTorvinixTests : DevicesFolder
     public void GetenrollTemplate_GivesTheBmpAndATemplateThatVerifiesTheSameFingerOnly()
     {
         Reader("torvinix", "TV-1");
-        var reader = new ReaderTorvinix { TimeOut = 10 };
+        // No TimeOut set: the reader waits its default of 10 seconds.
+        var reader = new ReaderTorvinix();
         Assert.True(reader.getScaner());
         reader.init(out var errors, Operation.GetTemplate);
         Assert.Empty(errors);
@@ -44,7 +46,7 @@ public class ReaderTorvinixTests : DevicesFolder
         Finger(Path.Combine(Reader("torvinix", "TV-1"), "finger.bmp"), 3);
         var reader = new ReaderTorvinix { TimeOut = 20 };
         reader.init(out var errors, Operation.GetTemplateEx);
-        byte[] template = reader.GetenrollTemplateEx(2, out errors, out byte[] image, out float quality, ImageFormatTorvinix.BMP);
+        byte[] template = reader.GetenrollTemplateEx(4, out errors, out byte[] image, out float quality, ImageFormatTorvinix.BMP);
         reader.abort();
         Assert.Empty(errors);
         Assert.NotNull(template);
@@ -63,6 +65,11 @@ public class ReaderTorvinixTests : DevicesFolder
         reader.Uinit(out _);
         Reader("torvinix", "TV-1");
         reader.init(out errors, Operation.GetTemplate);
+        reader.GetenrollTemplate(out errors, out _, out _, ImageFormatTorvinix.BMP);
+        Assert.Contains("Tiempo de espera agotado para capturar la Huella.", errors);
+        // The timeout may pass before the capture starts; the capture then still ends.
+        reader.init(out errors, Operation.GetTemplate);
+        Thread.Sleep(1500);
         reader.GetenrollTemplate(out errors, out _, out _, ImageFormatTorvinix.BMP);
         Assert.Contains("Tiempo de espera agotado para capturar la Huella.", errors);
     }

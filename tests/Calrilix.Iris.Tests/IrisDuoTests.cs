@@ -78,6 +78,13 @@ public class IrisDuoTests : IDisposable
                 Assert.Equal(ImageFormat.Bmp, bmp.RawFormat);
                 Assert.Equal(new Size(640, 480), bmp.Size);
             }
+        // With no eye seen the capture is aborted at the timeout, and says so.
+        foreach (string file in Directory.GetFiles(Path.Combine(devices, "iris", "IRIS-1"))) File.Delete(file);
+        iris.TimeOut = 1;
+        iris.init(out errors);
+        iris.GetenrollTemplate(Both, out errors, out images, out _);
+        Assert.Empty(images);
+        Assert.Contains(errors, e => e.StartsWith("Captura Abortada"));
     }
 
     [Fact]
@@ -114,11 +121,16 @@ public class IrisDuoTests : IDisposable
     public void Verification_ReportsTheTimeoutWhenNoEyeIsSeen_AndTheNextInitForgetsIt()
     {
         string camera = Camera("IRIS-1", 0);
+        byte[] template = TemplateOf("IRIS-1");
         foreach (string file in Directory.GetFiles(camera)) File.Delete(file);
         var iris = new CalrilixIrisDuo(10, 10) { TimeOut = 1 };
         iris.init(out var errors);
         Assert.False(iris.Verification(Both, new byte[64], out errors, out _));
         Assert.Contains("Tiempo Expirado", errors);
+        // The next verification reports its own errors only.
+        Camera("IRIS-1", 0);
+        Assert.True(iris.Verification(Both, template, out errors, out _));
+        Assert.Empty(errors);
         iris.DetenerCaptura(out _);
         Camera("IRIS-1", 0);
         iris.init(out errors);

@@ -94,5 +94,14 @@ public class PrinterTests
             Near(Color.Red, page.GetPixel(80, 100));
             Near(Color.White, page.GetPixel(40, 60));
         }
+        // A text document prints its text, not the page before it.
+        count = Jobs();
+        printer.print(System.Text.Encoding.ASCII.GetBytes(new string('W', 60)), DefaultPrinter.DocumentType.TXT, -1);
+        WaitForJob(count);
+        using (var page = PrintedPage())
+        {
+            Near(Color.White, page.GetPixel(80, 100));
+            Assert.Contains(Enumerable.Range(0, page.Width).Select(x => Enumerable.Range(0, 60).Min(y => page.GetPixel(x, y).GetBrightness())), b => b < 0.5);
+        }
     }
 }

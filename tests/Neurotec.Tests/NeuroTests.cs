@@ -51,13 +51,17 @@ public class FuncionesNeuroTests
         var neuro = new FuncionesNeuro();
         var error = Assert.Throws<Exception>(() => neuro.CreaNTemplate(new Dictionary<MuestraBiometrica, byte[]> { { MuestraBiometrica.Dedo_DIN, Finger } }));
         Assert.Equal("Error Extracción: NotActivated", error.Message);
+        // No sample at all is a subject with nothing to extract.
+        error = Assert.Throws<Exception>(() => neuro.CreaNTemplate(new Dictionary<MuestraBiometrica, byte[]>()));
+        Assert.Equal("Error Extracción: BadObject", error.Message);
     }
 
     [Fact]
-    public void SplitFingers_FailsWithoutSegmentation()
+    public void SplitFingers_OfOneSlap_FailsWithTheSegmentationError()
     {
         var neuro = new FuncionesNeuro();
-        Assert.ThrowsAny<ArgumentException>(() => neuro.SplitFingers(new Dictionary<TipoMuestra, byte[]> { { TipoMuestra.Rigth, Finger } }, out _));
+        var error = Assert.Throws<Exception>(() => neuro.SplitFingers(new Dictionary<TipoMuestra, byte[]> { { TipoMuestra.Rigth, Finger } }, out _));
+        Assert.Equal("Error Extracción: NotActivated", error.Message);
     }
 
     [Fact]
