@@ -317,10 +317,9 @@ namespace BiometrizeUI
                     object[] sResponse = oSerializer.Deserialize<object[]>(jsonData);
 
                     // Contiene la respuesta del ws
-                    Dictionary<string, object> response = (Dictionary<string, object>)sResponse[0];
-
                     try
                     {
+                        Dictionary<string, object> response = (Dictionary<string, object>)sResponse[0];
                         if (response["Result"].ToString() != "False")
                         {
                             // response was already dereferenced above, so this check never changes

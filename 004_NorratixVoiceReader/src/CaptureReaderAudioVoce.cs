@@ -212,8 +212,6 @@ namespace Norratix.VoiceReader
                 if (MinimumSamplingRate <= sampleCount && !(sampleCount > MaximumSamplingRate))
                 {
 
-                    // Results are appended to a list kept across calls, so calling this again adds
-                    // the same rates a second time.
                     AudioFrecuencySample.Add(new resolutionsvoice() { Nombre = string.Format("{0}", availableSamplerates[i]), Id = i });
                     
                 }
@@ -290,6 +288,7 @@ namespace Norratix.VoiceReader
             if (_Capture != null)
             {
                 _Capture.Dispose();
+                _Capture = null;
             }
 
         }

@@ -59,9 +59,9 @@ namespace Belralix
         Response rp;
         private DataMachine _CurrentMachine;
         Commons.METHOD MethodRequest;
-        List<ResponseDevicesConected> rpDevicesConnected;
+        SynchronizedCollection<ResponseDevicesConected> rpDevicesConnected;
         List<String> TotalErros;
-        private List<Response> ResponseRequest;
+        private SynchronizedCollection<Response> ResponseRequest;
         public delegateProcessRequest _ProcessRequest;
         private Calrilix.Neuro.Funciones.IFuncionesNeuro Neuro;
         private bool alv = true;
@@ -244,7 +244,7 @@ namespace Belralix
                     docummentScanner = new DocummentScanner(System.Configuration.ConfigurationManager.AppSettings["PathExe"]);
                 }
                 context = xContext;
-                rpDevicesConnected = new List<ResponseDevicesConected>();
+                rpDevicesConnected = new SynchronizedCollection<ResponseDevicesConected>();
                 threadIris = new Thread(new ParameterizedThreadStart(IrisAction));
                 ThreadFinger = new Thread(new ParameterizedThreadStart(fingerAction));
                 ThreadCodebar = new Thread(new ParameterizedThreadStart(CodeBarAction));
@@ -260,7 +260,7 @@ namespace Belralix
                 ThreadSigner.SetApartmentState(ApartmentState.STA);
                 TotalErros = new List<string>();
                 rp = new Response(_CurrentMachine);
-                ResponseRequest = new List<Response>();
+                ResponseRequest = new SynchronizedCollection<Response>();
                 context.Response.ContentEncoding = System.Text.Encoding.Default;
                 string RequestLog = context.Request.HttpMethod + " " + context.Request.Url;
                 string method = context.Request.HttpMethod;
@@ -430,12 +430,11 @@ namespace Belralix
                                     break;
                             }
                         }
-                        if (Convert.ToBoolean(Convert.ToInt32(requestParams["WAIT"])) == true)
-                        {
-                            alv = true;
-                            Alive = new Thread(monitor);
-                            Alive.Start();
-                        }
+                        // The monitor answers once every device's thread has ended, also when none
+                        // of them signals (WAIT=0 with an unknown device or reader).
+                        alv = true;
+                        Alive = new Thread(monitor);
+                        Alive.Start();
                         rstthread.WaitOne();
                         if (Alive != null)
                         {
@@ -1874,6 +1873,7 @@ namespace Belralix
                     else
                     {
                         template = "33";
+                        errors.Add("No se pudo obtener el template de la huella: " + container.ErrorCode);
                     }
                     imagen.Dispose();
                 }

@@ -649,12 +649,12 @@ namespace CG4Essentials
 
         [DllImport("CG4EssentialsApi.dll", CharSet = CharSet.Auto)]
         public static extern ReturnCodes CG4_Capture_RegisterCallbackFootSwitch(
-            [MarshalAs(UnmanagedType.FunctionPtr)]CG4_CallbackResultImage callback,
+            [MarshalAs(UnmanagedType.FunctionPtr)]CG4_CallbackFootSwitch callback,
             [MarshalAs(UnmanagedType.IUnknown)]object Context);
 
         [DllImport("CG4EssentialsApi.dll", CharSet = CharSet.Auto)]
         public static extern ReturnCodes CG4_Capture_RegisterCallbackKeypad(
-            [MarshalAs(UnmanagedType.FunctionPtr)]CG4_CallbackResultImage callback,
+            [MarshalAs(UnmanagedType.FunctionPtr)]CG4_CallbackKeypad callback,
             [MarshalAs(UnmanagedType.IUnknown)]object Context);
 
         /// <summary>

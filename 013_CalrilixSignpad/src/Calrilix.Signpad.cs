@@ -129,200 +129,206 @@ namespace Calrilix.Signpad
             if (sp != null)
             {
                 openDevice(index);
-
-                _stPad.SensorSetPenScrollingEnabled(false);
-
-                _stPad.DisplayErase();                // Display in the default display page all background color according to the precision determined by the function display.DrawSetBackground()
-                _stPad.SensorClearHotSpots();         // Clear defined hotspots of the underlaying sensor input device.
-
-                _stPad.DeviceSetLed(LedColorFlag.LedFlagGreen);
-
-                // Only when this is true is drawing sent to the display store first. It is then
-                // switched to the main display and copied from the store.
-                if (sp.FastConnection)
+                try
                 {
-                    SetTarget(DisplayTarget.DisplayStore);      // Switch the display graphical output to the Display-Store given by the parameter "target"
+
+                    _stPad.SensorSetPenScrollingEnabled(false);
+
+                    _stPad.DisplayErase();                // Display in the default display page all background color according to the precision determined by the function display.DrawSetBackground()
+                    _stPad.SensorClearHotSpots();         // Clear defined hotspots of the underlaying sensor input device.
+
+                    _stPad.DeviceSetLed(LedColorFlag.LedFlagGreen);
+
+                    // Only when this is true is drawing sent to the display store first. It is then
+                    // switched to the main display and copied from the store.
+                    if (sp.FastConnection)
+                    {
+                        SetTarget(DisplayTarget.DisplayStore);      // Switch the display graphical output to the Display-Store given by the parameter "target"
                   
-                }
+                    }
 
-                System.Drawing.Bitmap bmp = null;
-                // Only Sigma has a background bitmap. The other models throw here, so the
-                // per-model values further down are only reached for Sigma.
-                switch (sp.PadModel)
-                {
-                    case SignPad.padModel.Sigma:
+                    System.Drawing.Bitmap bmp = null;
+                    // Only Sigma has a background bitmap. The other models throw here, so the
+                    // per-model values further down are only reached for Sigma.
+                    switch (sp.PadModel)
+                    {
+                        case SignPad.padModel.Sigma:
 
-                        bmp = Calrilix.Signpad.Properties.Resources.Capture_Sigma;
-                        break;
+                            bmp = Calrilix.Signpad.Properties.Resources.Capture_Sigma;
+                            break;
 
-                    case SignPad.padModel.Omega:
+                        case SignPad.padModel.Omega:
 
-                    case SignPad.padModel.Gamma:
+                        case SignPad.padModel.Gamma:
 
-                    case SignPad.padModel.Delta:
+                        case SignPad.padModel.Delta:
 
-                    case SignPad.padModel.Alpha:
+                        case SignPad.padModel.Alpha:
 
-                        throw new system.Exception("Dispositivo no soportado.");
-                }
+                            throw new system.Exception("Dispositivo no soportado.");
+                    }
 
-                _stPad.DisplaySetImage(0, 0, bmp);   // captura de firma
+                    _stPad.DisplaySetImage(0, 0, bmp);   // captura de firma
 
-                int left = 0;
-                int top = 0;
-                int width = 0;
-                int height = 0;
+                    int left = 0;
+                    int top = 0;
+                    int width = 0;
+                    int height = 0;
 
-                // Sets target Display-Store:
-                //		Main display store
+                    // Sets target Display-Store:
+                    //		Main display store
 
-                SetTarget(DisplayTarget.DisplayMain);
+                    SetTarget(DisplayTarget.DisplayMain);
 
-                _stPad.DisplaySetImageFromStore(DisplayTarget.DisplayStore);                 // Buffered drawing operations in the Display-Store will be copied to the Default-Display in addition to the background colour
+                    _stPad.DisplaySetImageFromStore(DisplayTarget.DisplayStore);                 // Buffered drawing operations in the Display-Store will be copied to the Default-Display in addition to the background colour
 
                
-                left = 0;
-                top = 0;
-                height = 0;
-                width = 0;
+                    left = 0;
+                    top = 0;
+                    height = 0;
+                    width = 0;
 
-                // The signing area starts below the button row, for example at y 50 on Sigma and y
-                // 100 on Omega, Gamma and Delta.
-                switch (sp.PadModel)
-                {
-                    case SignPad.padModel.Sigma:
-                        top = 50;
-                        break;
-                    case SignPad.padModel.Omega:
-                        top = 100;
-                        break;
-                    case SignPad.padModel.Gamma:
-                        top = 100;
-                        break;
-                    case SignPad.padModel.Delta:
-                        top = 100;
-                        break;
-                    case SignPad.padModel.Alpha:
-                        left = 90;
-                        top = 600;
-                        // Alpha
-                        width = 590;
-                        height = 370;
-                        break;
-                }
+                    // The signing area starts below the button row, for example at y 50 on Sigma and y
+                    // 100 on Omega, Gamma and Delta.
+                    switch (sp.PadModel)
+                    {
+                        case SignPad.padModel.Sigma:
+                            top = 50;
+                            break;
+                        case SignPad.padModel.Omega:
+                            top = 100;
+                            break;
+                        case SignPad.padModel.Gamma:
+                            top = 100;
+                            break;
+                        case SignPad.padModel.Delta:
+                            top = 100;
+                            break;
+                        case SignPad.padModel.Alpha:
+                            left = 90;
+                            top = 600;
+                            // Alpha
+                            width = 590;
+                            height = 370;
+                            break;
+                    }
 
-                // Only Alpha gets an explicit width and height here; the other models pass 0 for
-                // both.
-                _stPad.SensorSetSignRect(left, top, width, height);           // Sets signing area of the connected device's display or default display in the connected device's resolution
+                    // Only Alpha gets an explicit width and height here; the other models pass 0 for
+                    // both.
+                    _stPad.SensorSetSignRect(left, top, width, height);           // Sets signing area of the connected device's display or default display in the connected device's resolution
 
-                // Create button for cancel.                 
-                switch (sp.PadModel)
-                {
-                    case SignPad.padModel.Sigma:
-                        // cancel
-                        left = 12;
-                        top = 9;
-                        width = 85;
-                        height = 33;
-                        break;
-                    case SignPad.padModel.Omega:
-                    case SignPad.padModel.Gamma:
-                        // cancel
-                        left = 24;
-                        top = 18;
-                        width = 170;
-                        height = 66;
-                        break;
-                    case SignPad.padModel.Delta:
-                        // cancel
-                        left = 150;
-                        top = 18;
-                        width = 170;
-                        height = 66;
-                        break;
-                    case SignPad.padModel.Alpha:
-                        // abort button
-                        left = 30;
-                        top = 30;
-                        width = 80;
-                        height = 80;
-                        break;
-                }
+                    // Create button for cancel.                 
+                    switch (sp.PadModel)
+                    {
+                        case SignPad.padModel.Sigma:
+                            // cancel
+                            left = 12;
+                            top = 9;
+                            width = 85;
+                            height = 33;
+                            break;
+                        case SignPad.padModel.Omega:
+                        case SignPad.padModel.Gamma:
+                            // cancel
+                            left = 24;
+                            top = 18;
+                            width = 170;
+                            height = 66;
+                            break;
+                        case SignPad.padModel.Delta:
+                            // cancel
+                            left = 150;
+                            top = 18;
+                            width = 170;
+                            height = 66;
+                            break;
+                        case SignPad.padModel.Alpha:
+                            // abort button
+                            left = 30;
+                            top = 30;
+                            width = 80;
+                            height = 80;
+                            break;
+                    }
 
-                // Setup hot spot for cancel button                 
-                _buttonCancelId = _stPad.SensorAddHotSpot(left, top, width, height);
+                    // Setup hot spot for cancel button                 
+                    _buttonCancelId = _stPad.SensorAddHotSpot(left, top, width, height);
 
-                // Create button for retry.                 
-                switch (sp.PadModel)
-                {
-                    case SignPad.padModel.Sigma:
-                        // retry
-                        left = 117;
-                        break;
-                    case SignPad.padModel.Omega:
-                        // retry
-                        left = 234;
-                        break;
-                    case SignPad.padModel.Gamma:
-                        // retry
-                        left = 315;
-                        break;
-                    case SignPad.padModel.Delta:
-                        // retry
-                        left = 555;
-                        break;
-                    case SignPad.padModel.Alpha:
-                        // retry
-                        left = 344;
-                        break;
-                }
+                    // Create button for retry.                 
+                    switch (sp.PadModel)
+                    {
+                        case SignPad.padModel.Sigma:
+                            // retry
+                            left = 117;
+                            break;
+                        case SignPad.padModel.Omega:
+                            // retry
+                            left = 234;
+                            break;
+                        case SignPad.padModel.Gamma:
+                            // retry
+                            left = 315;
+                            break;
+                        case SignPad.padModel.Delta:
+                            // retry
+                            left = 555;
+                            break;
+                        case SignPad.padModel.Alpha:
+                            // retry
+                            left = 344;
+                            break;
+                    }
 
-                // Setup hot spot for retry button 
-                _buttonRetryId = _stPad.SensorAddHotSpot(left, top, width, height);
+                    // Setup hot spot for retry button 
+                    _buttonRetryId = _stPad.SensorAddHotSpot(left, top, width, height);
 
-                // Create button for OK.
-                switch (sp.PadModel)
-                {
-                    case SignPad.padModel.Sigma:
-                        // OK
-                        left = 222;
-                        break;
-                    case SignPad.padModel.Omega:
-                        // OK
-                        left = 444;
-                        break;
-                    case SignPad.padModel.Gamma:
-                        // OK
-                        left = 605;
-                        break;
-                    case SignPad.padModel.Delta:
-                        // OK
-                        left = 960;
-                        break;
-                    case SignPad.padModel.Alpha:
-                        // OK
-                        left = 658;
-                        break;
-                }
+                    // Create button for OK.
+                    switch (sp.PadModel)
+                    {
+                        case SignPad.padModel.Sigma:
+                            // OK
+                            left = 222;
+                            break;
+                        case SignPad.padModel.Omega:
+                            // OK
+                            left = 444;
+                            break;
+                        case SignPad.padModel.Gamma:
+                            // OK
+                            left = 605;
+                            break;
+                        case SignPad.padModel.Delta:
+                            // OK
+                            left = 960;
+                            break;
+                        case SignPad.padModel.Alpha:
+                            // OK
+                            left = 658;
+                            break;
+                    }
                     
 
-                // Setup hot spot for OK button 
-                _buttonConfirmId = _stPad.SensorAddHotSpot(left, top, width, height);
+                    // Setup hot spot for OK button 
+                    _buttonConfirmId = _stPad.SensorAddHotSpot(left, top, width, height);
 
-                // The state is set only after capture has started. The caller's thread then blocks
-                // until a hotspot handler or the idle timer sets the event.
-                _stPad.SignatureStart();
+                    // The state is set only after capture has started. The caller's thread then blocks
+                    // until a hotspot handler or the idle timer sets the event.
+                    _stPad.SignatureStart();
 
-                _processState = ProcessState.Capturing;
+                    _processState = ProcessState.Capturing;
 
-                // Nothing here bounds the wait before the first pen point arrives, because the
-                // timer is only started from the signature data handler.
-                rs.WaitOne();
-                _stPad.DeviceSetLed(default(LedColorFlag));
-                // The device is closed on every way out of the wait: confirm, cancel or idle
-                // timeout.
-                closeDevice(index);
-                trCheckSingStatus.Stop();
+                    // Nothing here bounds the wait before the first pen point arrives, because the
+                    // timer is only started from the signature data handler.
+                    rs.WaitOne();
+                    _stPad.DeviceSetLed(default(LedColorFlag));
+                }
+                finally
+                {
+                    // The device is closed on every way out: confirm, cancel, idle timeout, an
+                    // unsupported model or a failing pad call.
+                    closeDevice(index);
+                    trCheckSingStatus.Stop();
+                }
             }
 
             if (system.IO.File.Exists(pathResources + "\\Signature.bmp"))
@@ -533,6 +539,8 @@ namespace Calrilix.Signpad
         void STPad_DeviceDisconnected(object sender, DeviceDisconnectedEventArgs e)
         {
             system.Console.WriteLine("Dispositivo abierto " + e.index);
+            // A pad that goes away ends the wait; no file is saved, so GetSingImage returns null.
+            rs.Set();
         }       
     }
 }

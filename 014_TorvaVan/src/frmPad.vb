@@ -59,9 +59,11 @@ Public Class frmPad
                                          lblMsg.Text = "Firma capturada"
                                      End Sub)
 
-                Using ms As New IO.MemoryStream(bytes)
-                    picFirma.Image = Image.FromStream(ms)
-                End Using
+                ' The image keeps its stream, and is shown on the control's UI thread.
+                Dim firma As Image = Image.FromStream(New IO.MemoryStream(bytes))
+                picFirma.BeginInvoke(Sub()
+                                         picFirma.Image = firma
+                                     End Sub)
             End If
             ' The pad operation is cancelled after every result, captured or not.
             objPad.CancelarOperacion()

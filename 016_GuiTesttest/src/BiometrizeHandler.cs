@@ -34,9 +34,9 @@ namespace GuiTest_test
                     var _JSSerializer = new JavaScriptSerializer();
                     object[] _Response = _JSSerializer.Deserialize<object[]>(strJSON);
 
-                    Dictionary<string, object> dictTemplate = (Dictionary<string, object>)_Response[0];
                     try
                     {
+                        Dictionary<string, object> dictTemplate = (Dictionary<string, object>)_Response[0];
                         // JavaScriptSerializer turns a JSON boolean into a bool, whose ToString
                         // gives "True" or "False". Comparing against true.ToString() matches that
                         // exact casing, whereas a JSON string "true" would not match.
@@ -154,9 +154,9 @@ namespace GuiTest_test
                     var _JSSerializer = new JavaScriptSerializer();
                     object[] _Response = _JSSerializer.Deserialize<object[]>(strJSON);
 
-                    Dictionary<string, object> dict = (Dictionary<string, object>)_Response[0];
                     try
                     {
+                        Dictionary<string, object> dict = (Dictionary<string, object>)_Response[0];
                         // A failed read returns Person("") rather than null. Null is kept for
                         // connection errors, so callers can tell the two cases apart.
                         if (dict["Result"].ToString() == false.ToString())
@@ -221,9 +221,9 @@ namespace GuiTest_test
                     var _JSSerializer = new JavaScriptSerializer();
                     object[] _Response = _JSSerializer.Deserialize<object[]>(strJSON);
 
-                    Dictionary<string, object> dictTemplate = (Dictionary<string, object>)_Response[0];
                     try
                     {
+                        Dictionary<string, object> dictTemplate = (Dictionary<string, object>)_Response[0];
                         if (dictTemplate["Result"].ToString() == false.ToString() || dictTemplate == null)
                         {
                             MessageBox.Show("No se encontraron dispositivos biométricos");

@@ -38,7 +38,7 @@ namespace BiometrizeUI
         private String configTxt = ConfigurationManager.AppSettings["config"] as String;
 
         private CalrilixCamCapture camCapture = new CalrilixCamCapture();
-        private Calrilix.Signpad.Signpad signPad = new Calrilix.Signpad.Signpad(Environment.CurrentDirectory);
+        private Calrilix.Signpad.Signpad signPad = new Calrilix.Signpad.Signpad(AppDomain.CurrentDomain.BaseDirectory);
         #region "classAPI"
         private BiometrizeHandler handler = new BiometrizeHandler();
         #endregion

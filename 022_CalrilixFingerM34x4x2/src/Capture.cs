@@ -28,8 +28,8 @@ namespace Calrilix.FingerM34x4x2
         private CG4MScannerExist _tScannerExist;
         private List<scanner> _ScanerConnected;
         /// <summary>
-        /// The setter stores the value in milliseconds, for example 10 becomes 10000. The field
-        /// initialiser of 10 is raw, and nothing shown reads _timeout.
+        /// The setter stores the value in milliseconds, for example 10 becomes 10000; unset, the
+        /// capture waits 10 seconds.
         /// </summary>
         public int timeout { set { _timeout = value * 1000; } }
         private System.Timers.Timer timerout      = new System.Timers.Timer();
@@ -38,7 +38,7 @@ namespace Calrilix.FingerM34x4x2
         private Image _resultimage               = null;
 	private List<string> globalerrors;
 	private ManualResetEvent waitresult;
-        private int _timeout = 10;
+        private int _timeout = 10000;
         public ReaderM3(string pathlibrary) 
         {
             globalerrors             = new List<string>();
@@ -188,6 +188,7 @@ namespace Calrilix.FingerM34x4x2
             }
 	    byte[] result  = null;
 	    waitresult.Reset ();
+            _resultimage = null;
             globalerrors.Clear();
             errors = new List<string>();
             List<string> erros = new List<string>();
@@ -210,16 +211,15 @@ namespace Calrilix.FingerM34x4x2
             // below still happens.
             startCapture(currentscaner, count_fingers,out erros);
             errors.AddRange(erros);
-	    // Blocks with no limit until UserResultFuc sets waitresult. If the callback never fires,
-	    // this call never returns, and the timeout property is not applied here.
-	    waitresult.WaitOne();
+	    // Blocks until UserResultFuc sets waitresult, or for timeout at most.
+	    if (!waitresult.WaitOne(_timeout)) { errors.Add("Tiempo de espera agotado para capturar la Huella."); }
             // globalerrors is filled on the callback thread before waitresult is set, so it is
             // read only after the wait ends.
             errors.AddRange(globalerrors);
             using (MemoryStream ms = new MemoryStream())
             {
-                // _resultimage can still be null here, because it is never cleared between calls.
-                // The method then returns null instead of a bitmap, with the reasons in errors.
+                // _resultimage is null when this capture gave no image; the method then returns
+                // null instead of a bitmap, with the reasons in errors.
                 if (_resultimage != null)
                 {
                     _resultimage.Save(ms, System.Drawing.Imaging.ImageFormat.Bmp);
@@ -413,9 +413,13 @@ namespace Calrilix.FingerM34x4x2
                 if (result == ReturnCodes.CG4_STATUS_OK)
                 {
                     // texin is the handle filled in by Initialize and is used for registration.
-                    // Other calls use scanner.Id instead. The return code from the callback
-                    // registration is overwritten by the next call without being checked.
+                    // Other calls use scanner.Id instead.
                     result = CG4_M_Capture_RegisterCallbackResultImage(texin, _CallbackResultImageDelegate, this);
+                    if (result != ReturnCodes.CG4_STATUS_OK)
+                    {
+                        erros.Add("CG4_M_Capture_RegisterCallbackResultImage failed, returned code: " + result);
+                        return false;
+                    }
                     CgRollParameters rollParameter;
                     // Initialize 'rollParameter'
                     rollParameter.MaxFrameNumber        = 100;
@@ -503,7 +507,7 @@ namespace Calrilix.FingerM34x4x2
             try
             {
                 // This runs on the driver's callback thread. waitresult.Set below must be reached
-                // on every path, or GetImageEnroll will block forever.
+                // on every path, or GetImageEnroll waits until its timeout.
                 CG4_Controls_Beeper(0x03);
 
                 // The buffer is treated as one byte per pixel with no row padding. For example,
@@ -512,12 +516,11 @@ namespace Calrilix.FingerM34x4x2
                 Byte[] ImgBytes = new Byte[numBytes];
                 Marshal.Copy(image.Buffer, ImgBytes, 0, numBytes);
                 Bitmap Bit = CreateGreyscaleBitmap(ImgBytes, (int)image.Width, (int)image.Height);
-                // If CreateGreyscaleBitmap returned null, this call throws a
-                // NullReferenceException, which is not caught above.
+                // If CreateGreyscaleBitmap returned null, this call throws, and the error is kept.
                 Bit.RotateFlip(RotateFlipType.Rotate180FlipX);
                 _resultimage = Bit;
             }
-            catch (IOException usrRstEx)
+            catch (Exception usrRstEx)
             {
 	      globalerrors.Add(usrRstEx.Message);
             }

@@ -45,6 +45,9 @@ public class ServiceTests : IClassFixture<Service>
         Assert.Contains(missing, service.Get("Method=3&Device=3&usedev=0&" + common));
         Assert.Contains(invalid, service.Get("Method=3&Device=2&usedev=x&TimeOut=1&" + common));
         Assert.Contains(missing, service.Get("Method=1&Device=1&usedev=0&" + common));
+        // Without waiting for every device, a device or reader that matches none is still answered.
+        Assert.Equal("[]", service.Get("Method=3&Device=99&usedev=0&RESOLUTION=0&Ruta=&Wait=0&wait_with_code=0&JSONFORMAT=1"));
+        Assert.Equal("[]", service.Get("Method=3&Device=2&usedev=9&TimeOut=1&RESOLUTION=0&Ruta=&Wait=0&wait_with_code=0&JSONFORMAT=1"));
     }
 
     [Fact]

@@ -54,6 +54,11 @@ public class ReaderM3Tests : DevicesFolder
                 Assert.True(image.GetPixel(5, 0).R < image.GetPixel(5, size.Height - 1).R);
             }
         }
+        // With nothing on the scanner the capture ends at its timeout, with no image.
+        File.Delete(Path.Combine(dir, "thumbs.pgm"));
+        reader.timeout = 1;
+        Assert.Null(reader.GetImageEnroll(first, Commons.TypeImage.THUMB, 2, out errors));
+        Assert.Contains("Tiempo de espera agotado para capturar la Huella.", errors);
         Assert.True(reader.abort(first, out errors));
         Assert.True(reader.uinit(first, out errors));
         Assert.False(reader.uinit(first, out errors));

@@ -1,5 +1,6 @@
 using System;
 using System.IO;
+using System.Linq;
 using System.Threading;
 using Com.Torvinix;
 using Com.Torvinix.Hid;
@@ -86,6 +87,17 @@ public class HidScannerTests : DevicesFolder
         Assert.Equal(64, BitConverter.ToInt32(info, 0));
         Assert.Equal((byte)((int)PacketType.PAC_GET | (int)PacketType.PAC_ECHO), echo[0]);
         Assert.Equal((int)Error.CTRL_ERR_UNSUPPORT_CMD, scanner.HidCommand(PacketType.PAC_CMD, Cmd.CMT_ENROLL, Sub.SUB_NA, null, null, out _, out _));
+        // Two sub-function codes: the first is the low byte, the second the high byte.
+        scanner.HidCommand(PacketType.PAC_GET, Cmd.VAT_DEV_INFO, 2, 1, null, null, out _, out echo);
+        Assert.Equal(new byte[] { 2, 1 }, echo.Skip(2).ToArray());
+        // Two commands in a row each reach their own responder.
+        var first = new ManualResetEvent(false);
+        var second = new ManualResetEvent(false);
+        Error firstAnswer = Error.CTRL_ERR_UNKNOWN, secondAnswer = Error.CTRL_ERR_UNKNOWN;
+        scanner.HidCommand(PacketType.PAC_GET, Cmd.VAT_DEV_INFO, Sub.SUB_NA, null, null, out _, out _, (e, d) => { firstAnswer = e; first.Set(); });
+        scanner.HidCommand(PacketType.PAC_CMD, Cmd.CMT_ENROLL, Sub.SUB_NA, null, null, out _, out _, (e, d) => { secondAnswer = e; second.Set(); });
+        Assert.True(first.WaitOne(5000) && second.WaitOne(5000));
+        Assert.Equal((Error.CTRL_SUCCESS, Error.CTRL_ERR_UNSUPPORT_CMD), (firstAnswer, secondAnswer));
 
         var done = new ManualResetEvent(false);
         Error answer = Error.CTRL_ERR_UNKNOWN;

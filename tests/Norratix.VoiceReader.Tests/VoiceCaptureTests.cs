@@ -50,6 +50,8 @@ public class VoiceCaptureTests : IDisposable
         Assert.Equal("RIFF", Encoding.ASCII.GetString(sample, 0, 4));
         int seconds = BitConverter.ToInt32(sample, 40) / 16000;
         Assert.Equal(10, seconds);
+        // The recording's capture is released: another sample needs the device chosen again.
+        Assert.Null(capture.GetVoceSampleEnrroll(0, out _, out _));
     }
 
     [Fact]

@@ -4,14 +4,13 @@ using Com.Torvinix.Hid;
 namespace Com.Torvinix {
     public partial class HidScanner {
         /// <summary>
-        /// Runs the command stored in the fields by the last HidCommand call with a responder and
-        /// hands its result and output to that responder.
+        /// Runs the command of a HidCommand call with a responder and hands its result and output
+        /// to that responder.
         /// </summary>
-        private void HidCommandThread() {
-            Action<Com.Torvinix.Hid.Error, byte[]> responder = _responder;
+        private void HidCommandThread(PacketType pac, Com.Torvinix.Hid.Cmd cmd, UInt16 sub, byte[] cmd_data, byte[] buf_in, Action<Com.Torvinix.Hid.Error, byte[]> responder) {
             byte[] buf_out;
             byte[] echo_data;
-            int result = HidCommand(_pac, _cmd, _sub, _cmd_data, _buf_in, out buf_out, out echo_data);
+            int result = HidCommand(pac, cmd, sub, cmd_data, buf_in, out buf_out, out echo_data);
             if (responder != null) {
                 responder((Com.Torvinix.Hid.Error)result, buf_out);
             }

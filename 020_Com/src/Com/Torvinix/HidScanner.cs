@@ -23,7 +23,7 @@ namespace Com.Torvinix {
         private bool bFingerOnEnable;
 
         public int HidCommand(PacketType pac, Com.Torvinix.Hid.Cmd cmd, int sub_f1, int sub_f2, byte[] cmd_data, byte[] buf_in, out byte[] buf_out, out byte[] echo_data, Action<Com.Torvinix.Hid.Error, byte[]> responder) {
-            ushort sub = (ushort)((((sub_f1 != 0) ? 1 : 0) << 16) | ((sub_f1 == 0) ? 0 : 1));
+            ushort sub = (ushort)((sub_f2 << 8) | sub_f1);
             if (responder != null) {
                 return HidCommand(pac, cmd, sub, cmd_data, buf_in, out buf_out, out echo_data, responder);
             }
@@ -40,7 +40,7 @@ namespace Com.Torvinix {
             }
         }
         public int HidCommand(PacketType pac, Com.Torvinix.Hid.Cmd cmd, int sub_f1, int sub_f2, byte[] cmd_data, byte[] buf_in, out byte[] buf_out, out byte[] echo_data) {
-            ushort sub = (ushort)((((sub_f1 != 0) ? 1 : 0) << 16) | ((sub_f1 == 0) ? 0 : 1));
+            ushort sub = (ushort)((sub_f2 << 8) | sub_f1);
             return HidCommand(pac, cmd, sub, cmd_data, buf_in, out buf_out, out echo_data);
         }
         public int HidCommand(PacketType pac, Com.Torvinix.Hid.Cmd cmd, Com.Torvinix.Hid.Sub sub, byte[] cmd_data, byte[] buf_in, out byte[] buf_out, out byte[] echo_data) {
@@ -48,8 +48,8 @@ namespace Com.Torvinix {
         }
 
         /// <summary>
-        /// Stores the request in fields and returns right away; the thread reads these fields after
-        /// this returns. A second call made before that thread runs overwrites them.
+        /// Stores the request in fields and returns right away; the thread is handed the request
+        /// itself, so a second call made before that thread runs does not change it.
         /// </summary>
         private int HidCommand(PacketType pac, Com.Torvinix.Hid.Cmd cmd, UInt16 sub, byte[] cmd_data, byte[] buf_in, out byte[] buf_out, out byte[] echo_data, Action<Com.Torvinix.Hid.Error, byte[]> responder) {
             _pac = pac;
@@ -65,7 +65,7 @@ namespace Com.Torvinix {
 
             // The thread is started per call and never joined, so several commands can be in
             // flight at once.
-            Thread th = new System.Threading.Thread(HidCommandThread);
+            Thread th = new System.Threading.Thread(() => HidCommandThread(pac, cmd, sub, cmd_data, buf_in, responder));
             th.Start();
 
             // Keeps this instance reachable until the thread has started, so the finalizer cannot
