@@ -103,6 +103,14 @@ public class ServiceTests : IClassFixture<Service>
         later.Join();
         Assert.True((bool)captured["Result"], string.Join(";", Errors(captured)));
         Assert.True(Convert.FromBase64String((string)captured["FingerTemplate"]).Length > 8);
+        // A flat image gives no MF template, and the capture says so.
+        File.Delete(sensor);
+        var flat = new Thread(() => { Thread.Sleep(1500); using (var bmp = new Bitmap(256, 320)) { using (var g = Graphics.FromImage(bmp)) g.Clear(Color.Gray); bmp.Save(sensor, ImageFormat.Bmp); } });
+        flat.Start();
+        var refused = Only(Capture, Finger, 0, ("EXTRACTTEMPLATE", "1"), ("TEMPLATELIB", "1"));
+        flat.Join();
+        Assert.False((bool)refused["Result"]);
+        Assert.StartsWith("No se pudo obtener el template de la huella", Errors(refused)[0]);
         var check = Only(Check, Finger, 0);
         Assert.True((bool)check["State"]);
     }
