@@ -309,7 +309,10 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities
                 };
 
                 Response<ShareFileDownloadInfo> response = await fileClient.DownloadAsync(downloadOptions);
-                await response.Value.Content.CopyToAsync(fileStream);
+                using (ShareFileDownloadInfo chunk = response.Value)
+                {
+                    await chunk.Content.CopyToAsync(fileStream);
+                }
 
                 offset += chunkSize;
                 // Counts requested bytes, not bytes actually received.

@@ -8,13 +8,13 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities
         // This is an implementation for a SO that supports powershell recommended for Windows.
         public static bool GetStatusGPS()
         {
-            // Waits until the watcher is Ready or permission is denied; with no result the script
-            // prints "Unknown".
+            // Waits until the watcher is Ready, permission is denied or location is turned off;
+            // with no result the script prints "Unknown".
             string script = @"
                 Add-Type -AssemblyName System.Device;
                 $geoWatcher = New-Object System.Device.Location.GeoCoordinateWatcher;
                 $geoWatcher.Start();
-                while ($geoWatcher.Status -ne 'Ready') { if ($geoWatcher.Permission -eq 'Denied') { break } 
+                while ($geoWatcher.Status -ne 'Ready') { if ($geoWatcher.Permission -eq 'Denied' -or $geoWatcher.Status -eq 'Disabled') { break } 
                     Start-Sleep -Seconds 1
                 }
                 $coord = $geoWatcher.Position.Location;
@@ -58,7 +58,7 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities
                 Add-Type -AssemblyName System.Device;
                 $geoWatcher = New-Object System.Device.Location.GeoCoordinateWatcher;
                 $geoWatcher.Start();
-                while ($geoWatcher.Status -ne 'Ready') { if ($geoWatcher.Permission -eq 'Denied') { break } 
+                while ($geoWatcher.Status -ne 'Ready') { if ($geoWatcher.Permission -eq 'Denied' -or $geoWatcher.Status -eq 'Disabled') { break } 
                     Start-Sleep -Seconds 1
                 }
                 $coord = $geoWatcher.Position.Location;

@@ -526,8 +526,11 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities
                 LogControl.RegisterLogFile("(Actualizador) => Archivos .NET Framework copiados exitosamente", LogControl.LogTypeMessages.Info);
             }
 
-            // Limpiar carpeta temporal
-            Directory.Delete($"{tempDirectory}", true);
+            // Limpiar carpeta temporal, si alguna descarga la creó
+            if (Directory.Exists($"{tempDirectory}"))
+            {
+                Directory.Delete($"{tempDirectory}", true);
+            }
             LogControl.RegisterLogFile("(Actualizador) => Reemplazo de archivos completado exitosamente", LogControl.LogTypeMessages.Info);
         }
 

@@ -59,12 +59,15 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities
 
                     if (esperarParaSalir)
                     {
+                        // Both streams are read while the program runs, so it never waits on a full pipe.
+                        Task<string> errorRead = proceso.StandardError.ReadToEndAsync();
+                        proceso.StandardOutput.ReadToEnd();
                         proceso.WaitForExit();
 
                         // Verificar el código de salida del proceso
                         if (proceso!.ExitCode != 0)
                         {
-                            string errorOutput = proceso.StandardError.ReadToEnd();
+                            string errorOutput = errorRead.Result;
                             System.Diagnostics.EventLog.WriteEntry("ProcesosSO", $"Error al ejecutar {nombreArchivoEXE}. Código: {proceso.ExitCode}. Error: {errorOutput}");
                             return false;
                         }
@@ -205,7 +208,7 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities
                 case 4:
                 case 5:
                 case 6:
-                    IntPtr hWindowForEngines = Process.GetProcessesByName("co.gov.RUNT.Standalone.NET.SetUp.BridgeRunt2")[0]!.Handle;
+                    IntPtr hWindowForEngines = Process.GetProcessesByName("co.gov.RUNT.Standalone.NET.SetUp.BridgeRunt2").FirstOrDefault()?.MainWindowHandle ?? User32.InvalidHandleValue;
 
                     if (hWindowForEngines == User32.InvalidHandleValue)
                     {
@@ -219,7 +222,7 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities
                 case 2:
                 case 3:
                     {
-                        IntPtr hWindow = Process.GetProcessesByName("co.gov.RUNT.Standalone.NET.Biometricos.WPF")[0]!.MainWindowHandle;
+                        IntPtr hWindow = Process.GetProcessesByName("co.gov.RUNT.Standalone.NET.Biometricos.WPF").FirstOrDefault()?.MainWindowHandle ?? User32.InvalidHandleValue;
 
                         if (hWindow == User32.InvalidHandleValue)
                         {

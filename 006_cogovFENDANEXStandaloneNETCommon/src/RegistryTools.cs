@@ -62,7 +62,7 @@ public static class RegistryTools
             }
             else
             {
-                RegistryKey? keyExists = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(COMPANYREGISTRYKEY, true);
+                RegistryKey? keyExists = Microsoft.Win32.Registry.LocalMachine.OpenSubKey(COMPANYREGISTRYKEY);
 
                 if (keyExists != null)
                 {

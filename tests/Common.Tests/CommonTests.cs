@@ -88,6 +88,12 @@ public class ProxyTests : IDisposable
         lock (bodies) Assert.Contains(json, bodies);
         var row = LastTransaction();
         Assert.Equal((2L, 7L, json), (row.status, row.operation, row.requestBody));
+
+        // A long POST that the server refuses is an error, recorded with its code.
+        var refused = Assert.Throws<Exception>(() => new Proxy<Answer, ActiveX>().PostWithExtendedTimeout(prefix + "missing/generarEV", "datos"));
+        Assert.StartsWith("Error en petición POST a [" + prefix + "missing/generarEV]", refused.Message);
+        row = LastTransaction();
+        Assert.Equal((3L, 5L, (long?)404), (row.status, row.operation, row.code));
     }
 }
 
@@ -129,12 +135,23 @@ public class ToolsTests
     }
 
     [Fact]
+    public void Processes_MoreOutputThanAPipeHoldsEndsTheRun_AndNoWindowToBringForwardIsNoError()
+    {
+        var run = Task.Run(() => ProcesosSO.EjecutarEXE("/bin/sh", "-c \"head -c 200000 /dev/zero; head -c 200000 /dev/zero >&2\""));
+        Assert.True(run.Wait(TimeSpan.FromSeconds(30)) && run.Result);
+        ProcesosSO.ColocarProcesoEnPrimerPlano(1);
+        ProcesosSO.ColocarProcesoEnPrimerPlano(2);
+    }
+
+    [Fact]
     public void FirmaDigital_SignsWithTheCertificate()
     {
         using var key = RSA.Create(2048);
         var request = new CertificateRequest("CN=Firma de prueba", key, HashAlgorithmName.SHA256, RSASignaturePadding.Pkcs1);
         using var certificate = request.CreateSelfSigned(DateTimeOffset.Now.AddDays(-1), DateTimeOffset.Now.AddDays(1));
+        int signedFiles = Directory.GetFiles(Path.GetTempPath(), "*.txt.bytes").Length;
         byte[] signed = FirmaTool.FirmaDigital(new Collection<X509Certificate2> { certificate }, "texto a firmar");
+        Assert.Equal(signedFiles, Directory.GetFiles(Path.GetTempPath(), "*.txt.bytes").Length);
         var message = new SignedCms();
         message.Decode(signed);
         message.CheckSignature(true);

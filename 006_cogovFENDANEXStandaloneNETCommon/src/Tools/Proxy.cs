@@ -402,10 +402,8 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.Tools
                         new System.Net.Http.Headers.AuthenticationHeaderValue("Bearer", token);
                 }
 
-                // data is wrapped in quotes without escaping and sent as a JSON string literal.
-                // The logged jsonEntrada is the escaped serialization, so it can differ from what
-                // was sent.
-                var content = new System.Net.Http.StringContent("\"" + data + "\"",
+                // data is sent as a JSON string literal, the same text that is logged as jsonEntrada.
+                var content = new System.Net.Http.StringContent(JsonConvert.SerializeObject(data),
                     System.Text.Encoding.UTF8, "application/json");
 
                 string jsonEntrada = JsonConvert.SerializeObject(data);
@@ -426,12 +424,12 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.Tools
                 try
                 {
                     // .Result blocks the caller and wraps failures in AggregateException. A
-                    // non-success status does not throw here, so it is logged as CORRECT with its
-                    // code.
+                    // non-success status is recorded with its code and thrown as an error.
                     System.Net.Http.HttpResponseMessage response = httpClient.PostAsync(url, content).Result;
                     var responseBody = response.Content.ReadAsStringAsync().Result;
 
                     transaction.Detail.ResponseCode = (int?)response.StatusCode;
+                    response.EnsureSuccessStatusCode();
                     transaction.Status = TransactionStatuses.CORRECT;
                     transaction.FinishTime = DateTime.Now;
 

@@ -42,8 +42,13 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.Tools.FirmaDigital
 
                 System.Diagnostics.Trace.TraceInformation("checked");
 
-                //Hemos finalizado, volvemos a leer y retornamos
-                return ReadToEnd(fsread);
+                //Hemos finalizado, volvemos a leer y retornamos; los archivos temporales se cierran y borran
+                byte[] firmado = ReadToEnd(fsread);
+                fsread.Close();
+                InputFile.Close();
+                File.Delete(txtFile);
+                File.Delete(outFile);
+                return firmado;
             }
             catch (Exception ex)
             {
