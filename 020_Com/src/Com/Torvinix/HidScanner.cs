@@ -8,13 +8,6 @@ namespace Com.Torvinix {
     public partial class HidScanner : IDisposable {
         unsafe CTorvinixHidSensor* _sensor;
 
-        // HIDCommand
-        PacketType _pac;
-        Com.Torvinix.Hid.Cmd _cmd;
-        UInt16 _sub;
-        byte[] _cmd_data;
-        byte[] _buf_in;
-        Action<Com.Torvinix.Hid.Error, byte[]> _responder;
         private Action<int, byte[], int, int> _capture_callback;
         private Action<byte[], int, int> _preview_callback;
         private Action<byte[], int, int> _auto_on_callback;
@@ -48,16 +41,10 @@ namespace Com.Torvinix {
         }
 
         /// <summary>
-        /// Stores the request in fields and returns right away; the thread is handed the request
-        /// itself, so a second call made before that thread runs does not change it.
+        /// Hands the request to its own thread and returns right away, so a second call made
+        /// before that thread runs does not change it.
         /// </summary>
         private int HidCommand(PacketType pac, Com.Torvinix.Hid.Cmd cmd, UInt16 sub, byte[] cmd_data, byte[] buf_in, out byte[] buf_out, out byte[] echo_data, Action<Com.Torvinix.Hid.Error, byte[]> responder) {
-            _pac = pac;
-            _cmd = cmd;
-            _sub = sub;
-            _cmd_data = cmd_data;
-            _buf_in = buf_in;
-            _responder = responder;
             // Both out values are always null here. Any result goes through the responder; the
             // return value only means "started".
             buf_out = null;
