@@ -81,7 +81,7 @@ public class Service : IDisposable
     // The certificate Mono's HttpListener serves on the port, made by the start script's certificate.sh.
     private static void Certificate(string dir, int port)
     {
-        string script = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "009_Belralix", "certificate.sh"));
+        string script = Path.GetFullPath(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "..", "..", "..", "..", "src", "Belralix", "certificate.sh"));
         using (var p = Process.Start(new ProcessStartInfo("bash", $"\"{script}\" {port} \"{dir}\" 2") { UseShellExecute = false }))
             p.WaitForExit();
     }

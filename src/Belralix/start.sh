@@ -14,5 +14,5 @@ if [ ! -f "$certs/$port.cer" ] || [ ! -f "$certs/$port.pvk" ]; then
 fi
 export BIOMETRIZE_DEVICES=${BIOMETRIZE_DEVICES:-$PWD/devices}
 export MONO_IOMAP=all
-cd "$here/src/bin/Debug"
+cd "$here/bin/Debug"
 exec xvfb-run -a mono Belralix.exe
