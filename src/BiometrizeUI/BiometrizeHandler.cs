@@ -24,8 +24,6 @@ namespace BiometrizeUI
             {
                 using (WebClient service = new WebClient())
                 {
-                    string device = "USBReader";
-
                     string paramDevice = "0";
 
                         // The service answers with a JSON array whose first element holds the
@@ -98,10 +96,6 @@ namespace BiometrizeUI
             {
                 using (WebClient service = new WebClient())
                 {
-                    string device = "USBReader";
-
-                    string paramDevice = "0";
-
                     // Unlike getFP, this asks for a template (EXTRACTTEMPLATE=1, TEMPLATELIB=2)
                     // and uses usedev=4.
                     var url = "https://localhost:10000/?callback=localjsonpCallback&Method=3&Device=2&TimeOut=30&EyeSubtype=3&Wait=1&wait_with_code=1&usedev=4&IMAGETYPE=1&RESOLUTION=18%22%22&NFINGER=4&EXTRACTTEMPLATE=1&IrisTemplate=&FingerTemplate=&DataRequired=1&ImgFingerFormat=1&Ruta=&JSONFORMAT=1&TEMPLATELIB=2&_=1425053146277";
