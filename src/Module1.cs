@@ -107,22 +107,22 @@ internal unsafe partial class Module1
 	[DllImport("", EntryPoint = "", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
 	[MethodImpl(MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	internal static extern int GetUsbDevicesNumber(C_MORPHO_Device* p0, uint* p1);
+	internal static extern int GetUsbDevicesNumber(C_MORPHO_Device* device, uint* count);
 
 	[DllImport("", EntryPoint = "", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
 	[MethodImpl(MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	internal static extern int GetUsbDeviceInformation(C_MORPHO_Device* p0, uint p1, sbyte** p2, sbyte** p3);
+	internal static extern int GetUsbDeviceInformation(C_MORPHO_Device* device, uint index, sbyte** name, sbyte** properties);
 
 	[DllImport("", EntryPoint = "", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
 	[MethodImpl(MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	internal static extern int OpenUsbDevice(C_MORPHO_Device* p0, sbyte* p1, uint p2, void* p3);
+	internal static extern int OpenUsbDevice(C_MORPHO_Device* device, sbyte* usbName, uint p2, void* context);
 
 	[DllImport("", EntryPoint = "", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
 	[MethodImpl(MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	internal static extern int CloseDevice(C_MORPHO_Device* p0);
+	internal static extern int CloseDevice(C_MORPHO_Device* device);
 
 	[DllImport("", EntryPoint = "", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
 	[MethodImpl(MethodImplOptions.Unmanaged)]
@@ -137,7 +137,7 @@ internal unsafe partial class Module1
 	[DllImport("", EntryPoint = "", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
 	[MethodImpl(MethodImplOptions.Unmanaged)]
 	[SuppressUnmanagedCodeSecurity]
-	internal static extern int SetSecurityLevel(C_MORPHO_Device* p0, int p1);
+	internal static extern int SetSecurityLevel(C_MORPHO_Device* device, int level);
 
 	[DllImport("", EntryPoint = "", SetLastError = true, CallingConvention = CallingConvention.Cdecl)]
 	[MethodImpl(MethodImplOptions.Unmanaged)]
