@@ -961,7 +961,7 @@ namespace Belralix
                     MethodRequest = Commons.METHOD.IDENTIFY;
                     ReaderVoice.Timeout = Convert.ToInt32(@params["TIMEOUT"]);
                     List<String> errors = new List<string>();
-                    ReaderVoice.GetListVideoCapture();
+                    ReaderVoice.GetListAudioCapture();
                     byte[] image = null;
                     byte[] face = null;
                     ReaderVoice.GetResolutions(Convert.ToInt32(@params["USEDEV"]));
@@ -998,7 +998,7 @@ namespace Belralix
                     MethodRequest = Commons.METHOD.GETDEVICES;
                     List<String> errors = new List<string>();
                     List<Norratix.VoiceReader.CaptureReadersvoice> listdevice = new List<CaptureReadersvoice>();
-                    listdevice = ReaderVoice.GetListVideoCapture();
+                    listdevice = ReaderVoice.GetListAudioCapture();
                     bool estate = false;
                     if (listdevice.Count > 0)
                     {
@@ -1016,7 +1016,7 @@ namespace Belralix
                     MethodRequest = Commons.METHOD.GETRESOLUTION;
                     List<String> errors = new List<string>();
                     List<Norratix.VoiceReader.resolutionsvoice> listdevice = new List<resolutionsvoice>();
-                    ReaderVoice.GetListVideoCapture();
+                    ReaderVoice.GetListAudioCapture();
                     listdevice = ReaderVoice.GetResolutions(Convert.ToInt32(@params["USEDEV"]));
                     if (listdevice.Count > 0)
                     {

@@ -75,7 +75,7 @@ namespace Norratix.VoiceReader
         
         #region timers
         private System.Timers.Timer timerout;
-        private System.Timers.Timer timeSammple;
+        private System.Timers.Timer timeSample;
         #endregion
         #endregion
 
@@ -131,30 +131,30 @@ namespace Norratix.VoiceReader
             AudioDevicesnames = new List<CaptureReadersvoice>();
 
             timerout = new System.Timers.Timer();
-            timerout.Elapsed += new ElapsedEventHandler(timeruot_Elapsed);
+            timerout.Elapsed += new ElapsedEventHandler(timerout_Elapsed);
 
 
-            timeSammple = new System.Timers.Timer();
-            timeSammple.Elapsed += new ElapsedEventHandler(timeSammple_Elapsed);
+            timeSample = new System.Timers.Timer();
+            timeSample.Elapsed += new ElapsedEventHandler(timeSample_Elapsed);
             // Ten seconds, in milliseconds. Enabled followed by Stop leaves the timer idle until a
             // sample is taken.
-            timeSammple.Interval = 10000;
-            timeSammple.Enabled = true;
-            timeSammple.Stop();
+            timeSample.Interval = 10000;
+            timeSample.Enabled = true;
+            timeSample.Stop();
         }
 
         /// <summary>
         /// Ends the recording at the time limit and fires once per sample because the timer stops
         /// itself.
         /// </summary>
-        private void timeSammple_Elapsed(object sender, ElapsedEventArgs e)
+        private void timeSample_Elapsed(object sender, ElapsedEventArgs e)
         {
-            timeSammple.Stop();
+            timeSample.Stop();
             _Capture.Stop();
         }
 
 
-        public List<CaptureReadersvoice> GetListVideoCapture()
+        public List<CaptureReadersvoice> GetListAudioCapture()
         {
             AudioDevicesnames = new List<CaptureReadersvoice>();
             Filter f;
@@ -169,10 +169,9 @@ namespace Norratix.VoiceReader
 
         public DirectX.Capture.Filter getDev(int id)
         {
-            // Ids equal their index in the list filled by GetListVideoCapture, so that list must
+            // Ids equal their index in the list filled by GetListAudioCapture, so that list must
             // be loaded first; otherwise nothing is found.
             int finx = AudioDevicesnames.FindIndex(fi => fi.Id==id);
-            List<string> listE = new List<string>();
             if (finx >-1)
             {
                 audioDevice = _Filters.AudioInputDevices[finx];
@@ -230,7 +229,7 @@ namespace Norratix.VoiceReader
         }
 
 
-        private void timeruot_Elapsed(object sender, ElapsedEventArgs e)
+        private void timerout_Elapsed(object sender, ElapsedEventArgs e)
         {
         }
         public byte[] GetVoceSampleEnrroll(int AudioSampleRate, out List<string> Exceptions, out byte[] imageshortresult)
@@ -256,7 +255,7 @@ namespace Norratix.VoiceReader
                 _Capture.PreviewWindow = null;
                 // The timer is started before the capture so the ten second limit covers the whole
                 // recording.
-                timeSammple.Start();
+                timeSample.Start();
                 _Capture.Start();
                 // Blocks the calling thread until OnCaptureComplete signals. The ten second timer
                 // stops the capture, which should raise CaptureComplete; if that event never
@@ -271,7 +270,7 @@ namespace Norratix.VoiceReader
                 disconnect();
 
                
-                using (FileStream fileStream = new FileStream(Environment.CurrentDirectory + "\\AudioSample.avi", FileMode.Open, FileAccess.Read))
+                using (FileStream fileStream = new FileStream(pathAVI, FileMode.Open, FileAccess.Read))
                 {
                     byte[] buff = new byte[fileStream.Length];
                     // A single Read call is relied on to fill the buffer; the length cast to int

@@ -34,7 +34,7 @@ public class VoiceCaptureTests : IDisposable
         Microphone("Mic A", 8000, 1);
         Microphone("Mic B", 22050, 1);
         var capture = new CalrilixVoiceCapture();
-        Assert.Equal(new[] { "Mic A", "Mic B" }, capture.GetListVideoCapture().Select(m => m.Nombre));
+        Assert.Equal(new[] { "Mic A", "Mic B" }, capture.GetListAudioCapture().Select(m => m.Nombre));
         Assert.Equal(new[] { "8 kHz", "11,025 kHz", "22,05 kHz" }, capture.GetResolutions(1).Select(r => r.Nombre));
     }
 
@@ -43,7 +43,7 @@ public class VoiceCaptureTests : IDisposable
     {
         Microphone("Mic A", 8000, 12);
         var capture = new CalrilixVoiceCapture();
-        capture.GetListVideoCapture();
+        capture.GetListAudioCapture();
         capture.GetResolutions(0);
         byte[] sample = capture.GetVoceSampleEnrroll(0, out var errors, out _);
         Assert.Empty(errors);
