@@ -83,9 +83,9 @@ namespace Neurotec.Biometrics.Tools
 		public NFPatternClass Classify(NGrayscaleImage image, out double confidence)
 		{
 			if (image == null) throw new ArgumentNullException("image");
-			NFPatternClass patternClassT;
-			NResult.Check(NfcClassify(SafeHandle, image.SafeHandle, out patternClassT, out confidence));
-			return patternClassT;
+			NFPatternClass patternClass;
+			NResult.Check(NfcClassify(SafeHandle, image.SafeHandle, out patternClass, out confidence));
+			return patternClass;
 		}
 
 		/// <summary>

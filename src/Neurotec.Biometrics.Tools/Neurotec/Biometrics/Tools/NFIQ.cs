@@ -38,9 +38,9 @@ namespace Neurotec.Biometrics.Tools
 		public static NfiqQuality Compute(NGrayscaleImage image)
 		{
 			if (image == null) throw new ArgumentNullException("image");
-			NfiqQuality qualityT;
-			NResult.Check(NfiqCompute(image.SafeHandle, out qualityT));
-			return (NfiqQuality)qualityT;
+			NfiqQuality quality;
+			NResult.Check(NfiqCompute(image.SafeHandle, out quality));
+			return quality;
 		}
 
 		#endregion
