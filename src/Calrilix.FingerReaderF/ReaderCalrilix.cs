@@ -16,7 +16,7 @@ namespace Calrilix.FingerReaderF
     public class ReaderCalrilix : IDisposable
     {
         /// <summary>
-        /// Consntructor
+        /// Constructor
         /// </summary>
         public ReaderCalrilix()
         {
