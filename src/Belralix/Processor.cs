@@ -1860,7 +1860,7 @@ namespace Belralix
                 if (imagen != null)
                 {
                     Calrilix.Biometry.MFUsbDevice usbDevice = new Calrilix.Biometry.MFUsbDevice();
-                    Calrilix.Fingers.Finger.m_fingerTypes fingerType = Calrilix.Fingers.Finger.m_fingerTypes.Valid;
+                    Calrilix.Fingers.Finger.FingerTypes fingerType = Calrilix.Fingers.Finger.FingerTypes.Valid;
                     System.Console.WriteLine("enroll");
                     Calrilix.Biometry.TemplateContainer container = usbDevice.Enroll(ref imagen, 1, ref fingerType, 0, 0);
                     System.Console.WriteLine("fin enroll");

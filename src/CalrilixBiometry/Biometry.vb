@@ -58,7 +58,7 @@ Public MustInherit Class BiometryDevice
         End Get
     End Property
 
-    Public MustOverride Function Enroll(ByRef theImage As Image, ByVal position As Integer, ByRef type As Finger.m_fingerTypes, Optional ByVal deviceId As Integer = 0, Optional ByVal userId As Integer = 0) As TemplateContainer
+    Public MustOverride Function Enroll(ByRef theImage As Image, ByVal position As Integer, ByRef type As Finger.FingerTypes, Optional ByVal deviceId As Integer = 0, Optional ByVal userId As Integer = 0) As TemplateContainer
 
     Public MustOverride Sub Update(ByVal userId As Integer, ByVal deviceId As Integer, ByVal groupId As Integer)
 
@@ -108,7 +108,7 @@ Public Class DummyDevice
         MsgBox("Creating")
     End Sub
 
-    Public Overrides Function Enroll(ByRef theImage As Image, ByVal position As Integer, ByRef type As Finger.m_fingerTypes, Optional ByVal deviceId As Integer = 0, Optional ByVal userId As Integer = 0) As TemplateContainer
+    Public Overrides Function Enroll(ByRef theImage As Image, ByVal position As Integer, ByRef type As Finger.FingerTypes, Optional ByVal deviceId As Integer = 0, Optional ByVal userId As Integer = 0) As TemplateContainer
 
         ' Gives "cel;last;name" from the last button click. Before any click the fields are
         ' Nothing, which "&" treats as empty, giving ";;".
@@ -199,7 +199,7 @@ Public Class MFCardReaderDevice
         End If
     End Sub
 
-    Public Overrides Function Enroll(ByRef theImage As Image, ByVal position As Integer, ByRef type As Finger.m_fingerTypes, Optional ByVal deviceId As Integer = 0, Optional ByVal userId As Integer = 0) As TemplateContainer
+    Public Overrides Function Enroll(ByRef theImage As Image, ByVal position As Integer, ByRef type As Finger.FingerTypes, Optional ByVal deviceId As Integer = 0, Optional ByVal userId As Integer = 0) As TemplateContainer
         Dim code As String
         Dim temp As String = ""
         Dim retorno As New TemplateContainer
@@ -319,7 +319,7 @@ Public Class MFTerminalDevice
         End If
     End Sub
 
-    Public Overrides Function Enroll(ByRef theImage As Image, ByVal position As Integer, ByRef type As Finger.m_fingerTypes, Optional ByVal deviceId As Integer = 0, Optional ByVal userId As Integer = 0) As TemplateContainer
+    Public Overrides Function Enroll(ByRef theImage As Image, ByVal position As Integer, ByRef type As Finger.FingerTypes, Optional ByVal deviceId As Integer = 0, Optional ByVal userId As Integer = 0) As TemplateContainer
         Dim response As String
         Dim rdr As ReaderState
 

@@ -60,7 +60,7 @@ Public Class MFUsbDevice
     ''' Saves the image to a temporary BMP, re-saves it at 8-bit colour depth and hands the file to
     ''' the engine. The temporary file is deleted before returning.
     ''' </summary>
-    Public Overrides Function Enroll(ByRef theImage As Image, ByVal position As Integer, ByRef type As m_fingerTypes, Optional ByVal deviceId As Integer = 0, Optional ByVal userId As Integer = 0) As TemplateContainer
+    Public Overrides Function Enroll(ByRef theImage As Image, ByVal position As Integer, ByRef type As FingerTypes, Optional ByVal deviceId As Integer = 0, Optional ByVal userId As Integer = 0) As TemplateContainer
         Dim theLogger As Logger.Logger
         Dim thePreferences As Preferences
 

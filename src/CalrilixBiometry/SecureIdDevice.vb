@@ -33,7 +33,7 @@ Partial Public Class SecureIdDevice
     ''' Sends the image as an enrollment request and polls its state once per second until the
     ''' service closes or cancels it, or the wait gives up.
     ''' </summary>
-    Public Overrides Function Enroll(ByRef theImage As Image, ByVal position As Integer, ByRef type As m_fingerTypes, Optional ByVal deviceId As Integer = 0, Optional ByVal userId As Integer = 0) As TemplateContainer
+    Public Overrides Function Enroll(ByRef theImage As Image, ByVal position As Integer, ByRef type As FingerTypes, Optional ByVal deviceId As Integer = 0, Optional ByVal userId As Integer = 0) As TemplateContainer
         Dim templateCont As New TemplateContainer
         Dim theRandom As Random = New Random
 

@@ -2,10 +2,10 @@ Imports Calrilix.MFCore
 Public Class Finger
     Private m_fingerNumber As Integer
     Private m_fingerTemplate As String
-    Private m_fingerType As m_fingerTypes
+    Private m_fingerType As FingerTypes
     Private m_algorithmType As Integer
 
-    Public Enum m_fingerTypes
+    Public Enum FingerTypes
         Invalid = 0
         Valid = 1
         Threatened = 3
@@ -14,7 +14,7 @@ Public Class Finger
     Public Sub New()
         m_fingerNumber = 0
         m_fingerTemplate = ""
-        m_fingerType = m_fingerTypes.Invalid
+        m_fingerType = FingerTypes.Invalid
         m_algorithmType = 0
     End Sub
 
@@ -30,7 +30,7 @@ Public Class Finger
         Return m_fingerTemplate
     End Function
 
-    Public Function GetFingerType() As m_fingerTypes
+    Public Function GetFingerType() As FingerTypes
         Return m_fingerType
     End Function
 
@@ -46,7 +46,7 @@ Public Class Finger
         m_fingerTemplate = fingerTemplate
     End Sub
 
-    Public Sub SetFingerType(ByVal fingerType As m_fingerTypes)
+    Public Sub SetFingerType(ByVal fingerType As FingerTypes)
         m_fingerType = fingerType
     End Sub
 End Class

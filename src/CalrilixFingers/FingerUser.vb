@@ -29,7 +29,7 @@ Public Class FingerUser
 
             values.Add(CInt(userFinger.GetFingerType()).ToString())
             values.Add(userFinger.GetFingerNumber().ToString())
-            values.Add("'" & userFinger.GetFingerTemplate().ToString().Replace("'", "''") & "'")
+            values.Add("'" & userFinger.GetFingerTemplate().Replace("'", "''") & "'")
             values.Add(userFinger.GetAlgorithmType().ToString())
 
             m_dataProxy.Insert("TBL_FINGER_USER", fields, values)
@@ -92,7 +92,7 @@ Public Class FingerUser
 
                 column = 0
 
-                currentFinger.SetFingerType(CType(m_table.GetElement(row, column), Finger.m_fingerTypes))
+                currentFinger.SetFingerType(CType(m_table.GetElement(row, column), Finger.FingerTypes))
 
                 column = 1
                 currentFinger.SetFingerNumber(m_table.GetElement(row, column))

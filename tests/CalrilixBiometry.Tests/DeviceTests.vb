@@ -68,7 +68,7 @@ Public Class DeviceTests
     <Fact>
     Public Sub MFUsbDevice_EnrollsATemplateFromTheImage()
         Dim device As New MFUsbDevice
-        Dim type As Finger.m_fingerTypes = Finger.m_fingerTypes.Valid
+        Dim type As Finger.FingerTypes = Finger.FingerTypes.Valid
         Dim image As Image = FingerImage(1)
         Dim first As TemplateContainer = device.Enroll(image, 2, type)
         Assert.Equal(ErrorCode.SUCCEED, first.ErrorCode)
@@ -86,7 +86,7 @@ Public Class DeviceTests
         Dim card As String = Path.Combine(m_devices, "rfid", "3", "card.txt")
         Directory.CreateDirectory(Path.GetDirectoryName(card))
         Dim device As New MFCardReaderDevice
-        Dim type As Finger.m_fingerTypes = Finger.m_fingerTypes.Valid
+        Dim type As Finger.FingerTypes = Finger.FingerTypes.Valid
         Dim result As TemplateContainer = device.Enroll(Nothing, 0, type)
         Assert.Equal(ErrorCode.DEVICE_ERROR, result.ErrorCode)
         Assert.Equal("No se detectó ninguna tarjeta en el lector", result.StringForm)
@@ -117,7 +117,7 @@ Public Class DeviceTests
     Public Sub MFTerminalDevice_EnrollsThroughTheTerminalQueue_OrFailsWhenNoFingerComes()
         Dim terminal As Integer = AddReader(41)
         Dim device As New MFTerminalDevice With {.TimeOut = 3, .UseCallback = False}
-        Dim type As Finger.m_fingerTypes = Finger.m_fingerTypes.Valid
+        Dim type As Finger.FingerTypes = Finger.FingerTypes.Valid
         Assert.Equal(ErrorCode.DEVICE_ERROR, device.Enroll(Nothing, 1, type, terminal, 51).ErrorCode)
         Assert.Equal(ErrorCode.INVALID_USER, device.Enroll(Nothing, 1, type, 0, 51).ErrorCode)
 
@@ -151,7 +151,7 @@ Public Class DeviceTests
     <Fact>
     Public Sub SecureIdDevice_EnrollsUpdatesAndIdentifies()
         Dim device As New SecureIdDevice With {.TimeOut = 10, .UseCallback = False}
-        Dim type As Finger.m_fingerTypes = Finger.m_fingerTypes.Valid
+        Dim type As Finger.FingerTypes = Finger.FingerTypes.Valid
         Dim image As Image = FingerImage(4)
         Dim enrolled As TemplateContainer = device.Enroll(image, 2, type, 0, 0)
         Assert.Equal(ErrorCode.SUCCEED, enrolled.ErrorCode)

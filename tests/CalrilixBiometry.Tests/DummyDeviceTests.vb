@@ -35,7 +35,7 @@ Public Class DummyDeviceTests
     Public Sub TheUserIsLookedUpByThePhoneTypedInTheForm()
         DataProxy.GetInstance().Insert("formusers", New List(Of String) From {"USE_NID", "TEXT7", "TEXT18", "TEXT25"}, New List(Of String) From {"33", "'ANA'", "'RUIZ'", "'3001234567'"})
         Dim device As DummyDevice = NewDummyDevice()
-        Dim type As Finger.m_fingerTypes = Finger.m_fingerTypes.Valid
+        Dim type As Finger.FingerTypes = Finger.FingerTypes.Valid
         Fill("3001234567", "ANA", "RUIZ")
         Assert.Equal(33, device.Identify(Nothing))
         Assert.Equal("3001234567;RUIZ;ANA", device.Enroll(Nothing, 0, type).StringForm)

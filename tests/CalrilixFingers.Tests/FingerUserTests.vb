@@ -11,7 +11,7 @@ Public Class FingerUserTests
         Dim f As New Finger
         f.SetFingerNumber(number)
         f.SetFingerTemplate(template)
-        f.SetFingerType(Finger.m_fingerTypes.Valid)
+        f.SetFingerType(Finger.FingerTypes.Valid)
         f.SetAlgorithmType(algorithm)
         Return f
     End Function
@@ -24,7 +24,7 @@ Public Class FingerUserTests
         Assert.Equal(2, fingers.Count)
         Assert.Equal(2, fingers(0).GetFingerNumber())
         Assert.Equal("AAA'1", fingers(0).GetFingerTemplate())
-        Assert.Equal(Finger.m_fingerTypes.Valid, fingers(0).GetFingerType())
+        Assert.Equal(Finger.FingerTypes.Valid, fingers(0).GetFingerType())
         Assert.Equal(2, fingers(1).GetAlgorithmType())
         Assert.Equal("BBB", Assert.Single(users.getUserFingers(7, 2)).GetFingerTemplate())
 
