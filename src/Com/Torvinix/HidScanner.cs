@@ -98,9 +98,8 @@ namespace Com.Torvinix {
         private unsafe void ReleaseOnFinalize() {
             CTorvinixHidSensor* sensor = _sensor;
             if (sensor != null) {
-                CTorvinixHidSensor* sensorToFree = sensor;
-                vc.cppcli.modopts.NativeMethods.destruct(sensorToFree);
-                vc.cppcli.modopts.NativeMethods.delete(sensorToFree, 840uL);
+                vc.cppcli.modopts.NativeMethods.destruct(sensor);
+                vc.cppcli.modopts.NativeMethods.delete(sensor, 840uL);
             }
             _sensor = null;
         }
@@ -112,9 +111,8 @@ namespace Com.Torvinix {
         private unsafe void ReleaseOnDispose() {
             CTorvinixHidSensor* sensor = _sensor;
             if (sensor != null) {
-                CTorvinixHidSensor* sensorToFree = sensor;
-                vc.cppcli.modopts.NativeMethods.destruct(sensorToFree);
-                vc.cppcli.modopts.NativeMethods.delete(sensorToFree, 840uL);
+                vc.cppcli.modopts.NativeMethods.destruct(sensor);
+                vc.cppcli.modopts.NativeMethods.delete(sensor, 840uL);
             }
             _sensor = null;
         }
@@ -301,7 +299,7 @@ namespace Com.Torvinix {
     }
 }
 
-namespace b {
+namespace CrtImplementationDetails {
     [Serializable]
     internal class ModuleLoadException : Exception {
         public const string Nested = "A nested exception occurred after the primary exception that caused the C++ module to fail to load.\n";
