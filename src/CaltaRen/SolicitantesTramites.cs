@@ -127,8 +127,7 @@ namespace CaltaRen
             List<bool> ListaVariables = new List<bool>();
             foreach (int variable in Variables)
             {
-                bool cambio = Convert.ToBoolean(variable);
-                ListaVariables.Add(cambio);
+                ListaVariables.Add(Convert.ToBoolean(variable));
             }
 
             BiometrizeUI.Form1 enrol = new BiometrizeUI.Form1(ListaVariables[0], ListaVariables[1], ListaVariables[2], ListaVariables[3]);
@@ -183,11 +182,9 @@ namespace CaltaRen
             , Encoding.ASCII.GetString(hash_BC2D)
             , RUNT
             );
-            String stringToHAsh = HASH;
-            byte[] hashEncrypt = GetHash(stringToHAsh);
+            byte[] hashEncrypt = GetHash(HASH);
             HASH += String.Format("<{0}>", Encoding.ASCII.GetString(hashEncrypt));
-            SecureString securestring = GetSecureString(HASH);
-            return securestring;
+            return GetSecureString(HASH);
 
         }
 
@@ -205,7 +202,7 @@ namespace CaltaRen
             RUNT = auth.Runt;
             FingerReaderSerial = (auth.Serial == null ? "" : auth.Serial);
             byte[] hash_template = GetHash(Template);
-            byte[] hash_int = GetHash(RUNT);
+            byte[] hash_RUNT = GetHash(RUNT);
             string Mensaje = auth.Response.ToString();
             
             string fechaActual = DateTime.Now.ToString("yyyy-MM-dd hh:mm tt");
@@ -223,20 +220,17 @@ namespace CaltaRen
             , fechaActual
             , FingerReaderSerial
             , Encoding.ASCII.GetString(hash_template)
-            , Encoding.ASCII.GetString(hash_int)
+            , Encoding.ASCII.GetString(hash_RUNT)
             ); //cadena de caracteres a encriptar
-            String stringToHash = HASH;
-            byte[] hashEncrypt = GetHash(stringToHash);
+            byte[] hashEncrypt = GetHash(HASH);
             HASH += String.Format("<{0}>", Encoding.ASCII.GetString(hashEncrypt));
-            SecureString securestring = GetSecureString(HASH);
-            return securestring;
+            return GetSecureString(HASH);
 
         }
 
         public bool ValidarDispositivo() {
             Form1 BiometrizeDevice = new Form1(true,false,false,false);
-            bool Validation = BiometrizeDevice.validateDevice();
-            return Validation;
+            return BiometrizeDevice.validateDevice();
         }
 
 
@@ -265,7 +259,7 @@ namespace CaltaRen
             input = input.Replace(">", "");
             // One flag a character: a leading 0 is a flag of its own.
             var digits = input.Select(c => (int)char.GetNumericValue(c)).ToList();
-            return (digits);
+            return digits;
         }
 
         private SecureString GetSecureString(string unsecure)
