@@ -14,7 +14,6 @@ namespace BiometrizeCaptureToolConfig
         static void Main(string[] args)
         {
             string path = @"C:\temp\";
-            path = @"C:\temp\";
             path += @"\config.config";
             if (!File.Exists(path))
             {
@@ -79,7 +78,7 @@ namespace BiometrizeCaptureToolConfig
                 SecureString _Password2 = c1.Enrolar(_Password);
                 var unsecure2 = ConvertToUnsecureString(_Password2);
 
-                Console.WriteLine(unsecure2.ToString());
+                Console.WriteLine(unsecure2);
                 Console.ReadKey();
 
             }
@@ -135,14 +134,14 @@ namespace BiometrizeCaptureToolConfig
 
                 // This returns the bytes actually written, which is usually fewer than byteCount.
                 // Only that many are copied out.
-                int byteCount2 = encoding.GetBytes(stringCharPtr, secureString.Length, inputBytePtr, byteCount);
+                int bytesWritten = encoding.GetBytes(stringCharPtr, secureString.Length, inputBytePtr, byteCount);
 
                 // The number of bytes actually written is used below,
                 // as it may differ from the maximum byte count.
 
-                byte[] inputBytes = new byte[byteCount2];
+                byte[] inputBytes = new byte[bytesWritten];
 
-                for (int i = 0; i < byteCount2; i++)
+                for (int i = 0; i < bytesWritten; i++)
                 {
                     inputBytes[i] = *inputBytePtr;
                     inputBytePtr++;
