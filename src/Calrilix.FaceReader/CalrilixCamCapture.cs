@@ -109,10 +109,9 @@ namespace Calrilix.FaceReader
             {
                 if (this.videoCapabilities != null && this.videoCapabilities.Length > 0)
                 {
-                    int videoresoltion = VideoResolution;
-                    if (videoresoltion > -1)
+                    if (VideoResolution > -1)
                     {
-                        videoDevice.VideoResolution = videoCapabilities[videoresoltion];
+                        videoDevice.VideoResolution = videoCapabilities[VideoResolution];
                     }
                 }
                 this.videoSourcePlayer.VideoSource = this.videoDevice;
