@@ -13,7 +13,7 @@ namespace Calrilix.Printer
     public class DefaultPrinter
     {
         private System.Drawing.Printing.PrintDocument defaultPrinter;
-        private byte[] ar;  
+        private byte[] printedDocument;  
         private Bitmap image = null;
         private string PDFRenderPath = "";
         /// <summary>
@@ -39,16 +39,15 @@ namespace Calrilix.Printer
         public List<PrinterDevice> GetPrintersConncetd()
         {
             List<PrinterDevice> _printers = new List<PrinterDevice>();
-            _printers.Clear();
 
-            PrinterSettings.StringCollection strinkprinter = PrinterSettings.InstalledPrinters;
-            for (int i = 0; i < strinkprinter.Count; ++i)
+            PrinterSettings.StringCollection installedPrinters = PrinterSettings.InstalledPrinters;
+            for (int i = 0; i < installedPrinters.Count; ++i)
             {
                 PrinterSettings printersetting = new PrinterSettings();
-                printersetting.PrinterName = strinkprinter[i];
+                printersetting.PrinterName = installedPrinters[i];
                 // Ids are positions in InstalledPrinters, so an id stays valid only while the
                 // installed printer list is unchanged.
-                _printers.Add(new PrinterDevice() { Id_printer = i, Name_printer = strinkprinter[i], IsDefault = (printersetting.IsDefaultPrinter == true) });   
+                _printers.Add(new PrinterDevice() { Id_printer = i, Name_printer = installedPrinters[i], IsDefault = printersetting.IsDefaultPrinter });   
             }
             return _printers;
         }
@@ -76,20 +75,18 @@ namespace Calrilix.Printer
 
         public void print(byte[] document, DocumentType documment_type, int id_printer)
         {
-            PrinterDevice printer = null;
-
-            printer = GetPrinter(id_printer);
+            PrinterDevice printer = GetPrinter(id_printer);
             // Reset before printing so that a signal left over from the previous job cannot
             // release the wait below early.
             rst.Reset();
             
-            ar = new byte[document.Length];
-            document.CopyTo(ar, 0);
+            printedDocument = new byte[document.Length];
+            document.CopyTo(printedDocument, 0);
 
             if (printer != null)
             {
                 defaultPrinter = new System.Drawing.Printing.PrintDocument();
-                defaultPrinter.PrinterSettings.PrinterName = @printer.Name_printer;
+                defaultPrinter.PrinterSettings.PrinterName = printer.Name_printer;
                 defaultPrinter.PrinterSettings.PrintToFile = false;
                 defaultPrinter.PrinterSettings.PrintRange = PrintRange.AllPages;
                 defaultPrinter.PrinterSettings.FromPage = 1;
@@ -149,8 +146,7 @@ namespace Calrilix.Printer
             PdfDocument pdf = new PdfDocument();
             pdf.LoadFromFile(PDFRenderPath + "sticker.pdf");
             // Only the first page (index 0) is rendered, at 500 by 500 dpi.
-            Image bitmap = pdf.SaveAsImage(0, PdfImageType.Bitmap, 500, 500);
-            return bitmap;
+            return pdf.SaveAsImage(0, PdfImageType.Bitmap, 500, 500);
         }
 
         private void defaultPrinter_event(object sender, PrintPageEventArgs e)
@@ -163,7 +159,7 @@ namespace Calrilix.Printer
             else
             {
                 // A TXT document: its text within the page's margins.
-                e.Graphics.DrawString(System.Text.Encoding.Default.GetString(ar), SystemFonts.DefaultFont, Brushes.Black, e.MarginBounds);
+                e.Graphics.DrawString(System.Text.Encoding.Default.GetString(printedDocument), SystemFonts.DefaultFont, Brushes.Black, e.MarginBounds);
             }
             // Set once the page is drawn, so the caller waits for exactly one page and is then
             // released.
