@@ -160,8 +160,7 @@ namespace AxEPADINKCTRLLib
       {
         throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("OpenConnection", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
       }
-      int re = this.ocx.OpenConnection();
-      return re;
+      return this.ocx.OpenConnection();
     }
     
     public virtual void CloseConnection()
@@ -245,8 +244,7 @@ namespace AxEPADINKCTRLLib
       {
         throw new System.Windows.Forms.AxHost.InvalidActiveXStateException("CreateScreen", System.Windows.Forms.AxHost.ActiveXInvokeKind.MethodInvoke);
       }
-      int re = this.ocx.CreateScreen(stype, btype, disptext, fsize, screenID);
-      return re;
+      return this.ocx.CreateScreen(stype, btype, disptext, fsize, screenID);
     }
     
     /// <summary>
