@@ -155,8 +155,7 @@ namespace Calrilix.ReaderCodeBar
         private void timer1_Elapsed(object sender, ElapsedEventArgs e)
         {
             timer1.Stop();
-            txt k = new txt(processidentity);
-            k(sb.ToString());
+            processidentity(sb.ToString());
         }
 
         /// <summary>
@@ -170,34 +169,33 @@ namespace Calrilix.ReaderCodeBar
                 DataRead = string.Empty;
                 var array = data.Split(' ');
                 var arrayResult = array.Where(fi => fi != "").ToList<string>();
-                var variable1 = "[0-9][0-9][a-zA-Z][a-zA-Z]";
-                var variable2 = "";
-                var variable4 = "";
+                var cardPattern = "[0-9][0-9][a-zA-Z][a-zA-Z]";
+                var numberToken = "";
 
 
                 var indexIni = -1;
                 var indexFin = -1;
-                indexIni = arrayResult.FindIndex(fi => new Regex(variable1).IsMatch(fi.ToString()));
-                indexFin = arrayResult.FindIndex(fi => new Regex("^0[F-M]").IsMatch(fi.ToString()));
+                indexIni = arrayResult.FindIndex(fi => new Regex(cardPattern).IsMatch(fi));
+                indexFin = arrayResult.FindIndex(fi => new Regex("^0[F-M]").IsMatch(fi));
                 if (indexIni > -1 && indexFin > -1)
                 {
                     //Es un formato carnet
-                    variable2 = arrayResult[indexIni];
+                    numberToken = arrayResult[indexIni];
                     //extraigo la cedula
-                    var x1 = new Regex("^[a-zA-Z]+$");
+                    var letter = new Regex("^[a-zA-Z]+$");
                     // Index of the first letter in the token; the digits before it hold the ID
                     // number.
-                    List<char> test2 = variable2.ToCharArray().ToList();
-                    var xx = test2.FindIndex(fi => x1.IsMatch(fi.ToString()));
-                    var variable11 = variable2.Substring(0, xx);
+                    List<char> numberChars = numberToken.ToCharArray().ToList();
+                    var firstLetter = numberChars.FindIndex(fi => letter.IsMatch(fi.ToString()));
+                    var idNumber = numberToken.Substring(0, firstLetter);
                     long value = 0;
                     var values = string.Empty;
                     // Only the last ten digits are kept, e.g. "0012345678901ABC" gives
                     // "2345678901". Shorter runs leave values empty and the card is rejected.
-                    if (variable11.Length >= 10)
+                    if (idNumber.Length >= 10)
                     {
-                        variable11 = variable11.Substring(variable11.Length - 10);
-                        values = data.Substring(data.IndexOf(variable11));
+                        idNumber = idNumber.Substring(idNumber.Length - 10);
+                        values = data.Substring(data.IndexOf(idNumber));
                         // The record runs from the ID number to the end of the last occurrence of
                         // the closing token.
                         var end = values.LastIndexOf(arrayResult[indexFin]) + arrayResult[indexFin].Length;
@@ -207,12 +205,12 @@ namespace Calrilix.ReaderCodeBar
                     // Fixed layout: 10-char number, four 23-char name fields from offset 10,
                     // gender at 103, birth date yyyyMMdd at 104, blood type at 118. Under 120
                     // chars would overflow the substrings.
-                    if (values.Length >= 120 && long.TryParse(variable11, out value))
+                    if (values.Length >= 120 && long.TryParse(idNumber, out value))
                     {
                         _Person = new Person(value.ToString());
                         //todo los apellidos y nombres 
                         _Person.LastName.Add(values.Substring(10, 23).Replace(" ", ""));
-                        _Person.LastName.Add(variable4 = values.Substring(33, 23).Replace(" ", ""));
+                        _Person.LastName.Add(values.Substring(33, 23).Replace(" ", ""));
 
                         _Person.Names.Add(values.Substring(56, 23).Replace(" ", ""));
                         _Person.Names.Add(values.Substring(79, 23).Replace(" ", ""));
@@ -258,8 +256,7 @@ namespace Calrilix.ReaderCodeBar
             SerialPort sp = (SerialPort)sender;
             // NUL bytes become spaces so the later split on spaces separates the fields.
             indata = sp.ReadExisting().Replace("\0", " ");
-            txt k = new txt(text);
-            k(indata);
+            text(indata);
             // Restarting here pushes the end-of-scan check one second past the last chunk
             // received.
             timer1.Start();
@@ -278,8 +275,6 @@ namespace Calrilix.ReaderCodeBar
         {
             rst.Set();
         }
-
-        private delegate void txt(string txt);
 
         protected virtual void Dispose(bool disposing)
         {

@@ -26,8 +26,8 @@ namespace Calrilix.ReaderCodeBar.XmlReader
                 foreach (var item in fileEntries)
                 {
                     // Key is the file name.
-                    var val = Path.GetFileName(item);
-                    _Formats.Add(val, loadXML(item));
+                    var fileName = Path.GetFileName(item);
+                    _Formats.Add(fileName, loadXML(item));
                 }
             }
             catch (Exception e)
@@ -38,9 +38,9 @@ namespace Calrilix.ReaderCodeBar.XmlReader
 
         private XmlDocument loadXML(string Path)
         {
-            XmlDocument ff = new XmlDocument();
-            ff.Load(Path);
-            return ff;
+            XmlDocument document = new XmlDocument();
+            document.Load(Path);
+            return document;
         }
 
         /// <summary>
@@ -56,7 +56,7 @@ namespace Calrilix.ReaderCodeBar.XmlReader
                 // With no resolver, external entities and DTDs in scanned XML are not fetched.
                 Document.XmlResolver = null;
                 Document.LoadXml(data);
-                var val = false;
+                var matches = false;
                 foreach (var item in _Formats)
                 {
                     if (item.Key != "Mapeador.xml")
@@ -65,19 +65,19 @@ namespace Calrilix.ReaderCodeBar.XmlReader
                         {
                             foreach (object k in item.Value.ChildNodes)
                             {
-                                XmlElement m = (XmlElement)n;
-                                XmlElement kk = (XmlElement)k;
-                                if (kk.Name == m.Name)
+                                XmlElement scanNode = (XmlElement)n;
+                                XmlElement formatNode = (XmlElement)k;
+                                if (formatNode.Name == scanNode.Name)
                                 {
-                                    val = true;
+                                    matches = true;
                                 }
                                 else
                                 {
-                                    val = false;
+                                    matches = false;
                                     break;
                                 }
                             }
-                            if (val) { return item.Key; }
+                            if (matches) { return item.Key; }
                         }
                     }
                 }
@@ -102,25 +102,25 @@ namespace Calrilix.ReaderCodeBar.XmlReader
                     throw new InvalidOperationException("No se pudieron cargar los formatos de " + _Path + ": " + _LoadError.Message, _LoadError);
                 }
                 datarequired = datarequired.Substring(datarequired.IndexOf("<"));
-                XmlDocument ss = null;
-                var values = getMap(datarequired, out ss);
+                XmlDocument scan = null;
+                var values = getMap(datarequired, out scan);
                 if (values != null)
                 {
                     // Returns the text of the first element in the scan whose tag name equals any
                     // Id entry in any Mapa, in file order.
-                    var np = _Formats["Mapeador.xml"].GetElementsByTagName("Mapa");
-                    foreach (object k in np)
+                    var maps = _Formats["Mapeador.xml"].GetElementsByTagName("Mapa");
+                    foreach (object k in maps)
                     {
-                        XmlElement mm = (XmlElement)k;
-                        var nodeList = mm.GetElementsByTagName("Id");
+                        XmlElement map = (XmlElement)k;
+                        var nodeList = map.GetElementsByTagName("Id");
                         foreach (object i in nodeList)
                         {
-                            XmlElement m = (XmlElement)i;
-                            var points = ss.GetElementsByTagName(m.InnerText);
+                            XmlElement idTag = (XmlElement)i;
+                            var points = scan.GetElementsByTagName(idTag.InnerText);
                             foreach (object n in points)
                             {
-                                XmlElement pp = (XmlElement)n;
-                                return pp.InnerText;
+                                XmlElement point = (XmlElement)n;
+                                return point.InnerText;
                             }
                         }
                     }
@@ -129,9 +129,9 @@ namespace Calrilix.ReaderCodeBar.XmlReader
             else
             {
                 // Non-XML data is taken as the ID itself with all line breaks and spaces removed.
-                var vacio = datarequired.Replace('\n', ' ').Replace('\r', ' ');
-                vacio = vacio.Replace(" ", "");
-                return vacio;
+                var identity = datarequired.Replace('\n', ' ').Replace('\r', ' ');
+                identity = identity.Replace(" ", "");
+                return identity;
             }
             return "";
         }
