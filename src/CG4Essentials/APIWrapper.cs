@@ -271,11 +271,10 @@ namespace CG4Essentials
             public int nCSD301L;
             public int nCSD301B;
             /// <summary>
-            /// The length 10 is written as a literal. It must stay equal to the native array
-            /// length, the same number as CG4_MAX_DEVICE_NUM. The marshaler copies exactly
+            /// The length must stay equal to the native array length. The marshaler copies exactly
             /// SizeConst entries.
             /// </summary>
-            [MarshalAs(UnmanagedType.ByValArray, SizeConst = 10, ArraySubType = UnmanagedType.I4)]
+            [MarshalAs(UnmanagedType.ByValArray, SizeConst = CG4_MAX_DEVICE_NUM, ArraySubType = UnmanagedType.I4)]
             public CG4ScannerType[] scannerType;
         }
 
