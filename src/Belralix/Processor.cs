@@ -606,7 +606,7 @@ namespace Belralix
                     String _ImagePrint = @params["DATATOPRINT"];
                     int _ImagePrintLenght = _ImagePrint.Length;
                     byte[] image = null;
-                    byte[] firm = SignDeviceReader.GetSingImage(Convert.ToInt32(@params["USEDEV"]));
+                    byte[] firm = SignDeviceReader.GetSignImage(Convert.ToInt32(@params["USEDEV"]));
                     TotalErrorsSigner.AddRange(errors);
                     if (TotalErrorsSigner.Count <= 0)
                     {

@@ -1,7 +1,6 @@
 using System;
 using System.Collections.Generic;
 using obsanor.STPadLibNet; 
-using system = System;
 
 namespace Calrilix.Signpad
 {
@@ -16,7 +15,7 @@ namespace Calrilix.Signpad
             Stopped,          // state after stopping the current signing process
         }
 
-        private system.Timers.Timer trCheckSingStatus = new system.Timers.Timer();
+        private System.Timers.Timer trCheckSignStatus = new System.Timers.Timer();
         private STPadLib _stPad = new STPadLib();
         private SignPad[] _signPads = null;
         private DisplayTarget _storeIdSigning = (DisplayTarget)(-1);
@@ -27,12 +26,12 @@ namespace Calrilix.Signpad
         private int _buttonRetryId = -1;
         private int _buttonConfirmId = -1;
 
-        private system.String signaturepoint = "";
-        private system.String pathResources = System.Environment.CurrentDirectory + "\\";
+        private System.String signaturepoint = "";
+        private System.String pathResources = System.Environment.CurrentDirectory + "\\";
 
-        system.Threading.ManualResetEvent rs = new system.Threading.ManualResetEvent(false);
+        System.Threading.ManualResetEvent rs = new System.Threading.ManualResetEvent(false);
 
-        public Signpad(system.String path)
+        public Signpad(System.String path)
         {
             if (path != "")
             {
@@ -41,10 +40,10 @@ namespace Calrilix.Signpad
 
             // The timer stays stopped until pen data arrives. After that it acts as an idle
             // timeout: 15000 ms with no new points ends the wait.
-            trCheckSingStatus.Elapsed += TrCheckSingStatus_Elapsed;
-            trCheckSingStatus.Enabled = true;
-            trCheckSingStatus.Stop();
-            trCheckSingStatus.Interval = 15000;
+            trCheckSignStatus.Elapsed += TrCheckSignStatus_Elapsed;
+            trCheckSignStatus.Enabled = true;
+            trCheckSignStatus.Stop();
+            trCheckSignStatus.Interval = 15000;
 
             _stPad.DeviceDisconnected += STPad_DeviceDisconnected;
             _stPad.SensorHotSpotPressed += STPad_SensorHotSpotPressed;
@@ -53,19 +52,16 @@ namespace Calrilix.Signpad
             _stPad.ControlAppName = "BimetrizeSign";
         }
 
-        private void TrCheckSingStatus_Elapsed(object sender, system.Timers.ElapsedEventArgs e)
+        private void TrCheckSignStatus_Elapsed(object sender, System.Timers.ElapsedEventArgs e)
         {
-            // Ending the wait this way saves no file. If confirm was not pressed, GetSingImage
+            // Ending the wait this way saves no file. If confirm was not pressed, GetSignImage
             // returns null.
             rs.Set();
         }
 
         public SignPad getDevice(int index)
         {
-            SignPad sp = null;
-            List<SignPad> LsignPads = GetSignDevicesConncetd();
-            sp = LsignPads.Find(fi => fi.Id == index);
-            return sp;
+            return GetSignDevicesConncetd().Find(fi => fi.Id == index);
         }
 
         private void openDevice(int index)
@@ -74,9 +70,9 @@ namespace Calrilix.Signpad
             {
                 _stPad.DeviceOpen(index, true);
             }
-            catch (system.Exception e)
+            catch (System.Exception e)
             {
-                throw new system.Exception("No se pudo abrir el dispositivio ", e);
+                throw new System.Exception("No se pudo abrir el dispositivio ", e);
             }
         }
 
@@ -89,18 +85,17 @@ namespace Calrilix.Signpad
             catch (STPadException e)
             {
                 if (e.ErrorCode != -5 || e.ErrorCode == -22)
-                    throw new system.Exception("No se pudo cerrar el dispositivo", e);
+                    throw new System.Exception("No se pudo cerrar el dispositivo", e);
             }
         }
 
 
         private DisplayTarget SetTarget(DisplayTarget target)
         {
-            DisplayTarget dtReturn = _stPad.DisplaySetTarget(target);
-            return dtReturn;
+            return _stPad.DisplaySetTarget(target);
         }
 
-        public byte[] GetSingImage(int index)
+        public byte[] GetSignImage(int index)
         {
             // Returns a byte array containing a BMP image of the signature or null if the signature was cancelled.
 
@@ -110,7 +105,7 @@ namespace Calrilix.Signpad
             // Removing any file left by an earlier call makes sure the file check at the end only
             // sees an image saved by this session's confirm, so a cancel or a timeout returns
             // null.
-            system.IO.File.Delete(pathResources + "\\Signature.bmp");
+            System.IO.File.Delete(pathResources + "\\Signature.bmp");
             // The event is set by cancel, confirm or the idle timer. It has to be reset here, or
             // the WaitOne below would return at once after a previous session.
             rs.Reset();
@@ -165,7 +160,7 @@ namespace Calrilix.Signpad
 
                         case SignPad.padModel.Alpha:
 
-                            throw new system.Exception("Dispositivo no soportado.");
+                            throw new System.Exception("Dispositivo no soportado.");
                     }
 
                     _stPad.DisplaySetImage(0, 0, bmp);   // captura de firma
@@ -327,20 +322,19 @@ namespace Calrilix.Signpad
                     // The device is closed on every way out: confirm, cancel, idle timeout, an
                     // unsupported model or a failing pad call.
                     closeDevice(index);
-                    trCheckSingStatus.Stop();
+                    trCheckSignStatus.Stop();
                 }
             }
 
-            if (system.IO.File.Exists(pathResources + "\\Signature.bmp"))
+            if (System.IO.File.Exists(pathResources + "\\Signature.bmp"))
             {
-                using (system.IO.MemoryStream ms = new system.IO.MemoryStream())
+                using (System.IO.MemoryStream ms = new System.IO.MemoryStream())
                 {
                     // The file is re-encoded into memory and the bitmap is disposed. The returned
                     // bytes are a BMP copy that does not depend on the file.
-                    System.Drawing.Bitmap bmpfirma = (System.Drawing.Bitmap)system.Drawing.Image.FromStream(new system.IO.MemoryStream(system.IO.File.ReadAllBytes(pathResources + "\\Signature.bmp")));
+                    System.Drawing.Bitmap bmpfirma = (System.Drawing.Bitmap)System.Drawing.Image.FromStream(new System.IO.MemoryStream(System.IO.File.ReadAllBytes(pathResources + "\\Signature.bmp")));
                     bmpfirma.Save(ms, System.Drawing.Imaging.ImageFormat.Bmp);
-                    image = new byte[ms.ToArray().Length];
-                    ms.ToArray().CopyTo(image, 0);
+                    image = ms.ToArray();
                     bmpfirma.Dispose();
                 }
             }
@@ -354,8 +348,7 @@ namespace Calrilix.Signpad
         /// </summary>
         public List<SignPad> GetSignDevicesConncetd()
         {
-            List<SignPad> devicesConnetcted = new List<SignPad>();
-            devicesConnetcted.Clear();
+            List<SignPad> devicesConnected = new List<SignPad>();
             int deviceCount = _stPad.DeviceGetCount();
 
             if (deviceCount > 0)
@@ -366,16 +359,16 @@ namespace Calrilix.Signpad
                     int type = -1;
 
                     _stPad.DeviceGetInfo(ref serial, ref type, i);
-                    devicesConnetcted.Add(new SignPad(i) { SerialNumber = serial, PadType = type });
+                    devicesConnected.Add(new SignPad(i) { SerialNumber = serial, PadType = type });
 
                 }
             }
             else
             {
-                throw new system.Exception("No se encontraron dispositivos de firma conectados");
+                throw new System.Exception("No se encontraron dispositivos de firma conectados");
             }
 
-            return devicesConnetcted;
+            return devicesConnected;
         }
 
         private void STPad_SignatureDataReceived(object sender, SignatureDataReceivedEventArgs e)
@@ -383,9 +376,9 @@ namespace Calrilix.Signpad
             // Stopping and then starting again restarts the full 15 second interval on every
             // point. The wait therefore ends 15 s after the last pen movement, not after the
             // first.
-            trCheckSingStatus.Stop();
-            trCheckSingStatus.Start();
-            signaturepoint = system.String.Format("x: {0} (Sensor) / {1} (Display)\ny: {2} (Sensor) / {3} (Display)\nPressure: {4}\nTimestamp: {5}\n\n", e.xPos, _stPad.SignatureScaleToDisplay(e.xPos), e.yPos, _stPad.SignatureScaleToDisplay(e.yPos), e.pressure, e.timestamp);
+            trCheckSignStatus.Stop();
+            trCheckSignStatus.Start();
+            signaturepoint = System.String.Format("x: {0} (Sensor) / {1} (Display)\ny: {2} (Sensor) / {3} (Display)\nPressure: {4}\nTimestamp: {5}\n\n", e.xPos, _stPad.SignatureScaleToDisplay(e.xPos), e.yPos, _stPad.SignatureScaleToDisplay(e.yPos), e.pressure, e.timestamp);
         }
 
         private void STPad_SensorHotSpotPressed(object sender, SensorHotSpotPressedEventArgs e)
@@ -428,11 +421,11 @@ namespace Calrilix.Signpad
             }
             catch (STPadException e)
             {
-                throw new system.Exception("Error al cancelar la operación", e);
+                throw new System.Exception("Error al cancelar la operación", e);
             }
 
             _processState = ProcessState.Start;
-            // Setting the event without saving a file makes GetSingImage return null.
+            // Setting the event without saving a file makes GetSignImage return null.
             rs.Set();
         }
 
@@ -445,7 +438,7 @@ namespace Calrilix.Signpad
             }
             catch (STPadException e)
             {
-                throw new system.Exception("Error al reintentar la operación", e);
+                throw new System.Exception("Error al reintentar la operación", e);
             }
         }
 
@@ -475,7 +468,7 @@ namespace Calrilix.Signpad
             }
             catch (STPadException e)
             {
-                throw new system.Exception("Error al en la operación", e);
+                throw new System.Exception("Error al en la operación", e);
             }
 
             try
@@ -483,7 +476,7 @@ namespace Calrilix.Signpad
                 // prevent extremly fast signing by using test for a minimum signing duration
                 if (pointCount / fSampleRate > 0.2f)
                 {
-                    signaturepoint = system.String.Format("{0} points succesfully captured.", pointCount);
+                    signaturepoint = System.String.Format("{0} points succesfully captured.", pointCount);
 
                     int left; int top; int right; int bottom;
                     _stPad.SignatureGetBounds(out left, out top, out right, out bottom, 0);
@@ -492,12 +485,12 @@ namespace Calrilix.Signpad
                 {
                     // This throw ends confirm before the hotspots are cleared, the file is saved
                     // or the event is set, so the wait goes on.
-                    throw new system.Exception(system.String.Format("Esta no es una firma valida solo tiene {0} puntos capturados.", pointCount));
+                    throw new System.Exception(System.String.Format("Esta no es una firma valida solo tiene {0} puntos capturados.", pointCount));
                 }
             }
             catch (STPadException e)
             {
-                throw new system.Exception("Error al en la operación", e);
+                throw new System.Exception("Error al en la operación", e);
             }
         }
 
@@ -513,7 +506,6 @@ namespace Calrilix.Signpad
 
 
                 // Save captured signature as image file:
-                DisplayImageFlag dif = DisplayImageFlag.StPadDisplayImageSimple;
                 int fSignWidth = 300;
                 int left = 0;
                 int top = 0;
@@ -522,24 +514,24 @@ namespace Calrilix.Signpad
                 
                 System.Drawing.Color col = System.Drawing.Color.Black;
 
-                // The file written here is the only result GetSingImage reads back. Its path must
-                // match the one GetSingImage deletes and checks.
+                // The file written here is the only result GetSignImage reads back. Its path must
+                // match the one GetSignImage deletes and checks.
                 _stPad.SignatureSaveAsFileEx(pathResources + "\\Signature.bmp", fSignWidth, left, top, System.Drawing.Imaging.ImageFormat.Bmp, scale, col, 0);
 
                 _processState = ProcessState.Start;
             }
             catch (STPadException e)
             {
-                throw new system.Exception("Error al confirmar la firma la operación", e);
+                throw new System.Exception("Error al confirmar la firma la operación", e);
             }
-            // The event is set only after the save, so GetSingImage finds the file once WaitOne
+            // The event is set only after the save, so GetSignImage finds the file once WaitOne
             // returns.
             rs.Set();
         }
         void STPad_DeviceDisconnected(object sender, DeviceDisconnectedEventArgs e)
         {
-            system.Console.WriteLine("Dispositivo abierto " + e.index);
-            // A pad that goes away ends the wait; no file is saved, so GetSingImage returns null.
+            System.Console.WriteLine("Dispositivo abierto " + e.index);
+            // A pad that goes away ends the wait; no file is saved, so GetSignImage returns null.
             rs.Set();
         }       
     }

@@ -1,4 +1,3 @@
-using system = System;
 
 namespace Calrilix.Signpad
 {
@@ -53,7 +52,7 @@ namespace Calrilix.Signpad
                     case 33:
                         return padModel.Alpha;
                     default:
-                        throw new system.Exception("This pad type is not supported by this demo application!");
+                        throw new System.Exception("This pad type is not supported by this demo application!");
                 }
             }
         }

@@ -48,10 +48,10 @@ public class SignpadTests : IDisposable
     }
 
     [Fact]
-    public void GetSingImage_ReturnsTheSignatureBmpWhenOkIsPressed()
+    public void GetSignImage_ReturnsTheSignatureBmpWhenOkIsPressed()
     {
         Pad("A100", 2, Stroke(80, 40, 80).Append(Ok).ToArray());
-        byte[] bmp = new Signpad(work).GetSingImage(0);
+        byte[] bmp = new Signpad(work).GetSignImage(0);
         Assert.NotNull(bmp);
         Assert.Equal((byte)'B', bmp[0]);
         Assert.Equal((byte)'M', bmp[1]);
@@ -63,34 +63,34 @@ public class SignpadTests : IDisposable
     }
 
     [Fact]
-    public void GetSingImage_RetryClearsAndTooShortASignatureIsNotAccepted()
+    public void GetSignImage_RetryClearsAndTooShortASignatureIsNotAccepted()
     {
         // 20 points at 250 Hz are under 0.2 s: OK is refused and the capture goes on; after
         // Retry only the new stroke makes the image, here a straight line as high as one pixel.
         var pen = Stroke(20, 40, 80).Append(Ok).Append(Retry)
             .Concat(Enumerable.Range(0, 60).Select(i => $"point {100 + i} 90 512 {i * 4}")).Append(Ok);
         Pad("A100", 1, pen.ToArray());
-        byte[] bmp = new Signpad(work).GetSingImage(0);
+        byte[] bmp = new Signpad(work).GetSignImage(0);
         using (var image = new Bitmap(new MemoryStream(bmp)))
             Assert.Equal(1, image.Height);
     }
 
     [Fact]
-    public void GetSingImage_GivesNullOnCancel_AndThrowsForAModelOtherThanSigma()
+    public void GetSignImage_GivesNullOnCancel_AndThrowsForAModelOtherThanSigma()
     {
         Pad("A100", 1, Stroke(80, 40, 80).Append(Cancel).ToArray());
         Pad("B200", 21, Stroke(80, 40, 80).Append(Ok).ToArray());
         var signpad = new Signpad(work);
-        Assert.Null(signpad.GetSingImage(0));
-        Assert.Equal("Dispositivo no soportado.", Assert.Throws<Exception>(() => signpad.GetSingImage(1)).Message);
+        Assert.Null(signpad.GetSignImage(0));
+        Assert.Equal("Dispositivo no soportado.", Assert.Throws<Exception>(() => signpad.GetSignImage(1)).Message);
     }
 
     [Fact]
-    public void GetSingImage_GivesNull15SecondsAfterTheLastPoint()
+    public void GetSignImage_GivesNull15SecondsAfterTheLastPoint()
     {
         Pad("A100", 1, Stroke(80, 40, 80));
         var started = DateTime.Now;
-        Assert.Null(new Signpad(work).GetSingImage(0));
+        Assert.Null(new Signpad(work).GetSignImage(0));
         Assert.True(DateTime.Now - started >= TimeSpan.FromSeconds(14));
     }
 }
