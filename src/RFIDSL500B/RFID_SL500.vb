@@ -160,13 +160,12 @@ Public Class RFID_SL500
             keys(retorno) = CByte(Val("&H" & Mid(auxString, retorno * 2 + 1, 2)))
         Next retorno
 
-        Dim l_key As Byte = m_key
         ' CByte throws OverflowException for a block outside 0 to 255.
         Dim block_nro As Byte = CByte(block)
 
         ' Authentication applies to the block being accessed, so it runs on every read with that
         ' block number.
-        retorno = rf_M1_authentication2(0, l_key, block_nro, keys(0))
+        retorno = rf_M1_authentication2(0, m_key, block_nro, keys(0))
         If retorno <> 0 Then
             Return RESPONSE_AUTH_FAIL
         End If
@@ -199,7 +198,6 @@ Public Class RFID_SL500
         End If
 
         Dim retorno As Integer = 0
-        Dim l_key As Byte
         Dim block_nro As Byte
         Dim keys(200) As Byte
         Dim dato(200) As Byte
@@ -221,10 +219,9 @@ Public Class RFID_SL500
         Next retorno
 
         'Set the parameters and call the function   
-        l_key = m_key
         block_nro = CByte(block)
 
-        retorno = rf_M1_authentication2(0, l_key, block_nro, keys(0))
+        retorno = rf_M1_authentication2(0, m_key, block_nro, keys(0))
         If retorno <> 0 Then
             Return RESPONSE_AUTH_FAIL
         End If
@@ -484,7 +481,6 @@ Public Class RFID_SL500
     Private Function authenticate(ByVal block As Integer) As Boolean
 
         Dim output As Integer
-        Dim l_key As Byte
         Dim block_nro As Byte
         Dim keys(200) As Byte
         Dim dato(200) As Byte
@@ -496,10 +492,9 @@ Public Class RFID_SL500
             keys(output) = CByte(Val("&H" & Mid(strtemp, output * 2 + 1, 2)))
         Next output
 
-        l_key = m_key
         block_nro = CByte(block)
 
-        output = rf_M1_authentication2(0, l_key, block_nro, keys(0))
+        output = rf_M1_authentication2(0, m_key, block_nro, keys(0))
         If output <> 0 Then
             Return False
         End If
