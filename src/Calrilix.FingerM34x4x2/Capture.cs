@@ -46,7 +46,7 @@ namespace Calrilix.FingerM34x4x2
 	waitresult = new ManualResetEvent (false);
             _tScannerExist           = new CG4MScannerExist();
             _CallbackResultImageDelegate = UserResultFuc;
-            timerout.Elapsed                += timeruot_Elapsed;
+            timerout.Elapsed                += timerout_Elapsed;
         }
         public List<scanner> getScaners(out List<string> error)
         {
@@ -109,8 +109,7 @@ namespace Calrilix.FingerM34x4x2
                     }
                     // devtype is not reset for each device, so an unrecognised type takes the
                     // previous device's name, or "" for the first one.
-                    scanner _current_scaner = new scanner(i, devtype);
-                    _ScanerConnected.Add(_current_scaner);
+                    _ScanerConnected.Add(new scanner(i, devtype));
                 }
             }
             return _ScanerConnected;
@@ -224,8 +223,6 @@ namespace Calrilix.FingerM34x4x2
                 {
                     _resultimage.Save(ms, System.Drawing.Imaging.ImageFormat.Bmp);
                     result = ms.ToArray();
-                	ms.Close();
-					ms.Dispose();
                 }
             }
 	    return result;
@@ -237,8 +234,7 @@ namespace Calrilix.FingerM34x4x2
         }
         private void SetFingerLed(int status)
         {
-            ReturnCodes res = ReturnCodes.CG4_STATUS_OK;
-            res = CG4_Controls_SetLEDs(CG4LedType.CG4_LED_FINGER, status);
+            CG4_Controls_SetLEDs(CG4LedType.CG4_LED_FINGER, status);
         }
         public int strstr(String str1, String str2)
         {
@@ -326,21 +322,18 @@ namespace Calrilix.FingerM34x4x2
             {
                 m_ScannerType = CG4ScannerType.CG4_SCANNER_CS1000E;
             }
-
-            return;
         }
         private bool setmode(int count_fingers,scanner currentscaner, CG4ImageType imagetype , out List<string> erros)
         {
             erros = new List<string>();
             ReturnCodes result = ReturnCodes.CG4_STATUS_OK;
-            // This default is always replaced by the imagetype argument before SetMode is called.
-            CG4ImageType imageType = CG4ImageType.CG4_FLAT_RIGHT_FINGERS;
-
             CG4ImageResolution imageResolution = CG4ImageResolution.CG4_IMAGE_RESOLUTION_500;
 
             unsafe
             {
-                Boolean capExtFrame = false;
+                // capExtFrame is always true and returnExtFrame is always false. The reserved
+                // values are passed by pointer, which is why the block is unsafe.
+                Boolean capExtFrame = true;
                 Boolean returnExtFrame = false;
 
                 int reserved1 = 0;
@@ -348,13 +341,6 @@ namespace Calrilix.FingerM34x4x2
                 int reserved3 = 0;
                 int reserved4 = 0;
 
-                int nCaptureFingers = 0;
-
-                nCaptureFingers = count_fingers;
-                imageType = imagetype;
-                // capExtFrame is always true and returnExtFrame is always false. The reserved
-                // values are passed by pointer, which is why the block is unsafe.
-                capExtFrame = true;
                 switch (imagetype)
                 {
                     case CG4ImageType.CG4_FLAT_RIGHT_FINGERS:
@@ -376,7 +362,7 @@ namespace Calrilix.FingerM34x4x2
                 {
                     // The return code from SetMode is not checked, so this returns true for any
                     // code. Only exceptions are reported as errors.
-                    result = CG4_M_Capture_SetMode(currentscaner.Id, imageType, imageResolution, capExtFrame,
+                    result = CG4_M_Capture_SetMode(currentscaner.Id, imagetype, imageResolution, capExtFrame,
                   returnExtFrame, &reserved1, &reserved2, &reserved3, &reserved4);
                     return true;
                 }
@@ -391,8 +377,7 @@ namespace Calrilix.FingerM34x4x2
         }
         private void SetstatusLed(int status)
         {
-            ReturnCodes res = ReturnCodes.CG4_STATUS_OK;
-            res = CG4_Controls_SetLEDs(CG4LedType.CG4_LED_STATUS, status);
+            CG4_Controls_SetLEDs(CG4LedType.CG4_LED_STATUS, status);
         }
 
         public bool init(scanner currentscaner, out List<string> erros)
@@ -425,7 +410,7 @@ namespace Calrilix.FingerM34x4x2
                     rollParameter.MaxFrameNumber        = 100;
                     rollParameter.SlideDetectionStatus  = 1;
                     rollParameter.SlidingPixelCounter   = 31000;
-                    rollParameter.SlidingPercentageThreshold = (float)0.26;
+                    rollParameter.SlidingPercentageThreshold = 0.26f;
                     rollParameter.SlidingSADMeanThreshlod = 36;
                     rollParameter.RollBackThreshold = -100;
                     rollParameter.CheckSensorThreshold = 255;
@@ -497,7 +482,7 @@ namespace Calrilix.FingerM34x4x2
         /// The timer is wired up in the constructor but never started, so this handler does
         /// nothing.
         /// </summary>
-        private static void timeruot_Elapsed(object sender, ElapsedEventArgs e)
+        private static void timerout_Elapsed(object sender, ElapsedEventArgs e)
         {
         }
         #endregion
