@@ -494,8 +494,7 @@ namespace Calrilix.DocummentScanner
                 {
                     scannedImage.Save(memoryStream, ImageFormat.Bmp);
                     // The buffer holds the bitmap re-encoded as BMP, not the raw file bytes.
-                    aux = new Byte[memoryStream.ToArray().Length];
-                    memoryStream.ToArray().CopyTo(aux, 0);
+                    aux = memoryStream.ToArray();
                 }
                 scannedImage.Dispose();
             }
@@ -508,8 +507,7 @@ namespace Calrilix.DocummentScanner
                 using (MemoryStream memoryStream = new MemoryStream())
                 {
                     scannedImage.Save(memoryStream, ImageFormat.Bmp);
-                    aux = new Byte[memoryStream.ToArray().Length];
-                    memoryStream.ToArray().CopyTo(aux, 0);
+                    aux = memoryStream.ToArray();
                 }
                 scannedImage.Dispose();
             }
