@@ -1105,7 +1105,7 @@ namespace Belralix
                                         fingers.Add(MuestraBiometrica.Dedo_UNK, template);
                                         rpFile.Subjecttemplate = Neuro.CreaNTemplate(fingers, PathCARPETAPRINCIPAL);
                                         rpFile.Result = true;
-                                        rpFile.ImageFingerbs64.Add(new Dedo(MuestraBiometrica.Dedo_UNK.ToString(), Convert.ToBase64String(Neuro.ObetnerImagen(PathCARPETAPRINCIPAL))));
+                                        rpFile.ImageFingerbs64.Add(new Dedo(MuestraBiometrica.Dedo_UNK.ToString(), Convert.ToBase64String(Neuro.ObtenerImagen(PathCARPETAPRINCIPAL))));
                                     }
                                     else
                                     {
@@ -1113,7 +1113,7 @@ namespace Belralix
                                         fingers.Add(MuestraBiometrica.Rostro, template);
                                         rpFile.Subjecttemplate = Neuro.CreaNTemplate(fingers, PathCARPETAPRINCIPAL);
                                         rpFile.Result = true;
-                                        rpFile.ImageFacebs64 = Convert.ToBase64String(Neuro.ObetnerImagen(PathCARPETAPRINCIPAL));
+                                        rpFile.ImageFacebs64 = Convert.ToBase64String(Neuro.ObtenerImagen(PathCARPETAPRINCIPAL));
                                     }
                                 }
                                 catch(System.Exception e)

@@ -17,21 +17,17 @@ namespace Calrilix.Neuro.Funciones
         }
 
         public string CreaNTemplate(Dictionary<MuestraBiometrica, byte[]> MuestrasBiometricas, string path=""){            
-            string Template = motor.ObtenerTemplate(MuestrasBiometricas,path);
-            return Template;            
+            return motor.ObtenerTemplate(MuestrasBiometricas,path);
         }
 
         public string  SplitFingers(Dictionary<TipoMuestra, byte[]> Dedos
             , out Dictionary<MuestraBiometrica, string> DedosIMg)
         {
-            DedosIMg = new Dictionary<MuestraBiometrica, string>();
-            string template = string.Empty;
-            template =  motor.Segment(Dedos, out DedosIMg);
-            return template;
+            return motor.Segment(Dedos, out DedosIMg);
         }
-        public byte[] ObetnerImagen(string path = "")
+        public byte[] ObtenerImagen(string path = "")
         {
-            return motor.Obetenerimagen(path);
+            return motor.ObtenerImagen(path);
         }
     }
 }

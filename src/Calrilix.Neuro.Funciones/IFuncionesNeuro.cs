@@ -15,7 +15,7 @@ namespace Calrilix.Neuro.Funciones
         /// </summary>
         string SplitFingers(Dictionary<TipoMuestra, byte[]> Dedos
             , out Dictionary<MuestraBiometrica, string> DedosIMg);
-        byte[] ObetnerImagen(string path = "");
+        byte[] ObtenerImagen(string path = "");
 
     }
 

@@ -112,7 +112,7 @@ namespace Calrilix.Neuro.Funciones
             return Convert.ToBase64String(_sujeto.GetTemplateBuffer().ToArray());
         }
 
-        public byte[] Obetenerimagen(string path)
+        public byte[] ObtenerImagen(string path)
         {
             NImage imagen1 = NImage.FromFile(path);
             Bitmap bmp = imagen1.ToBitmap();
@@ -135,7 +135,6 @@ namespace Calrilix.Neuro.Funciones
         {
             // The face, iris and finger objects are shared fields, so these helpers reuse one
             // instance per call of ObtenerTemplate.
-            _imagen = null;            
             _imagen = ExtraerImagenDeByte(rostro);          
             _face.Image = _imagen;
             return _face;
@@ -147,7 +146,6 @@ namespace Calrilix.Neuro.Funciones
         }
         private NIris AgregarIris(byte[] iris)
         {
-            _imagen = null;
             _imagen = ExtraerImagenDeByte(iris);
             _iris.Image = _imagen;
             return _iris;
@@ -167,7 +165,6 @@ namespace Calrilix.Neuro.Funciones
         {
             
             NImage imagenO = null;
-            Bitmap bmp = null;
             try
             {
                 // NImage.FromStream reads from the current position, so it is reset to 0 first.
@@ -266,12 +263,11 @@ namespace Calrilix.Neuro.Funciones
                     default:
                         break;
                 }
-                using (NMemoryStream strem = new NMemoryStream())                    
+                using (NMemoryStream stream = new NMemoryStream())                    
                 {
                     // Each finger image is returned as Base64 JPEG keyed by finger.
-                    item.Image.Save(strem, NImageFormat.Jpeg);
-                    byte[] temp = strem.ToArray();
-                    listdedos.Add(mb, Convert.ToBase64String(temp));                   
+                    item.Image.Save(stream, NImageFormat.Jpeg);
+                    listdedos.Add(mb, Convert.ToBase64String(stream.ToArray()));                   
                 }                
             }                 
             return Convert.ToBase64String(formSubject.GetTemplateBuffer().ToArray());

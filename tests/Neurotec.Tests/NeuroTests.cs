@@ -65,11 +65,11 @@ public class FuncionesNeuroTests
     }
 
     [Fact]
-    public void ObetnerImagen_GivesA320By240JpegPreview()
+    public void ObtenerImagen_GivesA320By240JpegPreview()
     {
         string file = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".png");
         using (var photo = new Bitmap(800, 600)) { using (var g = Graphics.FromImage(photo)) g.Clear(Color.Orange); photo.Save(file, ImageFormat.Png); }
-        byte[] jpeg = new FuncionesNeuro().ObetnerImagen(file);
+        byte[] jpeg = new FuncionesNeuro().ObtenerImagen(file);
         File.Delete(file);
         using (var preview = Image.FromStream(new MemoryStream(jpeg)))
         {
