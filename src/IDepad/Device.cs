@@ -132,23 +132,16 @@ namespace IDepad
                 text += $". {Attention}";
             }
 
-            bool acceptReponse = false;
+            bool acceptResponse = false;
 
             try
             {
-                acceptReponse = Utils.Utils.Retry(() =>
+                acceptResponse = Utils.Utils.Retry(() =>
                 {
                     GetInformation();
                     esCapture!.ClearSign();
-                    try
-                    {
-                        pad!.OpenConnection();
-                        pad.Clear(1, 0);
-                    }
-                    catch (Exception)
-                    {
-                        throw;
-                    }
+                    pad!.OpenConnection();
+                    pad.Clear(1, 0);
 
                     esCapture.SetSignAppearanceOptions(0, 0, 0, 0, 0, 0, 0);
                     pad.Light = State.LightON;
@@ -187,7 +180,7 @@ namespace IDepad
                 throw new DeviceException(ErrorCode.DeviceNotConnected);
             }
 
-            return acceptReponse;
+            return acceptResponse;
         }
 
         /// <summary>
@@ -276,9 +269,8 @@ namespace IDepad
             GetInformation();
             esCapture!.SignDlgCaption = ReasonForSigning;
             esCapture.ClearSign();
-            ButtonPressed response = esCapture.StartSign(
+            return esCapture.StartSign(
                 ButtonStyle.ButtonStyleOK | ButtonStyle.ButtonStyleCancel | ButtonStyle.ButtonStyleClear, 1);
-            return response;
         }
 
         #endregion
