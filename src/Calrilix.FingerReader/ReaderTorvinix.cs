@@ -77,7 +77,7 @@ namespace Calrilix.FingerReader
         private int mtype = 2003;
         ManualResetEvent mr = new ManualResetEvent(false);
 
-        int _SecurityLeavel = 3;
+        int _SecurityLevel = 3;
         int MAX_TEMPLATE_INPUT_NUM = 3;
         private bool _timeFinished = false;
 
@@ -91,7 +91,7 @@ namespace Calrilix.FingerReader
 	    
 	    
             timerout = new System.Timers.Timer();
-            timerout.Elapsed += new System.Timers.ElapsedEventHandler(timeruot_Elapsed);
+            timerout.Elapsed += new System.Timers.ElapsedEventHandler(timerout_Elapsed);
 	    }
         private void ScannerManager_ScannerEvent(object sender, UFScannerManagerScannerEventArgs e)
         {
@@ -116,7 +116,7 @@ namespace Calrilix.FingerReader
             this.timerout.Stop();
 
             _timeFinished = false;
-            _SecurityLeavel = 3;
+            _SecurityLevel = 3;
             _Quality = 40;
             _extract_num = 0;
             _output_num = 1;
@@ -179,7 +179,7 @@ namespace Calrilix.FingerReader
 
             nScannerNumber = ScannerManager.Scanners.Count;
             // Only the first scanner in the list is used, even when several are attached.
-            _Scanner = getFirsScaner();
+            _Scanner = getFirstScaner();
 
             if (_Scanner != null)
             {
@@ -199,7 +199,7 @@ namespace Calrilix.FingerReader
         /// capture and leaves the Spanish timeout message for the next caller to append to its
         /// error list.
         /// </summary>
-        private void timeruot_Elapsed(object sender, ElapsedEventArgs e)
+        private void timerout_Elapsed(object sender, ElapsedEventArgs e)
         {
             _timeFinished = true;
             if (_Scanner != null) { _Scanner.AbortCapturing(); }
@@ -267,15 +267,12 @@ namespace Calrilix.FingerReader
                             if (this._imgFormat == ImageFormatTorvinix.BMP)
                             {
 
-                                var ms = new MemoryStream();
                                 if (File.Exists(temporalpath2))
                                 {
                                     _imgdata = File.ReadAllBytes(temporalpath2);
                                 }
 
                                 File.Delete(temporalpath2);
-
-                                ms.Dispose();
                             }
                             else
                             {
@@ -322,23 +319,20 @@ namespace Calrilix.FingerReader
         /// _Scanner.
         /// </summary>
         public bool getScaner() {
-            UFScanner Scanner = null;
             if(ScannerManager.Scanners != null)
             {
-                UFS_STATUS retvKK = UFS_STATUS.ERR_GENERAL;
-                retvKK = ScannerManager.Init();
+                UFS_STATUS status = ScannerManager.Init();
                 // Initialized before: the list is refreshed, as init() does, so it holds the readers there are now.
-                if (retvKK == UFS_STATUS.ERR_SCANAPI_ALREADY_INITIALIZED) ScannerManager.Update();
+                if (status == UFS_STATUS.ERR_SCANAPI_ALREADY_INITIALIZED) ScannerManager.Update();
                 if (ScannerManager.Scanners.Count > 0 )
                 {
-                    Scanner = ScannerManager.Scanners[0];
                     return true;
                 }
             }
             return false;
         }
 
-        private UFScanner getFirsScaner()
+        private UFScanner getFirstScaner()
         {
             UFScanner Scanner = null;
             if (ScannerManager.Scanners != null)
@@ -360,13 +354,11 @@ namespace Calrilix.FingerReader
         {
             if (_Scanner != null)
             {
-                UFS_STATUS _retV = UFS_STATUS.OK;
                 if (_Scanner.IsCapturing)
                 {
-                    _retV = _Scanner.AbortCapturing();
+                    _Scanner.AbortCapturing();
                 }
                 mr.Set();
-                List<string> Exceptions = new List<string>();
             }
         }
         #endregion
@@ -382,7 +374,7 @@ namespace Calrilix.FingerReader
 
             UFM_STATUS status = UFM_STATUS.ERR_INVALID_PARAM;
             UFMatcher mat = new UFMatcher();
-            mat.SecurityLevel = this._SecurityLeavel;
+            mat.SecurityLevel = this._SecurityLevel;
             mat.nTemplateType = mtype;
            
             // The matcher uses template type mtype and the security level from init(), which is 3.
@@ -415,21 +407,14 @@ namespace Calrilix.FingerReader
             File.Delete(temporalpath2);
             Exceptions = new List<string>();
             imgdata = null;
-            _Template = null;
             _Template = new byte[MAX_TEMPLATE_SIZE];
-            byte[] _EnrollTemplate = new byte[MAX_TEMPLATE_SIZE];
-            int _EnrollTemplateSize = 0;
-            int _output_num = 0;
             // Reset before capturing so that a Set from an earlier capture or timeout does not
             // release the wait at once.
             mr.Reset();
 
             quality = -1;
-            int _score = -1;
-
             if (_Scanner != null)
             {
-                System.Drawing.Bitmap img2 = null;
                 _Scanner.nTemplateType = mtype;
                 UFS_STATUS _retV = _Scanner.ClearCaptureImageBuffer();
              
@@ -449,7 +434,7 @@ namespace Calrilix.FingerReader
                     // Blocks until the capture callback, the timeout handler, abort() or
                     // BeginInvoke sets mr. The timer armed in init() may have passed already, so
                     // the wait itself ends after TimeOut as that timer would.
-                    if (!mr.WaitOne(_TimeOut)) { timeruot_Elapsed(timerout, null); }
+                    if (!mr.WaitOne(_TimeOut)) { timerout_Elapsed(timerout, null); }
                     imgdata = _imgdata;
                     
               
@@ -545,8 +530,6 @@ namespace Calrilix.FingerReader
                                     _Template = new byte[MAX_TEMPLATE_SIZE];
                                     // Returns the template chosen by SelectTemplateEx.
                                     Array.Copy(_EnrollTemplate_output[0], 0, _Template, 0, _EnrollTemplateSize_output[0]);
-                                    System.Drawing.Bitmap _Image = null;
-                                    int image_size = -1;
                                     // The image returned belongs to the last capture still in the
                                     // scanner buffer, not to the chosen template.
                                     status = _Scanner.SaveCaptureImageBufferToBMP(temporalpath2);
