@@ -24,7 +24,7 @@ namespace Calrilix.Iris
         private IddkDeviceConfig _DevConfig;
         private byte _UsableArea;
         private byte _totalScore;
-        private System.Timers.Timer timeruot;
+        private System.Timers.Timer timerout;
         private static List<String> ExpecProc;
         
         public string SerialDevice { get { return _Devinfo.SerialNumber; } }
@@ -41,8 +41,7 @@ namespace Calrilix.Iris
                 uint uiVersion = Iddk2000APIs.GetSdkVersion();
                 // Version is packed into one uint: top byte major, next byte minor, low 16 bits
                 // build. For example 0x0203000A formats as 2.3.10.
-                string szVersion = string.Format("IDDK 2000 version: {0:D}.{1:D}.{2:D}", (uint)((uiVersion & 0xFF000000) >> 24), (uint)((uiVersion & 0x00FF0000) >> 16), (uint)(uiVersion & 0x0000FFFF));
-                return szVersion;
+                return string.Format("IDDK 2000 version: {0:D}.{1:D}.{2:D}", (uiVersion & 0xFF000000) >> 24, (uiVersion & 0x00FF0000) >> 16, uiVersion & 0x0000FFFF);
             }
         }
 
@@ -100,8 +99,8 @@ namespace Calrilix.Iris
             // becomes 44.
             _totalScore =(byte) totalscore;
             _UsableArea =(byte) usableArea;
-            timeruot = new System.Timers.Timer();
-            timeruot.Elapsed += new ElapsedEventHandler(timeruot_Elapsed);
+            timerout = new System.Timers.Timer();
+            timerout.Elapsed += new ElapsedEventHandler(timerout_Elapsed);
             // ExpecProc is static, so every instance shares and replaces the same error list.
             reset();
         }
@@ -148,7 +147,7 @@ namespace Calrilix.Iris
         {
             // Any reported error is logged and releases the caller waiting on rst.
             if (captureError !=  IddkResult.IDDKE_ERROR_SUCCESS) {
-                ExpecProc.Add(ProcesarExpecion(captureError));
+                ExpecProc.Add(ProcesarExcepcion(captureError));
                 rst.Set();
                 return;
             }
@@ -162,13 +161,13 @@ namespace Calrilix.Iris
                     return;
                 case IddkCaptureStatus.IDDK_CP_STATUS_FINISHED:
                     Console.WriteLine("Captura Completa");
-                    if (captureError != IddkResult.IDDKE_ERROR_SUCCESS) ExpecProc.Add(ProcesarExpecion(captureError));
+                    if (captureError != IddkResult.IDDKE_ERROR_SUCCESS) ExpecProc.Add(ProcesarExcepcion(captureError));
                     rst.Set();
                     //the main thread continue processing
                     break;
                 case IddkCaptureStatus.IDDK_CP_STATUS_ABORTED:
                     //Display status
-                    ExpecProc.Add("Captura Abortada"+ProcesarExpecion(captureAborted));
+                    ExpecProc.Add("Captura Abortada"+ProcesarExcepcion(captureAborted));
                     rst.Set();
                     //the main thread continue processing
                     break;
@@ -181,14 +180,14 @@ namespace Calrilix.Iris
         /// </summary>
         /// <param name="sender"></param>
         /// <param name="e"></param>
-        private void timeruot_Elapsed(object sender, ElapsedEventArgs e)
+        private void timerout_Elapsed(object sender, ElapsedEventArgs e)
         {
             // Timer callback runs on a thread-pool thread and stops the device while a capture is
             // in progress, which then reports ABORTED; it does not set rst itself.
             _Device.StopCapture();
             _Device.DeinitCamera();
             ExpecProc.Add("Tiempo Expirado");
-            timeruot.Stop();
+            timerout.Stop();
         }
         /// <summary>
         /// indica si la calidad obtenida en la captura de iris es satisfactoria
@@ -198,10 +197,8 @@ namespace Calrilix.Iris
         private bool qualityOK(out List<float> quality)
         {
             quality = new List<float>();
-            IddkResult result = IddkResult.IDDKE_ERROR_BASIC_UNDEFINED;
             List<IddkIrisQuality> outQualityRight = new List<IddkIrisQuality>();
-
-            result = _Device.GetResultQuality(outQualityRight);
+            IddkResult result = _Device.GetResultQuality(outQualityRight);
             if (result == IddkResult.IDDKE_ERROR_SUCCESS ||
                 result == IddkResult.IDDKW_WARNING_SESSION_DONE ||
                 result == IddkResult.IDDKE_ERROR_QUALITY_WARNING)
@@ -232,7 +229,7 @@ namespace Calrilix.Iris
             }
             else
             {
-                ExpecProc.Add("No se pudo obtener la calidad de la imagen" + ProcesarExpecion(result));
+                ExpecProc.Add("No se pudo obtener la calidad de la imagen" + ProcesarExcepcion(result));
                 return false;
             }
             // Also true when the quality list is empty.
@@ -258,7 +255,7 @@ namespace Calrilix.Iris
                         result != IddkResult.IDDKW_WARNING_SESSION_DONE &&
                         result != IddkResult.IDDKE_ERROR_QUALITY_WARNING)
                 {
-                    ExpecProc.Add( "No se pudo obtener un template "+ProcesarExpecion(result));
+                    ExpecProc.Add( "No se pudo obtener un template "+ProcesarExcepcion(result));
                     return null;
                 }
                 else
@@ -271,7 +268,7 @@ namespace Calrilix.Iris
                         result = _Device.Compare11WithTemplate(_LastTemplate, out   dis);
                         if (result != IddkResult.IDDKE_ERROR_SUCCESS)
                         {
-                            ExpecProc.Add("No se pudo realizar la verificación " + ProcesarExpecion(result));
+                            ExpecProc.Add("No se pudo realizar la verificación " + ProcesarExcepcion(result));
                             rst.Set();
                             return null;
                         }
@@ -368,14 +365,13 @@ namespace Calrilix.Iris
             {
                 // Clears any previous capture first; the exception list it returns is replaced on
                 // the next line of flow.
-                LimpiarCaptrua(out Exceptions);
-                IddkResult result = IddkResult.IDDKE_ERROR_BASIC_UNDEFINED;
-                result = _Device.InitCamera(null, null);
-                if (result != IddkResult.IDDKE_ERROR_SUCCESS) Exceptions.Add("No se pude inicializar la cámara "+ProcesarExpecion(result));
+                LimpiarCaptura(out Exceptions);
+                IddkResult result = _Device.InitCamera(null, null);
+                if (result != IddkResult.IDDKE_ERROR_SUCCESS) Exceptions.Add("No se pude inicializar la cámara "+ProcesarExcepcion(result));
                     // Capture is started even when InitCamera failed; both errors may be reported
                     // together.
                     result = _Device.StartCapture(_CaptureMode, 3, _quality, _operationMode, (IddkEyeSubtype)EyeSubtype, true, capture, null);
-                if (result != IddkResult.IDDKE_ERROR_SUCCESS) Exceptions.Add("No se pude iniciar la captura " + ProcesarExpecion(result));
+                if (result != IddkResult.IDDKE_ERROR_SUCCESS) Exceptions.Add("No se pude iniciar la captura " + ProcesarExcepcion(result));
             }
             else Exceptions.Add("No se encontró ningun dispositivo de captura de CalrilixIrisDuo Conectado.");            
         }
@@ -383,7 +379,7 @@ namespace Calrilix.Iris
         /// limpiar una captura que ya fue realizada
         /// </summary>
         /// <param name="Exceptions"></param>
-        private void LimpiarCaptrua(out List<String> Exceptions) {
+        private void LimpiarCaptura(out List<String> Exceptions) {
             Exceptions = new List<string>();
             if (_Device != null)
             {
@@ -405,20 +401,17 @@ namespace Calrilix.Iris
             Exceptions = new List<string>();
             List<DEVICE> Dispositivos = new List<DEVICE>();           
             List<string> szDevices = new List<string>();
-            IddkResult result = IddkResult.IDDKE_ERROR_BASIC_UNDEFINED;
-
             // Even on a non-success result, any names already filled in are still returned.
-            result = Iddk2000APIs.ScanDevices(szDevices);
+            IddkResult result = Iddk2000APIs.ScanDevices(szDevices);
 
             if (result != IddkResult.IDDKE_ERROR_SUCCESS)
             {
-                Exceptions.Add("No se encotraron dispositivos conectados "+ProcesarExpecion(result));
+                Exceptions.Add("No se encotraron dispositivos conectados "+ProcesarExcepcion(result));
             }
 
             foreach (String item in szDevices)
             {
-	            DEVICE reporte = new DEVICE(item);
-	            Dispositivos.Add(reporte);
+	            Dispositivos.Add(new DEVICE(item));
             }
             return Dispositivos;
         }
@@ -428,12 +421,9 @@ namespace Calrilix.Iris
         /// <param name="Exceptions">Lista de exceptiones retornada para conocer si algo falló</param>
         /// <returns></returns>
         public bool GetScaner(out List<String> Exceptions) {
-            DEVICE dev = null;
             List<DEVICE> dispositivos = ObtenerDispositivos(out  Exceptions);
             if (dispositivos.Count > 0)
             {                
-                // dev is never used; this only reports whether at least one device exists.
-                dev = dispositivos[0];
                 return true;
             }
             Exceptions.Add("No se encontro ningun dispositivo CalrilixIrisDuo conectado");
@@ -444,7 +434,7 @@ namespace Calrilix.Iris
         /// </summary>
         /// <param name="Exceptions">Lista de exceptiones retornada para conocer si algo falló</param>
         /// <returns></returns>
-        private DEVICE GetFirstDevive(out List<String> Exceptions) {
+        private DEVICE GetFirstDevice(out List<String> Exceptions) {
             DEVICE dev = null;
             List<DEVICE> dispositivos = ObtenerDispositivos(out  Exceptions);
             if (dispositivos.Count > 0)
@@ -461,7 +451,7 @@ namespace Calrilix.Iris
         /// </summary>
         /// <param name="Result"></param>
         /// <returns></returns>
-        private static string ProcesarExpecion(IddkResult Result)
+        private static string ProcesarExcepcion(IddkResult Result)
         {
             string szResult = "";
             // Only zero gets a Spanish text; every other code falls back to its enum name.
@@ -486,13 +476,13 @@ namespace Calrilix.Iris
         {
             Exceptions = new List<string>();
             reset();
-            timeruot.Interval = _TimeOut;
-            timeruot.Enabled = true;
+            timerout.Interval = _TimeOut;
+            timerout.Enabled = true;
             // Enabled then Stop leaves the timer armed with the new interval but not running; it
             // starts only after the device opens.
-            timeruot.Stop();
+            timerout.Stop();
             // Replaces the list created above, so errors from scanning become the method's output.
-            _CurrentDevice = GetFirstDevive(out Exceptions);
+            _CurrentDevice = GetFirstDevice(out Exceptions);
             if (_CurrentDevice != null)
             {
                 _quality = IddkQualityMode.AUTO_MODE;
@@ -517,7 +507,7 @@ namespace Calrilix.Iris
                     result = _Device.OpenDevice(_CurrentDevice.Name);
                 }
                 if (result != IddkResult.IDDKE_ERROR_SUCCESS) {
-                    Exceptions.Add("No se pudo abrir el dispositivo "+ProcesarExpecion(result));
+                    Exceptions.Add("No se pudo abrir el dispositivo "+ProcesarExcepcion(result));
                     // On open failure a recovery is attempted with a user format code, and its
                     // result is ignored.
                     result = _Device.Recovery(IddkRecoveryCode.RECOVERY_FORMAT_USER);
@@ -532,7 +522,7 @@ namespace Calrilix.Iris
                     _DevConfig.StreamFormat = _ImageFormat;
                     // Timeout starts at open time, not at capture start, so waiting between init
                     // and capture uses up the budget.
-                    timeruot.Start();
+                    timerout.Start();
                 }
             }
             else Exceptions.Add("No se encontró ningun dispositivo de captura de CalrilixIrisDuo Conectado.");
@@ -548,17 +538,17 @@ namespace Calrilix.Iris
             if (_Device != null)
             {
                 IddkResult result = IddkResult.IDDKE_ERROR_BASIC_UNDEFINED;
-                timeruot.Stop();
+                timerout.Stop();
                 _Device.StopCapture();
                 result = _Device.DeinitCamera();
                 // A KEY_NOT_AUTHORIZED result from DeinitCamera is not reported as an error.
                 if (result != IddkResult.IDDKE_ERROR_SUCCESS && result != IddkResult.IDDKE_ERROR_KEY_NOT_AUTHORIZED )
                 {
-                    Exceptions.Add("No se pudo detener la cámara "+ProcesarExpecion(result));
+                    Exceptions.Add("No se pudo detener la cámara "+ProcesarExcepcion(result));
                 }
                 result = _Device.CloseDevice();
                 if (result != IddkResult.IDDKE_ERROR_SUCCESS) {
-                    Exceptions.Add("No se pudo cerrar el dispositivo " + ProcesarExpecion(result));
+                    Exceptions.Add("No se pudo cerrar el dispositivo " + ProcesarExcepcion(result));
                 }
             }
             else Exceptions.Add("No se encontró ningun dispositivo de captura de CalrilixIrisDuo Conectado.");  
@@ -586,7 +576,7 @@ namespace Calrilix.Iris
             {
                 //Espero hasta que se genere el evento de culmación de captura o de Abortado de captura
                 rst.WaitOne();
-                timeruot.Stop();
+                timerout.Stop();
                 bmp = getimageEnroll(out quality);
             }
             // Errors of this capture: an abort, a timeout or an error of the callback.
@@ -618,8 +608,8 @@ namespace Calrilix.Iris
             {
                 //Espero hasta que se genere el evento de culmación de captura o de Abortado de captura
                 rst.WaitOne();
-                timeruot.Stop();
-                byte[] Templates = GetTemplate(out match, out quality);
+                timerout.Stop();
+                GetTemplate(out match, out quality);
                 
             }
             // Shared callback and quality errors of this capture are always appended.
@@ -650,9 +640,9 @@ namespace Calrilix.Iris
         /// </summary>
         protected virtual void Dispose(bool disposing)
         {
-            if (disposed == true)
+            if (disposed)
                 return;
-            if (disposing == true)
+            if (disposing)
             { }
             disposed = true;
         }
