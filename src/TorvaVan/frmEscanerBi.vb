@@ -12,7 +12,7 @@ Public Class frmEscanerBi
     ''' Each value is a row index in dgvDatos, so the order here must match the order of the
     ''' Rows.Add calls in the Load handler.
     ''' </summary>
-    Public Enum FilaDAtos As Byte
+    Public Enum FilaDatos As Byte
         Cedula = 0
         PN = 1
         SN = 2
@@ -107,14 +107,14 @@ Public Class frmEscanerBi
 
             ' Cells(1) is colValor; Cells(0) keeps the field label added in Load. The values come
             ' from objPistola's properties, not from the event arguments.
-            dgvDatos.Rows(FilaDAtos.Cedula).Cells(1).Value = objPistola.Cedula
-            dgvDatos.Rows(FilaDAtos.PN).Cells(1).Value = objPistola.Nombre1
-            dgvDatos.Rows(FilaDAtos.SN).Cells(1).Value = objPistola.Nombre2
-            dgvDatos.Rows(FilaDAtos.PA).Cells(1).Value = objPistola.Apellido1
-            dgvDatos.Rows(FilaDAtos.SA).Cells(1).Value = objPistola.Apellido2
-            dgvDatos.Rows(FilaDAtos.RH).Cells(1).Value = objPistola.GrupoSanguineo
-            dgvDatos.Rows(FilaDAtos.Sexo).Cells(1).Value = objPistola.Sexo
-            dgvDatos.Rows(FilaDAtos.FechaNAc).Cells(1).Value = objPistola.FechaNacimiento
+            dgvDatos.Rows(FilaDatos.Cedula).Cells(1).Value = objPistola.Cedula
+            dgvDatos.Rows(FilaDatos.PN).Cells(1).Value = objPistola.Nombre1
+            dgvDatos.Rows(FilaDatos.SN).Cells(1).Value = objPistola.Nombre2
+            dgvDatos.Rows(FilaDatos.PA).Cells(1).Value = objPistola.Apellido1
+            dgvDatos.Rows(FilaDatos.SA).Cells(1).Value = objPistola.Apellido2
+            dgvDatos.Rows(FilaDatos.RH).Cells(1).Value = objPistola.GrupoSanguineo
+            dgvDatos.Rows(FilaDatos.Sexo).Cells(1).Value = objPistola.Sexo
+            dgvDatos.Rows(FilaDatos.FechaNAc).Cells(1).Value = objPistola.FechaNacimiento
 
         Catch ex As Exception
             MsgBox(ex.Message)

@@ -20,7 +20,7 @@ Public Class frmMatHuella
             ' finger's best take.
             _HuellasVecOrden = HomMatricula.getOrdenMejorToma(_HuellasVecDedos(1))
             Dim strNombreDedo As String = HomMatricula.getNombreDedo(_HuellasVecDedos(1))
-            Dim strDedp1ISO As String = HomMatricula.getDedoISO(strNombreDedo)
+            Dim strDedo1ISO As String = HomMatricula.getDedoISO(strNombreDedo)
             Dim strDedo1B64 As String = CStr(HomMatricula.getImagen(_HuellasVecDedos(1), _HuellasVecOrden(0), HomMatricula.enumFormatos.B64))
             ' This overwrites the first finger's order, so after this handler the field holds only
             ' the second finger's.

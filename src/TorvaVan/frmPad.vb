@@ -5,7 +5,6 @@ Public Class frmPad
     Private WithEvents objPad As clsPrincipal
 
     Private Sub cmdGetFirma_Click(sender As Object, e As EventArgs) Handles cmdGetFirma.Click
-        Dim strMediaHash As String = ""
         ' This call only starts the capture. A True result means it launched, and the image
         ' arrives later in FinObtenerImgFirma.
         If Not objPad.ObtenerImgFirma(picFirma) Then
@@ -22,8 +21,6 @@ Public Class frmPad
 
     Private Sub cmdATDP_Click(sender As Object, e As EventArgs) Handles cmdATDP.Click
         Try
-            Dim strMediaHash As String = ""
-
             ' The callback is passed directly instead of through Handles. It receives False both
             ' for a refusal and for a cancelled prompt.
             If Not objPad.ObtenerRespuesta(picFirma, AddressOf objPad_FinObtenerRespuesta, "Autorizo a RUNT para recolectar, almacenar y usar mis datos personales conforme a la Ley 1581 de 2012 y demas normas aplicables para la proteccion de datos Colombiana") Then
@@ -88,7 +85,7 @@ Public Class frmPad
         End Try
     End Sub
 
-    Private Sub frmPrincipal_Load(sender As Object, e As EventArgs) Handles MyBase.Load
+    Private Sub frmPad_Load(sender As Object, e As EventArgs) Handles MyBase.Load
         ' Every handler uses objPad, so it is created on Load, before the form is shown.
         objPad = New HomRuntPad.clsPrincipal
     End Sub
@@ -107,7 +104,7 @@ Public Class frmPad
     ''' <summary>
     ''' Errors are swallowed so a pad failure never stops the form from closing.
     ''' </summary>
-    Private Sub frmPrincipal_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
+    Private Sub frmPad_FormClosing(sender As Object, e As FormClosingEventArgs) Handles MyBase.FormClosing
         Try
             objPad.CancelarOperacion()
             objPad = Nothing
