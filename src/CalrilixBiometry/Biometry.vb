@@ -130,7 +130,7 @@ Public Class DummyDevice
     End Function
 
 
-    Public Sub wtf(ByVal sender As Object, ByVal e As System.EventArgs) Handles btn.Click
+    Public Sub btn_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles btn.Click
         Dim tables As New List(Of String)
         Dim columns As New List(Of String)
         Dim where As WhereExpression
@@ -183,7 +183,6 @@ Public Class MFCardReaderDevice
         m_exceptionMan = ExceptionManager.ExceptionManager.GetInstance("MF2", "0", True, True)
         Dim port As Integer = 0
         Const BAUD As Integer = 19200
-        port = 0
         Dim exChecking As String
         ' Tries ports 0 to 30 at 19200 baud and keeps the first one whose connect returns
         ' RESPONSE_OK.
@@ -306,7 +305,6 @@ Public Class MFTerminalDevice
             where.AddConnector(ExpressionConnector.AND_1)
             where.AddWhere(New SingularWhere("RDR_ENABLED", SingularConnector.EQUALS, "1", False))
             where.AddConnector(ExpressionConnector.END_1)
-            process = New Table
             process = m_dataProxy.SelectFrom(tables, columns, where, 0, 0, New List(Of String), True)
 
             limit = process.GetRowCount
@@ -426,7 +424,6 @@ Public Class MFTerminalDevice
             where.AddWhere(New SingularWhere("RDR_ENABLED", SingularConnector.EQUALS, "1", False))
             where.AddConnector(ExpressionConnector.END_1)
 
-            process = New Table
             process = m_dataProxy.SelectFrom(tables, columns, where, 0, 0, New List(Of String), True)
 
             limit = process.GetRowCount

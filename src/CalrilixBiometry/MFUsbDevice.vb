@@ -71,7 +71,7 @@ Public Class MFUsbDevice
 
         Dim result As Integer
         Dim imageName As String
-        Dim ansiToCharArray As String
+        Dim templateString As String
 
         If Not theImage Is Nothing Then
             m_Counter = 0
@@ -84,7 +84,7 @@ Public Class MFUsbDevice
             ' separate enrolls from sharing one file.
             imageName = Utils.GetRandomString(10) & ".bmp"
             result = m_biokeyAx.InitEngine
-            ansiToCharArray = ""
+            templateString = ""
             theImage.Save(imageName)
             If FileExists(imageName) Then
                 Dim gotFinger As Boolean = False
@@ -96,7 +96,7 @@ Public Class MFUsbDevice
                 Dim codec As System.Drawing.Imaging.ImageCodecInfo() = System.Drawing.Imaging.ImageCodecInfo.GetImageEncoders()
                 For index As Integer = 0 To codec.Length - 1
                     If codec(index).MimeType = "image/bmp" Then
-                        BMPImgRecodifier = CType(codec(index), System.Drawing.Imaging.ImageCodecInfo)
+                        BMPImgRecodifier = codec(index)
                         Exit For
                     End If
                 Next
@@ -113,26 +113,26 @@ Public Class MFUsbDevice
                 ' the template string stays empty.
                 gotFinger = m_biokeyAx.AddImageFile(imageName, 250)
 
-                If gotFinger = True Then
-                    m_biokeyAx.GenRegTemplateAsStringFromFile(imageName, 500, ansiToCharArray)
+                If gotFinger Then
+                    m_biokeyAx.GenRegTemplateAsStringFromFile(imageName, 500, templateString)
                     ' Version 9 templates are decoded, set to length 602 and re-encoded, so the
                     ' string returned is the re-encoded form.
                     If m_biokeyAx.FPEngineVersion = "9" Then
                         Dim theByteTemplate As Byte()
                         theByteTemplate = New Byte() {}
-                        m_biokeyAx.DecodeTemplate(ansiToCharArray, theByteTemplate)
+                        m_biokeyAx.DecodeTemplate(templateString, theByteTemplate)
                         m_biokeyAx.SetTemplateLen(theByteTemplate, 602)
-                        m_biokeyAx.EncodeTemplate(theByteTemplate, ansiToCharArray)
+                        m_biokeyAx.EncodeTemplate(theByteTemplate, templateString)
                     End If
                 End If
 
                 If position > -1 And type > -1 Then
-                    If Not ansiToCharArray Is Nothing Then
+                    If Not templateString Is Nothing Then
                         ' An empty template, for example from a rejected image, is reported as
                         ' FAILED.
-                        If ansiToCharArray.Length > 0 Then
+                        If templateString.Length > 0 Then
                             theContainer.ErrorCode = Calrilix.Biometry.ErrorCode.SUCCEED
-                            theContainer.StringForm = ansiToCharArray
+                            theContainer.StringForm = templateString
                         Else
                             theLogger = Logger.Logger.GetInstance("MFEnterprise")
                             theLogger.WriteLog("Calrilix.Biometry", "Fail in template size", LogLevel.DEBUG)

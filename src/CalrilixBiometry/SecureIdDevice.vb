@@ -50,9 +50,7 @@ Partial Public Class SecureIdDevice
             If m_Counter > m_TimeOut Then
                 If m_useCallback Then
                     If Not m_TheCallback Is Nothing Then
-                        Dim asd As Boolean
-                        asd = m_TheCallback()
-                        If asd Then
+                        If m_TheCallback() Then
                             m_Counter = 0
                         Else
                             Exit While
@@ -71,8 +69,7 @@ Partial Public Class SecureIdDevice
         ' still taken as a success.
         m_requestState = m_SecureIdRequest.GetRequestState(m_CurrentRequestId)
         If m_requestState = Request.State.CLOSED Then
-            Dim result As String = m_SecureIdRequest.GetRequestResult(m_CurrentRequestId)
-            templateCont.StringForm = result
+            templateCont.StringForm = m_SecureIdRequest.GetRequestResult(m_CurrentRequestId)
             templateCont.ErrorCode = ErrorCode.SUCCEED
         ElseIf m_requestState = Request.State.CANCELED Then
             templateCont.ErrorCode = ErrorCode.FAILED
