@@ -110,21 +110,18 @@ namespace BiometrizeUI
         }
 
         /// <summary>
-        /// Lists only ports whose text after the last "M" parses as an integer. For example, "COM3"
-        /// gives "3" and is kept. A name without "M" is parsed whole.
+        /// Lists only ports whose name ends in a number. For example, "COM3" and "/dev/ttyS0" give
+        /// "3" and "0" and are kept.
         /// </summary>
         private void getComPorts()
         {
-            List<String> puertos = new List<String>();
             String[] ports = SerialPort.GetPortNames();
             foreach (String port in ports)
             {
                 String nPuerto = port.Substring(port.TrimEnd("0123456789".ToCharArray()).Length);
                 int res = -1;
-                bool result = Int32.TryParse(nPuerto, out res);
-                if (result)
+                if (Int32.TryParse(nPuerto, out res))
                 {
-                    puertos.Add(port);
                     combo_barCode.Items.Add(port);
                 }
             }
@@ -332,11 +329,9 @@ namespace BiometrizeUI
             realConfig = realConfig[0].Split(';');
             realConfig[0] = realConfig[0].Replace("Camera:", "");
             realConfig = realConfig[0].Split(',');
-            int n1 = Convert.ToInt16(realConfig[1]);
-            int n2 = Convert.ToInt16(realConfig[0]);
-            bool aux_ = false;
-            if (window == 5) aux_ = true;
-            startview(n1, n2, aux_);
+            int resolution = Convert.ToInt16(realConfig[1]);
+            int device = Convert.ToInt16(realConfig[0]);
+            startview(resolution, device, window == 5);
         }
 
         //obtiene configuracion de texto plano
@@ -466,8 +461,8 @@ namespace BiometrizeUI
                 // Indexes are stored, not names, so the config file stays valid only while the
                 // device and resolution lists keep their order.
                 string dev = combo_DeviceList.SelectedIndex.ToString();
-                string temp = combo_Resolutions.SelectedIndex.ToString();
-                WriteConfig("camera", dev, temp);
+                string resolution = combo_Resolutions.SelectedIndex.ToString();
+                WriteConfig("camera", dev, resolution);
             }
         }
 
@@ -617,14 +612,12 @@ namespace BiometrizeUI
 
         public bool validateDevice()
         {
-            bool aux = handler.validateDevice();
-            return aux;
+            return handler.validateDevice();
         }
 
         private void getBase64Sign(String sign)
         {
-            string imgData = sign;
-            byte[] bytes = Convert.FromBase64String(imgData);
+            byte[] bytes = Convert.FromBase64String(sign);
             MemoryStream ms = new MemoryStream(bytes);
             Image img = Image.FromStream(ms, true);
             // The image passes through a temporary GIF file in the working directory, which is
@@ -635,9 +628,7 @@ namespace BiometrizeUI
             using (var stream = new MemoryStream())
             {
                 img.Save(stream, img.RawFormat);
-                byte[] imageBytes = stream.ToArray();
-                String base64String = Convert.ToBase64String(bytes);
-                Sign = base64String;
+                Sign = Convert.ToBase64String(bytes);
             }
 
             File.Delete("SignBiometrize.gif");

@@ -26,7 +26,6 @@ namespace GuiTest_test
             {
                 using (WebClient wc = new WebClient())
                 {
-                    string usedev = "USBReader";
                     string devPorts = "0";
                     // The {0} placeholder fills usedev with devPorts, so the service is sent
                     // usedev=0. EXTRACTTEMPLATE=0 asks for the image only, with no template.
@@ -79,8 +78,6 @@ namespace GuiTest_test
 
                 using (WebClient wc = new WebClient())
                 {
-                    string usedev = "USBReader";
-                    string devPorts = "0";
                     // EXTRACTTEMPLATE=1 with TEMPLATELIB=2 makes the reply carry FingerTemplate
                     // alongside the image.
                     string url = "https://localhost:10000/?callback=localjsonpCallback&Method=3&Device=2&TimeOut=30&EyeSubtype=3&Wait=1&wait_with_code=1&usedev=4&IMAGETYPE=1&RESOLUTION=18%22%22&NFINGER=4&EXTRACTTEMPLATE=1&IrisTemplate=&FingerTemplate=&DataRequired=1&ImgFingerFormat=1&Ruta=&JSONFORMAT=1&TEMPLATELIB=2&_=1425053146277";
