@@ -51,7 +51,7 @@ namespace Belralix
         public const string VAR_TEMPLATE_LIB = "TEMPLATELIB";
         public const string VAR_RESOL = "RESOLUTION";
         public const string VAR_RUTA = "RUTA";
-        public const string VAR_JSONFOMRAT = "JSONFORMAT";
+        public const string VAR_JSONFORMAT = "JSONFORMAT";
         public const string VAR_FILETYPE = "FILETYPE";
 
         public enum METHOD

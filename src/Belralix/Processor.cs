@@ -46,13 +46,13 @@ namespace Belralix
 
         private DocummentScanner docummentScanner;
         private System.Net.HttpListenerContext context = null;
-        List<String> TotalErrosIris;
-        List<String> TotalErrosFace;
-        List<String> TotalErrosVoice;
-        List<String> TotalErrosFile;
-        List<String> TotalErrosFinger;
-        List<String> TolatErrosCodebar;
-        List<String> TolatErrosDocumment;
+        List<String> TotalErrorsIris;
+        List<String> TotalErrorsFace;
+        List<String> TotalErrorsVoice;
+        List<String> TotalErrorsFile;
+        List<String> TotalErrorsFinger;
+        List<String> TotalErrorsCodebar;
+        List<String> TotalErrorsDocumment;
         List<String> TotalErrorsPrinter;
         List<String> TotalErrorsSigner;
         Response rpFinger, rpIris, rpFace, rpFile, rpCodebar, rpVoice, rpDocumment, rpPrinter, rpSigner;
@@ -60,7 +60,7 @@ namespace Belralix
         private DataMachine _CurrentMachine;
         Commons.METHOD MethodRequest;
         SynchronizedCollection<ResponseDevicesConected> rpDevicesConnected;
-        List<String> TotalErros;
+        List<String> TotalErrors;
         private SynchronizedCollection<Response> ResponseRequest;
         public delegateProcessRequest _ProcessRequest;
         private Calrilix.Neuro.Funciones.IFuncionesNeuro Neuro;
@@ -201,9 +201,9 @@ namespace Belralix
         public delegate void delegateProcessRequest(ref System.Net.HttpListenerContext xContext);
         #endregion
         #region Metodos
-        public Processor(string SerialCOM, DataMachine currtentMachine, int irisScore, int IrisArea)
+        public Processor(string SerialCOM, DataMachine currentMachine, int irisScore, int IrisArea)
         {
-            _CurrentMachine = currtentMachine;
+            _CurrentMachine = currentMachine;
             _ProcessRequest = this.ProcessRequest;
             _SerialCOM = SerialCOM;
             ReaderCodeBar = new CodeBar(_SerialCOM, ConfigurationManager.AppSettings["Path"]);
@@ -249,25 +249,21 @@ namespace Belralix
                 ThreadFinger = new Thread(new ParameterizedThreadStart(fingerAction));
                 ThreadCodebar = new Thread(new ParameterizedThreadStart(CodeBarAction));
                 ThreadFace = new Thread(new ParameterizedThreadStart(FaceAction));
-                ThreadFile = new Thread(new ParameterizedThreadStart(FileAcction));
-                ThreadVoice = new Thread(new ParameterizedThreadStart(VoiceAcction));
-                ThreadDocumment = new Thread(new ParameterizedThreadStart(DocummentAcction));
-                ThreadPrinter = new Thread(new ParameterizedThreadStart(PrinterAcction));
-                ThreadSigner = new Thread(new ParameterizedThreadStart(SingerAction));
+                ThreadFile = new Thread(new ParameterizedThreadStart(FileAction));
+                ThreadVoice = new Thread(new ParameterizedThreadStart(VoiceAction));
+                ThreadDocumment = new Thread(new ParameterizedThreadStart(DocummentAction));
+                ThreadPrinter = new Thread(new ParameterizedThreadStart(PrinterAction));
+                ThreadSigner = new Thread(new ParameterizedThreadStart(SignerAction));
                 ThreadDocumment.SetApartmentState(ApartmentState.STA);
                 ThreadFinger.SetApartmentState(ApartmentState.STA);
                 ThreadPrinter.SetApartmentState(ApartmentState.STA);
                 ThreadSigner.SetApartmentState(ApartmentState.STA);
-                TotalErros = new List<string>();
+                TotalErrors = new List<string>();
                 rp = new Response(_CurrentMachine);
                 ResponseRequest = new SynchronizedCollection<Response>();
                 context.Response.ContentEncoding = System.Text.Encoding.Default;
-                string RequestLog = context.Request.HttpMethod + " " + context.Request.Url;
-                string method = context.Request.HttpMethod;
                 Stream StreamData = context.Request.InputStream;
                 string Entrada = "";
-                byte[] buffer = new byte[1024] ;
-                byte[] buffersalida = new byte[1024];
                 string[] POSTs = { };
                 if (context.Request.HttpMethod != "GET")
                 {
@@ -392,8 +388,7 @@ namespace Belralix
                                  ThreadSigner.Abort();
                              }
                           
-                            System.Diagnostics.Process thisprocess = System.Diagnostics.Process.GetCurrentProcess();
-                            thisprocess.Kill();
+                            System.Diagnostics.Process.GetCurrentProcess().Kill();
 
                         }
                        
@@ -591,8 +586,8 @@ namespace Belralix
                 rstthread.Set();
             }
         }
-        #region acttions SIGN
-        private void SingerAction(Object paramsx)
+        #region actions SIGN
+        private void SignerAction(Object paramsx)
         {
             System.Collections.Generic.Dictionary<String, String> @params = (System.Collections.Generic.Dictionary<String, String>)paramsx;
             rpSigner = new Response(_CurrentMachine);
@@ -633,19 +628,18 @@ namespace Belralix
 
                     MethodRequest = Commons.METHOD.GETDEVICES;
                     List<string> errors = new List<string>();
-                    List<Calrilix.Signpad.SignPad> devices = new List<SignPad>();
-                    devices = SignDeviceReader.GetSignDevicesConncetd();
-                    bool estate = false;
+                    List<Calrilix.Signpad.SignPad> devices = SignDeviceReader.GetSignDevicesConncetd();
+                    bool state = false;
                     if (devices.Count > 0)
                     {
-                        estate = true;
+                        state = true;
                     }
                     List<Device> Listdev = new List<Device>();
                     foreach (var item in devices)
                     {
                         Listdev.Add(new Device() { Id = item.Id, Nombre = item.SerialNumber });
                     }
-                    rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.SIGNER, State = estate, ListDev = Listdev });
+                    rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.SIGNER, State = state, ListDev = Listdev });
                 }
                 rpSigner.DevSource = Commons.DEVICE.SIGNER;
                 ResponseRequest.Add(rpSigner);
@@ -679,8 +673,8 @@ namespace Belralix
         }
        
         #endregion
-        #region acttions printer
-        private void PrinterAcction(Object paramsx)
+        #region actions printer
+        private void PrinterAction(Object paramsx)
         {
             System.Collections.Generic.Dictionary<String, String> @params = (System.Collections.Generic.Dictionary<String, String>)paramsx;
             rpPrinter = new Response(_CurrentMachine);
@@ -723,17 +717,17 @@ namespace Belralix
                     List<String> errors = new List<string>();
                     List<Calrilix.Printer.PrinterDevice> devices = new List<PrinterDevice>();
                     devices=PrinterDevice.GetPrintersConncetd();
-                    bool estate=false;
+                    bool state=false;
                     if(devices.Count>0)
                     {
-                        estate = true;
+                        state = true;
                     }
                     List<Device> Listdev = new List<Device>();
                     foreach (var item in devices)
                     {
                         Listdev.Add(new Device() { Id = item.Id_printer, Nombre= item.Name_printer});
                     }
-                    rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device=Commons.DEVICE.PRINTER,State=estate,ListDev=Listdev});
+                    rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device=Commons.DEVICE.PRINTER,State=state,ListDev=Listdev});
                 }
                 rpPrinter.DevSource = Commons.DEVICE.PRINTER;
                 ResponseRequest.Add(rpPrinter);
@@ -765,11 +759,11 @@ namespace Belralix
                 rstthread.Set();
             }
         }
-        private void DocummentAcction(Object paramsx)
+        private void DocummentAction(Object paramsx)
         {
             System.Collections.Generic.Dictionary<String, String> @params = (System.Collections.Generic.Dictionary<String, String>)paramsx;
             rpDocumment = new Response(_CurrentMachine);
-            TolatErrosDocumment = new List<string>();
+            TotalErrorsDocumment = new List<string>();
             try
             {
                 if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.IDENTIFY)
@@ -779,16 +773,16 @@ namespace Belralix
                     byte[] ImageAndFace = null;
                     byte[] face = null;
                     bool init = docummentScanner.init(out errors);
-                    TolatErrosDocumment.AddRange(errors);
+                    TotalErrorsDocumment.AddRange(errors);
                     ImageAndFace = docummentScanner.GetImageEnroll(Calrilix.DocummentScanner.DocummentScanner.SCANNERID.ONE, out errors);
                     docummentScanner.deinit();
-                    TolatErrosDocumment.AddRange(errors);
-                    if (TolatErrosDocumment.Count <= 0)
+                    TotalErrorsDocumment.AddRange(errors);
+                    if (TotalErrorsDocumment.Count <= 0)
                     {
-                        if (TolatErrosDocumment.Count > 0)
+                        if (TotalErrorsDocumment.Count > 0)
                         {
                             rpDocumment.Result = false;
-                            rpDocumment.Errors.AddRange(TotalErrosFace);
+                            rpDocumment.Errors.AddRange(TotalErrorsFace);
                         }
                         else
                         {
@@ -800,7 +794,7 @@ namespace Belralix
                     else
                     {
                         rpDocumment.Result = false;
-                        rpDocumment.Errors.AddRange(TolatErrosDocumment);
+                        rpDocumment.Errors.AddRange(TotalErrorsDocumment);
                     }
                 }
                 rpDocumment.DevSource = Commons.DEVICE.DOCUMMENTSCANNER;
@@ -834,12 +828,12 @@ namespace Belralix
             }
         }
         #endregion
-        #region acttions FACE
+        #region actions FACE
         private void FaceAction(Object paramsx)
         {
             System.Collections.Generic.Dictionary<String, String> @params = (System.Collections.Generic.Dictionary<String, String>)paramsx;
             rpFace = new Response(_CurrentMachine);
-            TotalErrosFace = new List<string>();
+            TotalErrorsFace = new List<string>();
             try
             {
                 if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.IDENTIFY)
@@ -852,13 +846,13 @@ namespace Belralix
                     byte[] face = null;
                     ReaderFace.GetResolutions(Convert.ToInt32(@params["USEDEV"]));
                     image = ReaderFace.Getimagenrroll(Convert.ToInt32(@params["RESOLUTION"]), out errors, out face);
-                    TotalErrosFace.AddRange(errors);
-                    if (TotalErrosFace.Count <= 0)
+                    TotalErrorsFace.AddRange(errors);
+                    if (TotalErrorsFace.Count <= 0)
                     {
-                        if (TotalErrosFace.Count > 0)
+                        if (TotalErrorsFace.Count > 0)
                         {
                             rpFace.Result = false;
-                            rpFace.Errors.AddRange(TotalErrosFace);
+                            rpFace.Errors.AddRange(TotalErrorsFace);
                         }
                         else
                         {
@@ -877,26 +871,25 @@ namespace Belralix
                     else
                     {
                         rpFace.Result = false;
-                        rpFace.Errors.AddRange(TotalErrosFace);
+                        rpFace.Errors.AddRange(TotalErrorsFace);
                     }
                 }
                 if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETDEVICES)
                 {
                     MethodRequest = Commons.METHOD.GETDEVICES;
                     List<String> errors = new List<string>();
-                    List<Calrilix.FaceReader.CaptureReaders> listdevice = new List<CaptureReaders>();
-                    listdevice = ReaderFace.GetListVideoCapture();
-                    bool estate = false;
+                    List<Calrilix.FaceReader.CaptureReaders> listdevice = ReaderFace.GetListVideoCapture();
+                    bool state = false;
                     if (listdevice.Count > 0)
                     {
-                        estate = true;
+                        state = true;
                     }
                     List<Device> ListDev = new List<Device>();
                     foreach (var item in listdevice)
                     {
                         ListDev.Add(new Device() { Id = item.Id, Nombre = item.Nombre });
                     }
-                    rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.CAM, State = estate, ListDev = ListDev });
+                    rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.CAM, State = state, ListDev = ListDev });
                 }
                 if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETRESOLUTION)
                 {
@@ -948,12 +941,12 @@ namespace Belralix
             }
         }
         #endregion
-        #region acttions Voice
-        private void VoiceAcction(Object paramsx)
+        #region actions Voice
+        private void VoiceAction(Object paramsx)
         {
             System.Collections.Generic.Dictionary<String, String> @params = (System.Collections.Generic.Dictionary<String, String>)paramsx;
             rpVoice = new Response(_CurrentMachine);
-            TotalErrosVoice = new List<string>();
+            TotalErrorsVoice = new List<string>();
             try
             {
                 if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.IDENTIFY)
@@ -966,13 +959,13 @@ namespace Belralix
                     byte[] face = null;
                     ReaderVoice.GetResolutions(Convert.ToInt32(@params["USEDEV"]));
                     image = ReaderVoice.GetVoceSampleEnrroll(Convert.ToInt32(@params["RESOLUTION"]), out errors, out face);
-                    TotalErrosVoice.AddRange(errors);
-                    if (TotalErrosVoice.Count <= 0)
+                    TotalErrorsVoice.AddRange(errors);
+                    if (TotalErrorsVoice.Count <= 0)
                     {
-                        if (TotalErrosVoice.Count > 0)
+                        if (TotalErrorsVoice.Count > 0)
                         {
                             rpVoice.Result = false;
-                            rpVoice.Errors.AddRange(TotalErrosVoice);
+                            rpVoice.Errors.AddRange(TotalErrorsVoice);
                         }
                         else
                         {
@@ -990,26 +983,25 @@ namespace Belralix
                     else
                     {
                         rpVoice.Result = false;
-                        rpVoice.Errors.AddRange(TotalErrosVoice);
+                        rpVoice.Errors.AddRange(TotalErrorsVoice);
                     }
                 }
                 if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETDEVICES)
                 {
                     MethodRequest = Commons.METHOD.GETDEVICES;
                     List<String> errors = new List<string>();
-                    List<Norratix.VoiceReader.CaptureReadersvoice> listdevice = new List<CaptureReadersvoice>();
-                    listdevice = ReaderVoice.GetListAudioCapture();
-                    bool estate = false;
+                    List<Norratix.VoiceReader.CaptureReadersvoice> listdevice = ReaderVoice.GetListAudioCapture();
+                    bool state = false;
                     if (listdevice.Count > 0)
                     {
-                        estate = true;
+                        state = true;
                     }
                     List<Device> ListDev = new List<Device>();
                     foreach (var item in listdevice)
                     {
                         ListDev.Add(new Device() { Id = item.Id, Nombre = item.Nombre });
                     }
-                    rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.VOICE, State = estate, ListDev = ListDev });
+                    rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.VOICE, State = state, ListDev = ListDev });
                 }
                 if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETRESOLUTION)
                 {
@@ -1067,11 +1059,11 @@ namespace Belralix
         #endregion
 
         #region File
-        public void FileAcction(Object paramsx)
+        public void FileAction(Object paramsx)
         {
             System.Collections.Generic.Dictionary<String, String> @params = (System.Collections.Generic.Dictionary<String, String>)paramsx;
             rpFile = new Response(_CurrentMachine);
-            TotalErrosFile = new List<string>();
+            TotalErrorsFile = new List<string>();
             try
             {
                 if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.IDENTIFY)
@@ -1083,14 +1075,14 @@ namespace Belralix
                     String PathCARPETAPRINCIPAL = ConfigurationManager.AppSettings["PathMasiveData"] + @params["RUTA"];
                     if (!IsInsideFolder(ConfigurationManager.AppSettings["PathMasiveData"], PathCARPETAPRINCIPAL))
                     {
-                        TotalErrosFile.Add("Ruta no valida");
+                        TotalErrorsFile.Add("Ruta no valida");
                     }
-                    if (TotalErrosFile.Count <= 0)
+                    if (TotalErrorsFile.Count <= 0)
                     {
-                        if (TotalErrosFile.Count > 0)
+                        if (TotalErrorsFile.Count > 0)
                         {
                             rpFile.Result = false;
-                            rpFile.Errors.AddRange(TotalErrosFile);
+                            rpFile.Errors.AddRange(TotalErrorsFile);
                         }
                         else
                         {
@@ -1128,7 +1120,7 @@ namespace Belralix
                     else
                     {
                         rpFile.Result = false;
-                        rpFile.Errors.AddRange(TotalErrosFile);
+                        rpFile.Errors.AddRange(TotalErrorsFile);
                     }
                 }
                 rpFile.DevSource = Commons.DEVICE.FILE;
@@ -1179,7 +1171,7 @@ namespace Belralix
         {
             System.Collections.Generic.Dictionary<String, String> @params = (System.Collections.Generic.Dictionary<String, String>)paramsx;
             rpFinger = new Response(_CurrentMachine);
-            TotalErrosFinger = new List<string>();
+            TotalErrorsFinger = new List<string>();
             bool fi=true;
             bool isper=false;
             try
@@ -1194,19 +1186,19 @@ namespace Belralix
                             ReaderFingerS.TimeOut = Convert.ToInt32(@params["TIMEOUT"]);
                             errors = new List<string>();
                             ReaderFingerS.init(out errors, Operation.GetTemplateEx);
-                            TotalErrosFinger.AddRange(errors);
+                            TotalErrorsFinger.AddRange(errors);
                             byte[] image = null;
                             float quality = 0;
-                            if (TotalErrosFinger.Count <= 0)
+                            if (TotalErrorsFinger.Count <= 0)
                             {
                                 byte[] template = ReaderFingerS.GetenrollTemplateEx(3, out errors, out image, out quality, (ImageFormatTorvinix)Convert.ToInt32(@params["IMGFINGERFORMAT"]));
-                                TotalErrosFinger.AddRange(errors);
+                                TotalErrorsFinger.AddRange(errors);
                                 ReaderFingerS.Uinit(out errors);
-                                TotalErrosFinger.AddRange(errors);
-                                if (TotalErrosFinger.Count > 0)
+                                TotalErrorsFinger.AddRange(errors);
+                                if (TotalErrorsFinger.Count > 0)
                                 {
                                     rpFinger.Result = false;
-                                    rpFinger.Errors.AddRange(TotalErrosFinger);
+                                    rpFinger.Errors.AddRange(TotalErrorsFinger);
                                 }
                                 else
                                 {
@@ -1229,7 +1221,7 @@ namespace Belralix
                             else
                             {
                                 rpFinger.Result = false;
-                                rpFinger.Errors.AddRange(TotalErrosFinger);
+                                rpFinger.Errors.AddRange(TotalErrorsFinger);
                             }
                         }
                         else if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.VERIFY)
@@ -1238,21 +1230,21 @@ namespace Belralix
                             errors = new List<string>();
                             ReaderFingerS.TimeOut = Convert.ToInt32(@params["TIMEOUT"]);
                             ReaderFingerS.init(out errors, Operation.Verify);
-                            TotalErrosFinger.AddRange(errors);
-                            if (TotalErrosFinger.Count <= 0)
+                            TotalErrorsFinger.AddRange(errors);
+                            if (TotalErrorsFinger.Count <= 0)
                             {
                                 byte[] image = null;
                                 float quality = -1;
                                 byte[] template =ReaderFingerS.GetenrollTemplate(out errors, out image, out quality, (ImageFormatTorvinix)Convert.ToInt32(@params["IMGFINGERFORMAT"]));
-                                TotalErrosFinger.AddRange(errors);
+                                TotalErrorsFinger.AddRange(errors);
                                 bool result = ReaderFingerS.Verification(Response.GetByteTmp(@params["FINGERTEMPLATE"]),template, out errors);
-                                TotalErrosFinger.AddRange(errors);
+                                TotalErrorsFinger.AddRange(errors);
                                 ReaderFingerS.Uinit(out errors);
-                                TotalErrosFinger.AddRange(errors);
-                                if (TotalErrosFinger.Count > 0)
+                                TotalErrorsFinger.AddRange(errors);
+                                if (TotalErrorsFinger.Count > 0)
                                 {
                                     rpFinger.Result = false;
-                                    rpFinger.Errors.AddRange(TotalErrosFinger);
+                                    rpFinger.Errors.AddRange(TotalErrorsFinger);
                                 }
                                 else
                                 {
@@ -1262,7 +1254,7 @@ namespace Belralix
                             else
                             {
                                 rpFinger.Result = false;
-                                rpFinger.Errors.AddRange(TotalErrosFinger);
+                                rpFinger.Errors.AddRange(TotalErrorsFinger);
                             }
                         }
                         else if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.IDENTIFY)
@@ -1271,19 +1263,19 @@ namespace Belralix
                             errors = new List<string>();
                             ReaderFingerS.TimeOut = Convert.ToInt32(@params["TIMEOUT"]);
                             ReaderFingerS.init(out errors, Operation.Indentify);
-                            TotalErrosFinger.AddRange(errors);
-                            if (TotalErrosFinger.Count <= 0)
+                            TotalErrorsFinger.AddRange(errors);
+                            if (TotalErrorsFinger.Count <= 0)
                             {
                                 byte[] image = null;
                                 float quality = -1;
                                 byte[] template = ReaderFingerS.GetenrollTemplate(out errors, out image, out quality, (ImageFormatTorvinix)Convert.ToInt32(@params["IMGFINGERFORMAT"]));
-                                TotalErrosFinger.AddRange(errors);
+                                TotalErrorsFinger.AddRange(errors);
                                 ReaderFingerS.Uinit(out errors);
-                                TotalErrosFinger.AddRange(errors);
-                                if (TotalErrosFinger.Count > 0)
+                                TotalErrorsFinger.AddRange(errors);
+                                if (TotalErrorsFinger.Count > 0)
                                 {
                                     rpFinger.Result = false;
-                                    rpFinger.Errors.AddRange(TotalErrosFinger);
+                                    rpFinger.Errors.AddRange(TotalErrorsFinger);
                                 }
                                 else
                                 {
@@ -1305,11 +1297,11 @@ namespace Belralix
                                                 case Commons.TEMPLATE_LIB.MFPRO:
                                                     System.Drawing.Image fingerImage = FromByteToBitmap(image);
                                                     rpFinger.FingerTemplate = GetTemplate(fingerImage, out errors);
-                                                    TotalErrosFinger.AddRange(errors);
-                                                    if (TotalErrosFinger.Count > 0)
+                                                    TotalErrorsFinger.AddRange(errors);
+                                                    if (TotalErrorsFinger.Count > 0)
                                                     {
                                                         rpFinger.Result = false;
-                                                        rpFinger.Errors.AddRange(TotalErrosFinger);
+                                                        rpFinger.Errors.AddRange(TotalErrorsFinger);
                                                     }
                                                     if (rpFinger.FingerTemplate == null)
                                                     {
@@ -1325,14 +1317,14 @@ namespace Belralix
                             else
                             {
                                 rpFinger.Result = false;
-                                rpFinger.Errors.AddRange(TotalErrosFinger);
+                                rpFinger.Errors.AddRange(TotalErrorsFinger);
                             }
                         }
                         else if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETDEVICES)
                         {
                             MethodRequest = Commons.METHOD.GETDEVICES;
-                            bool estate = ReaderFingerS.getScaner();
-                            rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.FINGERREAD, State = estate });
+                            bool state = ReaderFingerS.getScaner();
+                            rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.FINGERREAD, State = state });
                         }
                         rpFinger.DevSource = Commons.DEVICE.FINGERREAD;
                         ResponseRequest.Add(rpFinger);
@@ -1354,8 +1346,8 @@ namespace Belralix
                             if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETDEVICES)
                             {
                                 MethodRequest = Commons.METHOD.GETDEVICES;
-                                bool estate = true;
-                                rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.FINGERREAD, State = estate });
+                                bool state = true;
+                                rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.FINGERREAD, State = state });
                             }
                             else
                             {
@@ -1363,11 +1355,11 @@ namespace Belralix
                                 byte[] image = null;
                             
                                 image = ReaderFingerF.GetImageEnrroll(out errors);
-                                TotalErrosFinger.AddRange(errors);
-                                if (TotalErrosFinger.Count > 0)
+                                TotalErrorsFinger.AddRange(errors);
+                                if (TotalErrorsFinger.Count > 0)
                                 {
                                     rpFinger.Result = false;
-                                    rpFinger.Errors.AddRange(TotalErrosFinger);
+                                    rpFinger.Errors.AddRange(TotalErrorsFinger);
                                 }
                                 else
                                 {
@@ -1389,11 +1381,11 @@ namespace Belralix
                                                 case Commons.TEMPLATE_LIB.MFPRO:
                                                     System.Drawing.Image fingerImage = FromByteToBitmap(image);
                                                     rpFinger.FingerTemplate = GetTemplate(fingerImage, out errors);
-                                                    TotalErrosFinger.AddRange(errors);
-                                                    if (TotalErrosFinger.Count > 0)
+                                                    TotalErrorsFinger.AddRange(errors);
+                                                    if (TotalErrorsFinger.Count > 0)
                                                     {
                                                         rpFinger.Result = false;
-                                                        rpFinger.Errors.AddRange(TotalErrosFinger);
+                                                        rpFinger.Errors.AddRange(TotalErrorsFinger);
                                                     }
                                                     if (rpFinger.FingerTemplate == null)
                                                     {
@@ -1439,11 +1431,11 @@ namespace Belralix
                             int quality;
                             byte[] template = secugen.GetImageEnroll(out errors, out image, out quality);
                             secugen.uinit();
-                            TotalErrosFinger.AddRange(errors);
-                            if (TotalErrosFinger.Count > 0)
+                            TotalErrorsFinger.AddRange(errors);
+                            if (TotalErrorsFinger.Count > 0)
                             {
                                 rpFinger.Result = false;
-                                rpFinger.Errors.AddRange(TotalErrosFinger);
+                                rpFinger.Errors.AddRange(TotalErrorsFinger);
                             }
                             else
                             {
@@ -1489,13 +1481,13 @@ namespace Belralix
                             errors = new List<string>();
                             ReaderFingerM3.timeout = Convert.ToInt32(@params["TIMEOUT"]);
                             ReaderFingerM3.getScaners(out errors);
-                            TotalErrosFinger.AddRange(errors);
+                            TotalErrorsFinger.AddRange(errors);
                             Calrilix.FingerM34x4x2.scanner device = ReaderFingerM3.getFirstScaner();
                             ReaderFingerM3.init(device, out errors);
-                            TotalErrosFinger.AddRange(errors);
+                            TotalErrorsFinger.AddRange(errors);
                             int NFinger = 4;
                             int ImageType = 0;
-                            if (TotalErrosFinger.Count <= 0)
+                            if (TotalErrorsFinger.Count <= 0)
                             {
                                 for (int i = 0; i < images.Length; i++)
                                 {
@@ -1515,16 +1507,16 @@ namespace Belralix
                                         }
                                     }
                                     image = ReaderFingerM3.GetImageEnroll(device, (Calrilix.FingerM34x4x2.Commons.TypeImage)ImageType, NFinger, out errors);
-                                    TotalErrosFinger.AddRange(errors);
+                                    TotalErrorsFinger.AddRange(errors);
                                     ReaderFingerM3.abort(device, out errors);
-                                    TotalErrosFinger.AddRange(errors);
+                                    TotalErrorsFinger.AddRange(errors);
                                     images[i] = image;
                                     imagesh.Add((Calrilix.Neuro.Funciones.TipoMuestra)ImageType, image);
                                 }
-                                if (TotalErrosFinger.Count > 0)
+                                if (TotalErrorsFinger.Count > 0)
                                 {
                                     rpFinger.Result = false;
-                                    rpFinger.Errors.AddRange(TotalErrosFinger);
+                                    rpFinger.Errors.AddRange(TotalErrorsFinger);
                                 }
                                 else
                                 {
@@ -1543,7 +1535,7 @@ namespace Belralix
                             else
                             {
                                 rpFinger.Result = false;
-                                rpFinger.Errors.AddRange(TotalErrosFinger);
+                                rpFinger.Errors.AddRange(TotalErrorsFinger);
                             }
                             rpFinger.DevSource = Commons.DEVICE.FINGERREAD;
                             ResponseRequest.Add(rpFinger);
@@ -1592,7 +1584,7 @@ namespace Belralix
         {
             System.Collections.Generic.Dictionary<String, String> @params = (System.Collections.Generic.Dictionary<String, String>)paramsx;
             rpIris = new Response(_CurrentMachine);
-            TotalErrosIris = new List<string>();
+            TotalErrorsIris = new List<string>();
             List<float> quality = new List<float>();
             try
             {
@@ -1602,19 +1594,19 @@ namespace Belralix
                     ReaderIris.TimeOut= Convert.ToInt32(@params["TIMEOUT"]);
                     List<String> errors = new List<string>();
                     ReaderIris.init(out errors);
-                    TotalErrosIris.AddRange(errors);
+                    TotalErrorsIris.AddRange(errors);
                     List<byte[]> images = null;
 
-                    if (TotalErrosIris.Count <= 0)
+                    if (TotalErrorsIris.Count <= 0)
                     {
                         List<byte[]> files = ReaderIris.GetenrollTemplate(Convert.ToInt32(@params["EYESUBTYPE"]), out errors, out images, out quality);
-                        TotalErrosIris.AddRange(errors);
+                        TotalErrorsIris.AddRange(errors);
                         ReaderIris.DetenerCaptura(out errors);
-                        TotalErrosIris.AddRange(errors);
-                        if (TotalErrosIris.Count > 0)
+                        TotalErrorsIris.AddRange(errors);
+                        if (TotalErrorsIris.Count > 0)
                         {
                             rpIris.Result = false;
-                            rpIris.Errors.AddRange(TotalErrosIris);
+                            rpIris.Errors.AddRange(TotalErrorsIris);
                         }
                         else
                         {
@@ -1684,7 +1676,7 @@ namespace Belralix
                     else
                     {
                         rpIris.Result = false;
-                        rpIris.Errors.AddRange(TotalErrosIris);
+                        rpIris.Errors.AddRange(TotalErrorsIris);
                     }
                 }
                 else if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.VERIFY)
@@ -1693,32 +1685,32 @@ namespace Belralix
                     ReaderIris.TimeOut = Convert.ToInt32(@params["TIMEOUT"]);
                     List<String> errors = new List<string>();
                     ReaderIris.init(out errors);
-                    TotalErrosIris.AddRange(errors);
-                    if (TotalErrosIris.Count <= 0)
+                    TotalErrorsIris.AddRange(errors);
+                    if (TotalErrorsIris.Count <= 0)
                     {
                         bool result = ReaderIris.Verification(Convert.ToInt32(@params["EYESUBTYPE"]), Response.GetByteTmp(@params["IRISTEMPLATE"]), out errors,out quality);
-                        TotalErrosIris.AddRange(errors);
+                        TotalErrorsIris.AddRange(errors);
                         ReaderIris.DetenerCaptura(out errors);
-                        TotalErrosIris.AddRange(errors);
+                        TotalErrorsIris.AddRange(errors);
                         rpIris.Result = result;
                         if (errors.Count > 0)
                         {
                             rpIris.Result = false;
-                            rpIris.Errors.AddRange(TotalErrosIris);
+                            rpIris.Errors.AddRange(TotalErrorsIris);
                         }
                     }
                     else
                     {
                         rpIris.Result = false;
-                        rpIris.Errors.AddRange(TotalErrosIris);
+                        rpIris.Errors.AddRange(TotalErrorsIris);
                     }
                 }
                 else if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETDEVICES)
                 {
                     MethodRequest = Commons.METHOD.GETDEVICES;
                     List<String> errors = new List<string>();
-                    bool estate = ReaderIris.GetScaner(out errors);
-                    rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.IRISREAD, State = estate });
+                    bool state = ReaderIris.GetScaner(out errors);
+                    rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.IRISREAD, State = state });
                 }
                 rpIris.DevSource = Commons.DEVICE.IRISREAD;
 
@@ -1759,7 +1751,7 @@ namespace Belralix
         private void CodeBarAction(Object paramsx)
         {
             System.Collections.Generic.Dictionary<String, String> @params = (System.Collections.Generic.Dictionary<String, String>)paramsx;
-            TolatErrosCodebar = new List<string>();
+            TotalErrorsCodebar = new List<string>();
             rpCodebar = new Response(_CurrentMachine);
             try
             {
@@ -1767,8 +1759,8 @@ namespace Belralix
                 if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETDEVICES)
                 {
                     MethodRequest = Commons.METHOD.GETDEVICES;
-                    bool estate = ReaderCodeBar.getdev();
-                    rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.CODEBARREAD, State = estate });
+                    bool state = ReaderCodeBar.getdev();
+                    rpDevicesConnected.Add(new ResponseDevicesConected(_CurrentMachine) { Device = Commons.DEVICE.CODEBARREAD, State = state });
                 }
                 else
                 {
@@ -1776,7 +1768,7 @@ namespace Belralix
                     List<String> errors = new List<string>();
                     ReaderCodeBar.timeout= Convert.ToInt32(@params["TIMEOUT"]);
                     Person person = ReaderCodeBar.Getidentity(out errors);
-                    TolatErrosCodebar.AddRange(errors);
+                    TotalErrorsCodebar.AddRange(errors);
 
                     if (person != null)
                     {
@@ -1786,7 +1778,7 @@ namespace Belralix
                     else
                     {
                         rpCodebar.Result = false;
-                        rpCodebar.Errors.AddRange(TolatErrosCodebar);
+                        rpCodebar.Errors.AddRange(TotalErrorsCodebar);
                     }
                     ResponseRequest.Add(rpCodebar);
                 }
