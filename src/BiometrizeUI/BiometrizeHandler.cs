@@ -320,8 +320,7 @@ namespace BiometrizeUI
                             // the outcome.
                             if (response != null)
                             {
-                                string sSign = (string)(response["ImageSign"]);
-                                return sSign;
+                                return (string)(response["ImageSign"]);
                             }
                         }
                         // Reached both when Result is "False" and when nothing was returned from
@@ -366,8 +365,7 @@ namespace BiometrizeUI
                         Dictionary<string, object> response = (Dictionary<string, object>)sResponse[0];
                         try
                         {
-                            object[] data = new System.Collections.ArrayList((System.Collections.ICollection)response["ListDev"]).ToArray();
-                            return data;
+                            return new System.Collections.ArrayList((System.Collections.ICollection)response["ListDev"]).ToArray();
                         }
                         catch (Exception ex)
                         {
