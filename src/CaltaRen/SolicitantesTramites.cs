@@ -258,8 +258,7 @@ namespace CaltaRen
             input = input.Replace("}", "");
             input = input.Replace(">", "");
             // One flag a character: a leading 0 is a flag of its own.
-            var digits = input.Select(c => (int)char.GetNumericValue(c)).ToList();
-            return digits;
+            return input.Select(c => (int)char.GetNumericValue(c)).ToList();
         }
 
         private SecureString GetSecureString(string unsecure)
