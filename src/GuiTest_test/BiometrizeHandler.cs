@@ -267,8 +267,7 @@ namespace GuiTest_test
                     {
                         // Returns ListDev as the service sends it, an array of untyped entries. A
                         // missing key gives null through the handler below.
-                        object[] list = (object[])dictTemplate["ListDev"];
-                        return list;
+                        return (object[])dictTemplate["ListDev"];
 
                     }
                     catch (Exception e)
