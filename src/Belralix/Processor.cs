@@ -1172,8 +1172,6 @@ namespace Belralix
             System.Collections.Generic.Dictionary<String, String> @params = (System.Collections.Generic.Dictionary<String, String>)paramsx;
             rpFinger = new Response(_CurrentMachine);
             TotalErrorsFinger = new List<string>();
-            bool fi=true;
-            bool isper=false;
             try
             {
                 List<String> errors = new List<string>();
@@ -1342,7 +1340,6 @@ namespace Belralix
                         if (ReaderFingerF.DeviceConnected==true)
                         {
                             #region Futronic
-                            isper = true;
                             if (Convert.ToInt32(@params["METHOD"]) == (int)Commons.METHOD.GETDEVICES)
                             {
                                 MethodRequest = Commons.METHOD.GETDEVICES;
@@ -1352,9 +1349,7 @@ namespace Belralix
                             else
                             {
                                 MethodRequest = Commons.METHOD.IDENTIFY;
-                                byte[] image = null;
-                            
-                                image = ReaderFingerF.GetImageEnrroll(out errors);
+                                byte[] image = ReaderFingerF.GetImageEnrroll(out errors);
                                 TotalErrorsFinger.AddRange(errors);
                                 if (TotalErrorsFinger.Count > 0)
                                 {
