@@ -16,10 +16,8 @@ public static class Seguridad
     /// <returns>Cadena encritada</returns>
     public static string Encriptar(this string _cadenaAencriptar)
     {
-        _ = string.Empty;
         byte[] bytes = Encoding.Unicode.GetBytes(_cadenaAencriptar);
-        string result = Convert.ToBase64String(bytes);
-        return result;
+        return Convert.ToBase64String(bytes);
     }
 
     /// <summary>

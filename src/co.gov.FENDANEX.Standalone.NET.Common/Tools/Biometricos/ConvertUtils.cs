@@ -12,8 +12,7 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.Tools.Biometricos
         public static string decodeBase64(string encodedString)
         {
             byte[] decodedStringByte = Convert.FromBase64String(Repad(encodedString).Replace("\\n", ""));
-            string decodedString = Encoding.GetEncoding("ISO-8859-1").GetString(decodedStringByte);
-            return decodedString;
+            return Encoding.GetEncoding("ISO-8859-1").GetString(decodedStringByte);
         }
 
         /// <summary>
