@@ -333,7 +333,7 @@ namespace Belralix
                             requestParams.Add("JSONFORMAT", "0");
                         }
                         string[] services = requestParams["DEVICE"].Split(',');
-                        if (Convert.ToInt32(requestParams["METHOD"]) == -1)
+                        if (Convert.ToInt32(requestParams["METHOD"]) == (int)Commons.METHOD.RESET)
                         {
                             if (Alive != null)
                             {
@@ -552,7 +552,7 @@ namespace Belralix
                     {
                         requestParams.Add("JSONFORMAT", "0");
                     }
-                    if (Convert.ToInt32(requestParams["JSONFORMAT"]) == 1)
+                    if (Convert.ToInt32(requestParams["JSONFORMAT"]) == (int)Commons.JSONFORMAT.JSON)
                     {
                         buffer = System.Text.Encoding.Default.GetBytes(GetStringResponse(ResponseRequest));
                     }
@@ -564,7 +564,7 @@ namespace Belralix
                 }
                 else
                 {
-                    if (Convert.ToInt32(requestParams["JSONFORMAT"]) == 1)
+                    if (Convert.ToInt32(requestParams["JSONFORMAT"]) == (int)Commons.JSONFORMAT.JSON)
                     {
                         buffer = System.Text.Encoding.Default.GetBytes(GetStringResponse(rpDevicesConnected));
                     }
@@ -599,8 +599,6 @@ namespace Belralix
                     MethodRequest = Commons.METHOD.IDENTIFY;
                     List<String> errors = new List<string>();
                     String _ImagePrint = @params["DATATOPRINT"];
-                    int _ImagePrintLenght = _ImagePrint.Length;
-                    byte[] image = null;
                     byte[] firm = SignDeviceReader.GetSignImage(Convert.ToInt32(@params["USEDEV"]));
                     TotalErrorsSigner.AddRange(errors);
                     if (TotalErrorsSigner.Count <= 0)
@@ -686,9 +684,7 @@ namespace Belralix
                     MethodRequest = Commons.METHOD.IDENTIFY;
                     List<String> errors = new List<string>();
                     String _ImagePrint = @params["DATATOPRINT"];
-                    int _ImagePrintLenght = _ImagePrint.Length;
                     byte[] image = Convert.FromBase64String(_ImagePrint);
-                    byte[] firm=null;
                     PrinterDevice.print(image, (Calrilix.Printer.DefaultPrinter.DocumentType)Convert.ToInt32(@params["FILETYPE"]), Convert.ToInt32(@params["USEDEV"]));
                     TotalErrorsPrinter.AddRange(errors);
                     if (TotalErrorsPrinter.Count <= 0)
@@ -715,8 +711,7 @@ namespace Belralix
 
                     MethodRequest = Commons.METHOD.GETDEVICES;
                     List<String> errors = new List<string>();
-                    List<Calrilix.Printer.PrinterDevice> devices = new List<PrinterDevice>();
-                    devices=PrinterDevice.GetPrintersConncetd();
+                    List<Calrilix.Printer.PrinterDevice> devices = PrinterDevice.GetPrintersConncetd();
                     bool state=false;
                     if(devices.Count>0)
                     {
@@ -771,7 +766,6 @@ namespace Belralix
                     MethodRequest = Commons.METHOD.IDENTIFY;
                     List<String> errors = new List<string>();
                     byte[] ImageAndFace = null;
-                    byte[] face = null;
                     bool init = docummentScanner.init(out errors);
                     TotalErrorsDocumment.AddRange(errors);
                     ImageAndFace = docummentScanner.GetImageEnroll(Calrilix.DocummentScanner.DocummentScanner.SCANNERID.ONE, out errors);
@@ -787,7 +781,6 @@ namespace Belralix
                         else
                         {
                             rpDocumment.Result = true;
-                            int N = 0;
                             rpDocumment.ImageDocumment = Convert.ToBase64String(ImageAndFace);
                         }
                     }
@@ -857,7 +850,6 @@ namespace Belralix
                         else
                         {
                             rpFace.Result = true;
-                            int N = 0;
                             rpFace.ImageFacebs64Mini = Convert.ToBase64String(face);
                             rpFace.ImageFacebs64 = Convert.ToBase64String(image);
                             if (Convert.ToBoolean(Convert.ToInt32(@params["EXTRACTTEMPLATE"])))
@@ -970,7 +962,6 @@ namespace Belralix
                         else
                         {
                             rpVoice.Result = true;
-                            int N = 0;
                             rpVoice.SampleVoicebs64 = Convert.ToBase64String(image);
                             if (Convert.ToBoolean(Convert.ToInt32(@params["EXTRACTTEMPLATE"])))
                             {
@@ -1071,7 +1062,6 @@ namespace Belralix
                     MethodRequest = Commons.METHOD.IDENTIFY;
                     List<String> errors = new List<string>();
                     byte[] template = null;
-                    byte[] bImage = null;
                     String PathCARPETAPRINCIPAL = ConfigurationManager.AppSettings["PathMasiveData"] + @params["RUTA"];
                     if (!IsInsideFolder(ConfigurationManager.AppSettings["PathMasiveData"], PathCARPETAPRINCIPAL))
                     {
@@ -1154,18 +1144,15 @@ namespace Belralix
             }
         }
         #endregion
-        #region Acttions Finger
+        #region Actions Finger
         public static string GetStringResponse(System.Object ObjectS)
         {
-            string str = "";
-            System.Web.Script.Serialization.JavaScriptSerializer jSearializer
+            System.Web.Script.Serialization.JavaScriptSerializer serializer
                                    = new System.Web.Script.Serialization.JavaScriptSerializer();
-            jSearializer.MaxJsonLength = Int32.MaxValue;
+            serializer.MaxJsonLength = Int32.MaxValue;
             System.Text.StringBuilder sb = new System.Text.StringBuilder();
-            jSearializer.Serialize(ObjectS, sb);
-            str = sb.ToString();
-         
-            return str;
+            serializer.Serialize(ObjectS, sb);
+            return sb.ToString();
         }
         private void fingerAction(Object paramsx)
         {
@@ -1518,9 +1505,9 @@ namespace Belralix
                                     rpFinger.Result = true;
                                     if (Convert.ToBoolean(Convert.ToInt32(@params["EXTRACTTEMPLATE"])))
                                     {
-                                        System.Collections.Generic.Dictionary<Calrilix.Neuro.Funciones.MuestraBiometrica, string> pg = new System.Collections.Generic.Dictionary<Calrilix.Neuro.Funciones.MuestraBiometrica, string>();
-                                        rpFinger.Subjecttemplate = Neuro.SplitFingers(imagesh, out pg);
-                                        foreach (var item in pg)
+                                        System.Collections.Generic.Dictionary<Calrilix.Neuro.Funciones.MuestraBiometrica, string> fingerImages = new System.Collections.Generic.Dictionary<Calrilix.Neuro.Funciones.MuestraBiometrica, string>();
+                                        rpFinger.Subjecttemplate = Neuro.SplitFingers(imagesh, out fingerImages);
+                                        foreach (var item in fingerImages)
                                         {
                                             rpFinger.ImageFingerbs64.Add(new Dedo(item.Key.ToString(), item.Value));
                                         }
