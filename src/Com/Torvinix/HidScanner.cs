@@ -58,7 +58,7 @@ namespace Com.Torvinix {
             // Keeps this instance reachable until the thread has started, so the finalizer cannot
             // free the native sensor before then.
             GC.KeepAlive(this);
-            return 111;
+            return (int)Com.Torvinix.Hid.Error.ECH_WRN_PENDING;
         }
 
         public unsafe HidScanner() {
@@ -170,13 +170,13 @@ namespace Com.Torvinix {
                 _capture_callback = callback;
             }
 
-            // Returns 111 before the capture runs. The capture result arrives later through the
-            // callback, on the worker thread.
+            // Returns ECH_WRN_PENDING (111) before the capture runs. The capture result arrives
+            // later through the callback, on the worker thread.
             System.Threading.Thread th = new System.Threading.Thread(captureSingleThread);
             th.Start();
 
             GC.KeepAlive(this);
-            return 111;
+            return (int)Com.Torvinix.Hid.Error.ECH_WRN_PENDING;
         }
 
         public unsafe int StopCapture() {
