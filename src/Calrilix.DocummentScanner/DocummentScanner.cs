@@ -305,20 +305,20 @@ namespace Calrilix.DocummentScanner
             switch (m_SLib.ScannerType)
             {
                 // With no scanner type, rtcode stays 0 and the tray always reads as empty.
-                case CSSN_NONE: rtcode = 0; break;
+                case CSSN_NONE: rtcode = SLIB_FALSE; break;
                 // These two models are checked through PressedButton instead of PaperInTray, so a
                 // positive button count stands in for a card being present.
                 case CSSN_4000:
                     if (m_SLib.PressedButton > 0)
-                        rtcode = 1;
+                        rtcode = SLIB_TRUE;
                     else
-                        rtcode = 0;
+                        rtcode = SLIB_FALSE;
                     break;
                 case CSSN_1000:
                     if (m_SLib.PressedButton > 0)
-                        rtcode = 1;
+                        rtcode = SLIB_TRUE;
                     else
-                        rtcode = 0;
+                        rtcode = SLIB_FALSE;
                     break;
                 default:
                     rtcode = m_SLib.PaperInTray;
