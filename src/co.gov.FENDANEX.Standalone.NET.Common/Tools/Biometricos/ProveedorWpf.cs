@@ -114,7 +114,7 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.Tools.Biometricos
             catch (Exception e)
             {
                 _logger.RegisterLogFile(string.Format("(Excepcion en el enrolamiento {0})=>  {1} (Stack Trace)=> {2}", _providerName, e.ToString(), e.StackTrace?.ToString()), LogControl.LogTypeMessages.Error);
-                return "Ha ocurrido el siguiente error en el enrolamiento: " + e.Message.ToString();
+                return "Ha ocurrido el siguiente error en el enrolamiento: " + e.Message;
             }
         }
 
@@ -182,7 +182,7 @@ namespace co.gov.FENDANEX.Standalone.NET.Common.Utilities.Tools.Biometricos
             catch (Exception e)
             {
                 _logger.RegisterLogFile(string.Format("(Excepcion al autenticar ciudadano {0})=>  {1} (Stack Trace)=> {2}", _providerName, e.ToString(), e.StackTrace?.ToString()), LogControl.LogTypeMessages.Error);
-                return "Ha ocurrido el siguiente error al autenticar ciudadano: " + e.Message.ToString();
+                return "Ha ocurrido el siguiente error al autenticar ciudadano: " + e.Message;
             }
         }
     }
