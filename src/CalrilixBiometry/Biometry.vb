@@ -200,13 +200,13 @@ Public Class MFCardReaderDevice
 
     Public Overrides Function Enroll(ByRef theImage As Image, ByVal position As Integer, ByRef type As Finger.FingerTypes, Optional ByVal deviceId As Integer = 0, Optional ByVal userId As Integer = 0) As TemplateContainer
         Dim code As String
-        Dim temp As String = ""
+        Dim cardSerial As String = ""
         Dim retorno As New TemplateContainer
-        code = m_device.selectCardInverted(temp)
+        code = m_device.selectCardInverted(cardSerial)
         ' On success StringForm holds the card ID. On failure it holds a translated message, or
         ' the raw response code when the code has no translation.
         If code = m_device.RESPONSE_OK Then
-            retorno.StringForm = temp
+            retorno.StringForm = cardSerial
             retorno.ErrorCode = ErrorCode.SUCCEED
             Return retorno
         Else
